@@ -1,0 +1,11 @@
+Namespace EmployElements
+''' <summary>
+''' The code-behind only loads the markup and holds no logic.
+''' </summary>
+Public Class EmployFieldHistoryPopUp
+    Sub New()
+        MyBase.New()
+        Me.InitializeComponent()
+    End Sub
+End Class
+End Namespace

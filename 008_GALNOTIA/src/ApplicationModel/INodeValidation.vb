@@ -1,0 +1,10 @@
+Namespace ApplicationModel
+    Public Interface INodeValidation
+
+        ''' <summary>
+        ''' Settable, so the caller assigns the row before validating.
+        ''' </summary>
+        Property EmployRow As EmployModel.EmployRow
+
+    End Interface
+End Namespace

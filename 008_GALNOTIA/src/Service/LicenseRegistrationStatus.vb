@@ -1,0 +1,13 @@
+Namespace Service
+    ''' <summary>
+    ''' None is 0, so an unset status is distinct from NotRequired.
+    ''' </summary>
+    Public Enum LicenseRegistrationStatus
+        None
+        NotRequired
+        NotFound
+        NotRegistered
+        RegisteredSelf
+        RegisteredForeign
+    End Enum
+End Namespace

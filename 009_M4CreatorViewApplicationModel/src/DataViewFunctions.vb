@@ -1,0 +1,63 @@
+Imports GALNOTIA.ApplicationModel
+Public Class DataViewFunctions
+
+	''' <summary>
+	''' The order of the checks sets the priority when writing history. Both NotNeeded or both
+	''' Unknown come first, then an error on either side, then warning, added and changed. E.g. main
+	''' Warning with history ExistingError gives the exception icon.
+	''' </summary>
+	Public Shared Function GetImageKey(dataModelItem As DataModelItem, writeHistory As Boolean) As String
+		If dataModelItem Is Nothing Then Throw New ArgumentNullException(NameOf(dataModelItem))
+		If writeHistory Then
+			If dataModelItem.StatusMain.Status = DBStatus.NotNeeded AndAlso
+						dataModelItem.StatusHistory.Status = DBStatus.NotNeeded Then
+				Return "StatusNotNeededIcon"
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.Unknown AndAlso
+					  dataModelItem.StatusHistory.Status = DBStatus.Unknown Then
+				Return "StatusUnknownIcon"
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.ExistingError OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.ExistingError Then
+				Return "StatusExceptionIcon"
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.Warning OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.Warning OrElse
+					  dataModelItem.StatusMain.Status = DBStatus.ExistingWarning OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.ExistingWarning Then
+				Return "StatusWarningIcon"
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.NoError OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.NoError OrElse
+					  dataModelItem.StatusMain.Status = DBStatus.Created OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.Created Then
+				Return "StatusAddedIcon"
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.Changed OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.Changed Then
+				Return "StatusChangedIcon"
+			ElseIf dataModelItem.StatusMain.IsStatusOk AndAlso
+					  dataModelItem.StatusHistory.IsStatusOk Then
+				Return "StatusOkIcon"
+			Else
+				Return "StatusUnknownIcon"
+			End If
+		Else
+			' Without history only the main status counts. Statuses not listed fall through to
+			' IsStatusOk.
+			Select Case dataModelItem.StatusMain.Status
+				Case DBStatus.NotNeeded
+					Return "StatusNotNeededIcon"
+				Case DBStatus.NoError, DBStatus.Created
+					Return "StatusAddedIcon"
+				Case DBStatus.Changed
+					Return "StatusChangedIcon"
+				Case DBStatus.ExistingWarning, DBStatus.Warning
+					Return "StatusWarningIcon"
+				Case DBStatus.ExistingError
+					Return "StatusExceptionIcon"
+			End Select
+			If dataModelItem.StatusMain.IsStatusOk Then
+				Return "StatusOkIcon"
+			Else
+				Return "StatusUnknownIcon"
+			End If
+		End If
+	End Function
+
+End Class

@@ -1,0 +1,6 @@
+Public Interface IDBReportDialog
+    ''' <summary>
+    ''' Only displays the report and returns nothing for the caller to act on.
+    ''' </summary>
+    Sub ShowDialog(report As DBReport)
+End Interface
