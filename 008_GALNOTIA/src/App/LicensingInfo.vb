@@ -18,9 +18,9 @@ Public Class LicensingInfo
     Private Shared _EffectiveLicenses As List(Of LicenseInfo)
     Public Shared ReadOnly Property EffectiveLicenses() As List(Of LicenseInfo)
         Get
-            ' Stays Nothing until a DB adapter exists and the app type is M4Full. Once loaded, the
+            ' Stays Nothing until a DB adapter exists and the app type is BackOffice. Once loaded, the
             ' list is kept for the life of the process.
-            If _EffectiveLicenses Is Nothing AndAlso M4App.DBAdapter IsNot Nothing AndAlso M4App.AppSettings.M4AppType = AppSettings.M4ApplicationType.M4Full Then
+            If _EffectiveLicenses Is Nothing AndAlso M4App.DBAdapter IsNot Nothing AndAlso M4App.AppSettings.M4AppType = ApplicationModel.M4AppType.BackOffice Then
                 _EffectiveLicenses = DataAdapter.LicenseDataAdapter.ReadEffectiveLicenses
             End If
             Return _EffectiveLicenses

@@ -194,7 +194,7 @@ Namespace ApplicationModel
         Public Function AddNewPermit() As Permit
             ' The current permit titles are passed along so the indexed name is chosen against
             ' them.
-            Dim permitName As String = GetIndexedName("Permit ", GetPermitTitles)
+            Dim permitName As String = Tools.StringFunctions.GetIndexedName("Permit ", GetPermitTitles)
             Return AddNewPermit(permitName)
         End Function
         Public Function AddNewPermit(title As String) As Permit
@@ -240,7 +240,7 @@ Namespace ApplicationModel
                 If _AccessPermission Is Nothing Then Return Nothing
                 ' A permission whose type is NotDefined is treated like no permission and is not
                 ' stored.
-                If _AccessPermission.PermissionType = ProcessType.NotDefined Then Return Nothing
+                If _AccessPermission.PermissionType = PermissionType.None Then Return Nothing
                 Return _AccessPermission
             End Get
             Set(value As RootPermission)

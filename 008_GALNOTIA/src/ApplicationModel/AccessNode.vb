@@ -56,7 +56,7 @@ Namespace ApplicationModel
                 ' VB string comparison treats Nothing and "" as equal, so switching between them
                 ' raises no event. Validate runs before the value is stored.
                 If _SingularTitle <> value Then
-                    GALNOTIA.Tools.StringProperties.Validate(value, 0, 0, False, False)
+                    StringProperties.Validate(value, 0, 0, False, False)
                     _SingularTitle = value
                     RaisePropertyChanged("SingularTitle")
                     ' SingularHeader is derived from SingularTitle, so its listeners must be told
@@ -258,7 +258,7 @@ Namespace ApplicationModel
                 ' On a web client, fields whose AccessPermission is not granted are dropped, and a
                 ' new list is stored instead of the passed one. Otherwise the passed instance is
                 ' kept.
-                If M4App.AppSettings.M4AppType = m4AppTypeEnum.WebClient Then
+                If M4App.AppSettings.M4AppType = M4AppType.WebClient Then
                     Dim list As New AccessFields
                     For Each field As AccessField In value
                         If field.AccessPermission.HasPermission = True Then
@@ -321,7 +321,7 @@ Namespace ApplicationModel
                 ' On a web client, child nodes whose AccessPermission is not granted are dropped
                 ' as they are loaded, so they never exist in this tree. Otherwise the passed
                 ' collection instance itself is kept.
-                If M4App.AppSettings.M4AppType = m4AppTypeEnum.WebClient Then
+                If M4App.AppSettings.M4AppType = M4AppType.WebClient Then
                     Dim list As New AccessNodes
                     For Each node As AccessNode In value
                         If node.AccessPermission.HasPermission = True Then
@@ -575,7 +575,7 @@ Namespace ApplicationModel
             Get
                 ' An undefined permission is not written. After deserialization the getter below
                 ' then creates a fresh RootPermission for this node.
-                If _AccessPermission Is Nothing OrElse _AccessPermission.PermissionType = PermissionType.undefined Then
+                If _AccessPermission Is Nothing OrElse _AccessPermission.PermissionType = PermissionType.None Then
                     Return Nothing
                 Else
                     Return _AccessPermission

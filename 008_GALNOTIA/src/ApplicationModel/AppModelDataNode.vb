@@ -21,7 +21,7 @@ Namespace ApplicationModel
         End Property
 
         <DataMember()>
-        <ComponentModel.Browsable(False)>
+        <System.ComponentModel.Browsable(False)>
         Public Property AppDataModel As DataModel
             Get
                 ' The model is created on first read, so the getter never returns Nothing, even

@@ -31,7 +31,7 @@ Namespace ApplicationModel
         Private Shared Function GetKnownTypes() As List(Of Type)
             If _KnownTypes Is Nothing Then
                 _KnownTypes = New List(Of Type)
-                _KnownTypes.Add(GetType(ApplicationModel))
+                _KnownTypes.Add(GetType(AppModel))
                 _KnownTypes.Add(GetType(AutoIncrementProperties))
                 _KnownTypes.Add(GetType(BooleanProperties))
                 _KnownTypes.Add(GetType(DateProperties))
@@ -40,6 +40,15 @@ Namespace ApplicationModel
                 _KnownTypes.Add(GetType(IntegerProperties))
                 _KnownTypes.Add(GetType(StringProperties))
                 _KnownTypes.Add(GetType(TimeSpanProperties))
+                _KnownTypes.Add(GetType(DateTimeProperties))
+                _KnownTypes.Add(GetType(ImagePathProperties))
+                _KnownTypes.Add(GetType(StandardDataField))
+                _KnownTypes.Add(GetType(IDDataField))
+                _KnownTypes.Add(GetType(DataRootNode))
+                _KnownTypes.Add(GetType(AccessDataProperties))
+                _KnownTypes.Add(GetType(AccessDateProperties))
+                _KnownTypes.Add(GetType(AccessStringProperties))
+                _KnownTypes.Add(GetType(AccessTimeSpanProperties))
             End If
             Return _KnownTypes
         End Function
@@ -119,7 +128,7 @@ Namespace ApplicationModel
 
         <IgnoreDataMember()>
         <Browsable(False)>
-        Public Overridable ReadOnly Property AppModel As ApplicationModel
+        Public Overridable ReadOnly Property AppModel As AppModel
             Get
                 ' Walks up to the root. A detached item returns Nothing.
                 If _ParentItem Is Nothing Then

@@ -18,7 +18,7 @@ Namespace ApplicationModel
 ''' descendant that walks up its parents resolves AppModel to this instance.
 ''' </summary>
 <DataContract()>
-Public Class ApplicationModel
+Public Class AppModel
     Inherits AppModelItem
 
 
@@ -108,7 +108,7 @@ Public Class ApplicationModel
 
     <IgnoreDataMember()>
     <Browsable(False)>
-    Public Overrides ReadOnly Property AppModel As ApplicationModel
+    Public Overrides ReadOnly Property AppModel As AppModel
         Get
             Return Me
         End Get

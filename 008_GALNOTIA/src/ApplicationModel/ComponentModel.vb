@@ -227,7 +227,7 @@ Namespace ApplicationModel
         ''' <summary>
         ''' Only this constructor sets the title. The parameterless one leaves it unset.
         ''' </summary>
-        Sub New(appmodel As ApplicationModel)
+        Sub New(appmodel As AppModel)
             MyBase.New(appmodel)
             Me.Title = "Components"
         End Sub

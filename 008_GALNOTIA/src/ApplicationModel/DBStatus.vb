@@ -15,5 +15,6 @@ Namespace ApplicationModel
         Refuted
         NegativeResultIgnored
         Exception
+        Undefined
     End Enum
 End Namespace

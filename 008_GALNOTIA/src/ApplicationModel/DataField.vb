@@ -414,7 +414,7 @@ Namespace ApplicationModel
             Set(value As Object)
                 ' A changed value is mirrored into the editor object so the property grid shows
                 ' it.
-                If ValuesAreDifferent(_DefaultValue, value) Then
+                If Tools.ValueTypeFunctions.ValuesAreDifferent(_DefaultValue, value) Then
                     _DefaultValue = value
                     DefaultValueObject.SetValue(value)
                     RaisePropertyChanged("DefaultValue")

@@ -84,6 +84,8 @@ Namespace ApplicationModel
         <DataMember()>
         Public Property SideBarWidth As Double
 
+        Private _AppDBStatus As Dictionary(Of Guid, DBStatusPair)
+
         <DataMember()>
         Public Property AppDBStatus As Dictionary(Of Guid, DBStatusPair)
             Get

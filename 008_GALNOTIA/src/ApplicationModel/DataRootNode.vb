@@ -28,8 +28,8 @@ Namespace ApplicationModel
         ''' before any fallback getter is read.
         ''' </summary>
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(False)>
-        <ComponentModel.Category("DataRootNode")>
+        <System.ComponentModel.Browsable(False)>
+        <System.ComponentModel.Category("DataRootNode")>
         Public Property DataModel As DataModel
             Get
                 Return _DataModel
@@ -39,16 +39,16 @@ Namespace ApplicationModel
             End Set
         End Property
 
-        Public Overrides Function GetDataModel() As EmployModel.DataModel
+        Public Overrides Function GetDataModel() As DataModel
 
             Return DataModel
 
         End Function
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DataRootNode")>
-        <ComponentModel.Description("Returns true if WriteHistorySetting is set to Yes, false if WriteHistorySetting is set to No and otherwise DataModel.WriteHistory.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DataRootNode")>
+        <System.ComponentModel.Description("Returns true if WriteHistorySetting is set to Yes, false if WriteHistorySetting is set to No and otherwise DataModel.WriteHistory.")>
         Public Overrides ReadOnly Property WriteHistory As Boolean
             Get
                 Dim rtn As Boolean
@@ -67,10 +67,10 @@ Namespace ApplicationModel
 
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DataRootNode")>
-        <ComponentModel.Description("Overrides DataNode property. If true, new GUID is used as default value for M4IDs. Existing null values will be updated with new GUIDs.")>
-        <ComponentModel.ReadOnly(True)>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DataRootNode")>
+        <System.ComponentModel.Description("Overrides DataNode property. If true, new GUID is used as default value for M4IDs. Existing null values will be updated with new GUIDs.")>
+        <System.ComponentModel.ReadOnly(True)>
         Public Overrides ReadOnly Property IsEditedOutsideM4 As Boolean
             Get
                 Dim rtn As Boolean
@@ -87,7 +87,7 @@ Namespace ApplicationModel
         End Property
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(False)>
+        <System.ComponentModel.Browsable(False)>
         Public ReadOnly Property ParentAccessNodes As Dictionary(Of AccessRootNode, DataRootNode)
             Get
                 ' The map is created lazily and is not serialized, so it starts empty after
@@ -103,7 +103,7 @@ Namespace ApplicationModel
         ''' Returns False with no change if this access node is already registered. Otherwise it
         ''' records the pair and returns the result of the single-argument overload.
         ''' </summary>
-        Public Function TryAddParentNode(dataRootNode As DataRootNode, accessRootNode As AccessRootNode) As Boolean
+        Public Overloads Function TryAddParentNode(dataRootNode As DataRootNode, accessRootNode As AccessRootNode) As Boolean
             If ParentAccessNodes.ContainsKey(accessRootNode) Then
                 Return False
             Else
@@ -118,7 +118,7 @@ Namespace ApplicationModel
         ''' removed only when no other access node still maps to it. In that case the result is
         ''' False even though the mapping was dropped.
         ''' </summary>
-        Public Function TryRemoveParentNode(dataRootNode As DataRootNode, accessRootNode As AccessRootNode) As Boolean
+        Public Overloads Function TryRemoveParentNode(dataRootNode As DataRootNode, accessRootNode As AccessRootNode) As Boolean
             If ParentAccessNodes.ContainsKey(accessRootNode) Then
                 ParentAccessNodes.Remove(accessRootNode)
                 ' One data root node can be reached through several access nodes. It stays a
@@ -132,9 +132,9 @@ Namespace ApplicationModel
         End Function
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DataRootNode")>
-        <ComponentModel.Description("Foreign key rule for updates. Inherits value from DataModel if not set. NOTE: Foreign keys are set on IDFields only. The data type of these fields is GUID. They can not be updated in M4 standard component and functions and usually there is no reason to do so. For this the ForeignKeyUpdateRule should be set to None, unless you plan for any reason to do updates on IDFields.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DataRootNode")>
+        <System.ComponentModel.Description("Foreign key rule for updates. Inherits value from DataModel if not set. NOTE: Foreign keys are set on IDFields only. The data type of these fields is GUID. They can not be updated in M4 standard component and functions and usually there is no reason to do so. For this the ForeignKeyUpdateRule should be set to None, unless you plan for any reason to do updates on IDFields.")>
         Public Overrides ReadOnly Property ForeignKeyUpdateRule As ForeignKey
             Get
 
@@ -157,9 +157,9 @@ Namespace ApplicationModel
         End Property
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DataRootNode")>
-        <ComponentModel.Description("Delete rule defined for foreign key.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DataRootNode")>
+        <System.ComponentModel.Description("Delete rule defined for foreign key.")>
         Public Overrides ReadOnly Property ForeignKeyDeleteRule As ForeignKey
             Get
                 Dim rtn As ForeignKey
@@ -177,10 +177,10 @@ Namespace ApplicationModel
             End Get
         End Property
 
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DataRootNode")>
-        <ComponentModel.Description("DB definition used for this DataRootNode. Returns DBDefinition of DBDefinitionInfo or DBDefinition of DataModel if DBDefinitionInfo is empty.")>
-        <ComponentModel.ReadOnly(True)>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DataRootNode")>
+        <System.ComponentModel.Description("DB definition used for this DataRootNode. Returns DBDefinition of DBDefinitionInfo or DBDefinition of DataModel if DBDefinitionInfo is empty.")>
+        <System.ComponentModel.ReadOnly(True)>
         <IgnoreDataMember()>
         Public Overrides ReadOnly Property DBDefinition As DBDefinition
             Get

@@ -23,9 +23,9 @@ Namespace ApplicationModel
         End Sub
 
         <DataMember(EmitDefaultValue:=False)>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DateProperties")>
-        <ComponentModel.Description("Maximum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DateProperties")>
+        <System.ComponentModel.Description("Maximum value.")>
         Public Property MaxValue As Date?
             Get
                 Return _MaxValue
@@ -40,9 +40,9 @@ Namespace ApplicationModel
         End Property
 
         <DataMember(EmitDefaultValue:=False)>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DateProperties")>
-        <ComponentModel.Description("Minimum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DateProperties")>
+        <System.ComponentModel.Description("Minimum value.")>
         Public Property MinValue As Date?
             Get
                 Return _MinValue
@@ -55,9 +55,9 @@ Namespace ApplicationModel
         End Property
 
         <DataMember(EmitDefaultValue:=False)>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("DateProperties")>
-        <ComponentModel.Description("Set to true to use the system date as default value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("DateProperties")>
+        <System.ComponentModel.Description("Set to true to use the system date as default value.")>
         Public Property SystemDateIsDefaultValue As Boolean
             Get
                 Return _SystemDateIsDefaultValue
@@ -90,7 +90,7 @@ Namespace ApplicationModel
         ''' Null or empty input is valid unless notNull and targetIsMandatory are both true. Text is
         ''' parsed with DateTime.TryParse, and value is replaced by the parsed Date through ByRef.
         ''' </summary>
-        Public Shared Function Validate(ByRef value As Object, notNull As Boolean, minValue As DateTime?, maxValue As DateTime?,
+        Public Overloads Shared Function Validate(ByRef value As Object, notNull As Boolean, minValue As DateTime?, maxValue As DateTime?,
             targetIsMandatory As Boolean
             ) As DataValidationResult
 

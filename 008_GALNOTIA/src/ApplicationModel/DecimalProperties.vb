@@ -31,8 +31,8 @@ Namespace ApplicationModel
         End Sub
 
         <DataMember()>
-        <ComponentModel.Category("DecimalProperties")>
-        <ComponentModel.Description("Maximum number of Decimals. This value is used for DB creation. It can be larger than the size needed for MinValue and MaxValue but not smaller.")>
+        <System.ComponentModel.Category("DecimalProperties")>
+        <System.ComponentModel.Description("Maximum number of Decimals. This value is used for DB creation. It can be larger than the size needed for MinValue and MaxValue but not smaller.")>
         Public Property Decimals As Integer
             Get
                 Return _Decimals
@@ -49,7 +49,7 @@ Namespace ApplicationModel
         End Property
 
         <DataMember()>
-        <ComponentModel.Browsable(False)>
+        <System.ComponentModel.Browsable(False)>
         Public Property MinValue As Decimal
             Get
                 Return _MinValue
@@ -64,7 +64,7 @@ Namespace ApplicationModel
         End Property
 
         <DataMember()>
-        <ComponentModel.Browsable(False)>
+        <System.ComponentModel.Browsable(False)>
         Public Property MaxValue As Decimal
             Get
                 Return _MaxValue
@@ -79,10 +79,10 @@ Namespace ApplicationModel
         End Property
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.DisplayName("MinValue")>
-        <ComponentModel.Category("DecimalProperties")>
-        <ComponentModel.Description("Minimum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.DisplayName("MinValue")>
+        <System.ComponentModel.Category("DecimalProperties")>
+        <System.ComponentModel.Description("Minimum value.")>
         Public Property MinValueString As String
             Get
                 Return _MinValueString
@@ -102,10 +102,10 @@ Namespace ApplicationModel
         End Property
 
         <IgnoreDataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.DisplayName("MaxValue")>
-        <ComponentModel.Category("DecimalProperties")>
-        <ComponentModel.Description("Maximum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.DisplayName("MaxValue")>
+        <System.ComponentModel.Category("DecimalProperties")>
+        <System.ComponentModel.Description("Maximum value.")>
         Public Property MaxValueString As String
             Get
                 Return _MaxValueString
@@ -165,7 +165,7 @@ Namespace ApplicationModel
         ''' failure is reported. Text is parsed with Decimal.TryParse, and value is replaced by the
         ''' Decimal.
         ''' </summary>
-        Public Shared Function Validate(ByRef value As Object, minValue As Decimal, maxValue As Decimal, decimals As Integer, notNull As Boolean,
+        Public Overloads Shared Function Validate(ByRef value As Object, minValue As Decimal, maxValue As Decimal, decimals As Integer, notNull As Boolean,
                                         targetIsMandatory As Boolean) As DataValidationResult
 
             Dim rtn As New DataValidationResult

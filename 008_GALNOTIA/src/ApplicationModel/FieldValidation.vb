@@ -28,5 +28,7 @@ Namespace ApplicationModel
         End Property
         Private _EmployField As EmployField
 
+        Protected MustOverride Sub Validate() Implements IFieldValidation.Validate
+
     End Class
 End Namespace

@@ -6,5 +6,7 @@ Namespace ApplicationModel
         ''' </summary>
         Property EmployField As EmployModel.EmployField
 
+        Sub Validate()
+
     End Interface
 End Namespace

@@ -6,5 +6,7 @@ Namespace ApplicationModel
         ''' </summary>
         Property EmployRow As EmployModel.EmployRow
 
+        Sub Validate()
+
     End Interface
 End Namespace

@@ -23,9 +23,9 @@ Namespace ApplicationModel
         End Sub
 
         <DataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("IntegerProperties")>
-        <ComponentModel.Description("Minimum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("IntegerProperties")>
+        <System.ComponentModel.Description("Minimum value.")>
         Public Property MinValue As Long
             Get
                 Return _MinValue
@@ -40,9 +40,9 @@ Namespace ApplicationModel
         End Property
 
         <DataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("IntegerProperties")>
-        <ComponentModel.Description("Maximum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("IntegerProperties")>
+        <System.ComponentModel.Description("Maximum value.")>
         Public Property MaxValue As Long
             Get
                 Return _MaxValue
@@ -88,7 +88,7 @@ Namespace ApplicationModel
         ''' Null or empty input is valid unless notNull and targetIsMandatory are both true. A
         ''' successful parse replaces value with a Long through ByRef.
         ''' </summary>
-        Public Shared Function Validate(ByRef value As Object, minValue As Long, maxValue As Long, notNull As Boolean, targetIsMandatory As Boolean) As DataValidationResult
+        Public Overloads Shared Function Validate(ByRef value As Object, minValue As Long, maxValue As Long, notNull As Boolean, targetIsMandatory As Boolean) As DataValidationResult
             Dim rtn As New DataValidationResult
             If value Is Nothing OrElse value.ToString = "" Then
                 If notNull AndAlso targetIsMandatory Then

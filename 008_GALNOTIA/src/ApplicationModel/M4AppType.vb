@@ -5,5 +5,6 @@ Namespace ApplicationModel
     Public Enum M4AppType
         BackOffice
         Creator
+        WebClient
     End Enum
 End Namespace

@@ -19,7 +19,7 @@ Public Class NewsGroup : Inherits AppModelItem
     <Browsable(False)>
     Private Property ReadPermissionData As Permission
         Get
-            If _ReadPermission Is Nothing OrElse _ReadPermission.PermissionType = PermissionType.undefined Then
+            If _ReadPermission Is Nothing OrElse _ReadPermission.PermissionType = PermissionType.None Then
                 Return Nothing
             Else
                 Return _ReadPermission
@@ -55,7 +55,7 @@ Public Class NewsGroup : Inherits AppModelItem
     <Browsable(False)>
     Private Property WritePermissionData As Permission
         Get
-            If _WritePermission Is Nothing OrElse _WritePermission.PermissionType = PermissionType.undefined Then
+            If _WritePermission Is Nothing OrElse _WritePermission.PermissionType = PermissionType.None Then
                 Return Nothing
             Else
                 Return _WritePermission

@@ -201,7 +201,7 @@ Public Class NewsGroups : Inherits AppModelItem
         Return ""
     End Function
 
-    Public Sub New(ByVal appModel As a)
+    Public Sub New(ByVal appModel As AppModel)
         MyBase.New(appModel)
     End Sub
 

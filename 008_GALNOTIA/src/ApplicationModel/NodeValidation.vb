@@ -28,5 +28,7 @@ Namespace ApplicationModel
         End Property
         Private _EmployRow As EmployRow
 
+        Protected MustOverride Sub Validate() Implements INodeValidation.Validate
+
     End Class
 End Namespace

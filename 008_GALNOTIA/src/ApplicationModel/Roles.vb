@@ -12,14 +12,14 @@ Public Class Roles
 
     End Sub
 
-    Public Function AddNewRole(appModel As Application) As Role
+    Public Function AddNewRole(appModel As AppModel) As Role
         ' The key comes from StringFunctions.GetIndexedName, applied to "Role" and the cached
         ' current keys.
         Dim key = Tools.StringFunctions.GetIndexedName("Role", RoleKeys)
         Return AddNewRole(appModel, key)
     End Function
 
-    Public Function AddNewRole(appModel As Application, key As String) As Role
+    Public Function AddNewRole(appModel As AppModel, key As String) As Role
         Dim newRole = New Role(appModel)
 
 

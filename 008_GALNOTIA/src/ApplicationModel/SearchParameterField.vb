@@ -230,7 +230,7 @@ Namespace ApplicationModel
       Get
         ' An undefined permission is returned as Nothing so the serializer leaves it out of the
         ' data.
-        If _Permission Is Nothing OrElse _Permission.PermissionType = ApplicationModel.PermissionTypes.NotDefined Then
+        If _Permission Is Nothing OrElse _Permission.PermissionType = PermissionType.None Then
           Return Nothing
         Else
           Return Me._Permission

@@ -11,7 +11,7 @@ Public Class SelectionModel
     ''' <summary>
     ''' Every new selection model gets this title and is marked mandatory.
     ''' </summary>
-    Public Sub New(appModel As Application)
+    Public Sub New(appModel As AppModel)
         MyBase.New(appModel)
         Title = "Selection Model"
         IsMandatory = True

@@ -12,7 +12,7 @@ Public Class StandardFieldsStatus
     ''' This is a linear scan by Guid. It returns True at the first match.
     ''' </summary>
     Public Function ContainsStatus(ByVal guid As Guid) As Boolean
-        For Each Item In Me
+        For Each Item As DBStatusPair In Me
             If Item.Guid = guid Then
                 Return True
             End If
@@ -34,7 +34,7 @@ Public Class StandardFieldsStatus
     ''' </summary>
     Default Public ReadOnly Property Status(ByVal guid As Guid) As DBStatusPair
         Get
-            For Each Item In Me
+            For Each Item As DBStatusPair In Me
                 If Item.Guid = guid Then
                     Return Item
                 End If

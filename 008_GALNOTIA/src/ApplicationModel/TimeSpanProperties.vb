@@ -24,9 +24,9 @@ Namespace ApplicationModel
         End Sub
 
         <DataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("TimeSpanProperties")>
-        <ComponentModel.Description("Minimum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("TimeSpanProperties")>
+        <System.ComponentModel.Description("Minimum value.")>
         Public Property MinValue As TimeSpan
             Get
                 Return _MinValue
@@ -41,9 +41,9 @@ Namespace ApplicationModel
         End Property
 
         <DataMember()>
-        <ComponentModel.Browsable(True)>
-        <ComponentModel.Category("TimeSpanProperties")>
-        <ComponentModel.Description("Maximum value.")>
+        <System.ComponentModel.Browsable(True)>
+        <System.ComponentModel.Category("TimeSpanProperties")>
+        <System.ComponentModel.Description("Maximum value.")>
         Public Property MaxValue As TimeSpan
             Get
                 Return _MaxValue
@@ -76,7 +76,7 @@ Namespace ApplicationModel
         ''' The instance overload always passes both bounds, so both are checked. Shared callers may
         ''' pass Nothing to skip one.
         ''' </summary>
-        Public Shared Function Validate(ByRef value As Object, minValue As TimeSpan?, maxValue As TimeSpan?, notNull As Boolean, targetIsMandatory As Boolean) As DataValidationResult
+        Public Overloads Shared Function Validate(ByRef value As Object, minValue As TimeSpan?, maxValue As TimeSpan?, notNull As Boolean, targetIsMandatory As Boolean) As DataValidationResult
             Dim rtn As New DataValidationResult
             If value Is Nothing OrElse value.ToString = "" Then
                 If notNull AndAlso targetIsMandatory Then

@@ -174,7 +174,7 @@ Namespace DataAdapter
 
         Public Shared Sub AddForeignKey(idField As IDDataField)
             'Validate the name
-            idField.GetIdentifier(DBInterface.IdentifierType.ForeignKey, suppressErrors:=False)
+            idField.GetIdentifier(DBInterface.IdentifierType.ForeignKey, False)
 
             If idField Is Nothing Then
                 Throw New ArgumentNullException(NameOf(idField))

@@ -303,7 +303,7 @@ Namespace DataAdapter
             '************************************************************************************************ 
             'For Base Types Add The Standard Fields
             '************************************************************************************************
-            If nodeData.DataNode.DataNodeType = DataNodeTypes.BaseType Then
+            If nodeData.DataNode.DataNodeType = DataNodeType.M4Node Then
                 For Each field In nodeData.DataNode.StandardFields
                     fields.Add(field)
                 Next

@@ -9,5 +9,6 @@ Namespace Service
         NotRegistered
         RegisteredSelf
         RegisteredForeign
+        NoValidation
     End Enum
 End Namespace

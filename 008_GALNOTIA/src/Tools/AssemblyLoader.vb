@@ -8,24 +8,24 @@ Namespace Tools
 ''' spelling of the same path is a separate entry.
 ''' </summary>
 Public Class AssemblyLoader
-    Private Shared loadedAssemblies As Dictionary(Of String, Reflection.Assembly) = New Dictionary(Of String, Reflection.Assembly)
+    Private Shared loadedAssemblies As Dictionary(Of String, System.Reflection.Assembly) = New Dictionary(Of String, System.Reflection.Assembly)
 
-    Public Shared Function LoadAssembly(ByVal assemblyLocater As String) As Reflection.Assembly
+    Public Shared Function LoadAssembly(ByVal assemblyLocater As String) As System.Reflection.Assembly
         ' Both "" and Nothing are rejected.
         If assemblyLocater = "" Then Throw New ArgumentNullException("assemblyLocater")
         Try
             If loadedAssemblies.ContainsKey(assemblyLocater) Then
                 Return loadedAssemblies(assemblyLocater)
             Else
-                Dim assembly As Reflection.Assembly
+                Dim assembly As System.Reflection.Assembly
                 If (assemblyLocater.Length > 7 AndAlso assemblyLocater.Substring(0, 7).ToLower = "http://") OrElse
                    (assemblyLocater.Length > 8 AndAlso assemblyLocater.Substring(0, 8).ToLower = "https://") Then
                     Using sr As Net.WebClient = New Net.WebClient()
                         ' The downloaded bytes are loaded from memory, with no file on disk.
-                        assembly = Reflection.Assembly.Load(sr.DownloadData(assemblyLocater))
+                        assembly = System.Reflection.Assembly.Load(sr.DownloadData(assemblyLocater))
                     End Using
                 Else
-                    assembly = Reflection.Assembly.LoadFrom(assemblyLocater)
+                    assembly = System.Reflection.Assembly.LoadFrom(assemblyLocater)
                 End If
                 ' Only successful loads are cached, so a failed locator is retried on the next
                 ' call.

@@ -14,7 +14,7 @@ Namespace Tools
       Dim tempName As String
 
       If networkInterfaceName = "" Then
-        For Each networkInterface In NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
+        For Each networkInterface In System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
           tempName = networkInterface.GetPhysicalAddress.ToString
           If tempName > networkInterfaceName Then
             networkInterfaceName = tempName
