@@ -10,6 +10,8 @@ Namespace Client
         Inherits INotifyPropertyChanged
         Inherits GALNOTIA.ApplicationModel.IComponent
 
+        Property ComponentView As ComponentView
+
         Sub OnLoading(ByVal view As ComponentView)
 
     End Interface

@@ -141,7 +141,7 @@ Namespace Common
     ''' </summary>
     Public ReadOnly Property CanSelectDB As Boolean
       Get
-        If GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.CreatorOfModels OrElse GALNOTIA.M4App.DBDefinition Is Nothing Then
+        If GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.Creator OrElse GALNOTIA.M4App.DBDefinition Is Nothing Then
           Return (True)
         Else
           Return (False)
@@ -156,7 +156,7 @@ Namespace Common
     Public ReadOnly Property CanSelectOtherDB As Boolean
       Get
         If GALNOTIA.M4App.CompleteDBDefinitions.Count > 1 Then
-          If GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.CreatorOfModels OrElse GALNOTIA.M4App.DBDefinition Is Nothing Then
+          If GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.Creator OrElse GALNOTIA.M4App.DBDefinition Is Nothing Then
             Return (True)
           End If
         End If
@@ -210,21 +210,21 @@ Namespace Common
     ''' </summary>
     Public ReadOnly Property CanShowAppDBObjects As Boolean
       Get
-        Return (GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.CreatorOfModels AndAlso
+        Return (GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.Creator AndAlso
           SelectedDBDefinition IsNot Nothing)
       End Get
     End Property
 
     Public ReadOnly Property CanShowAppModel As Boolean
       Get
-        Return (GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.CreatorOfModels AndAlso
+        Return (GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.Creator AndAlso
           SelectedDBDefinition IsNot Nothing)
       End Get
     End Property
 
     Public ReadOnly Property CanShowLicenses As Boolean
       Get
-        Return (GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.CreatorOfModels AndAlso
+        Return (GALNOTIA.M4App.AppSettings.M4AppType = GALNOTIA.ApplicationModel.M4AppType.Creator AndAlso
           SelectedDBDefinition IsNot Nothing)
       End Get
     End Property

@@ -78,7 +78,7 @@ Namespace Common
 
     Public Shared ReadOnly Property IsM4AppTypeCreator As Boolean
       Get
-        If GALNOTIA.M4App.AppSettings.M4AppType = M4AppType.CreatorOfModels Then
+        If GALNOTIA.M4App.AppSettings.M4AppType = M4AppType.Creator Then
           Return (True)
         Else
           Return (False)

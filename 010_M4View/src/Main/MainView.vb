@@ -223,9 +223,9 @@ Namespace Main
                DBDefinition.TestResult = Nothing
             End If
          Catch ex As Exception
-            ' Any failure in creating or running the adapter becomes a TestFailure result, so it
+            ' Any failure in creating or running the adapter becomes a NotPassed result, so it
             ' shows as a red status instead of propagating to the caller.
-            DBDefinition.TestResult = New TestResult(TestResultType.TestFailure, Resources.GetString("ExprDatabaseAdapterCreationFailed"), ex.Message)
+            DBDefinition.TestResult = New TestResult(TestResultType.NotPassed, Resources.GetString("ExprDatabaseAdapterCreationFailed"), ex.Message)
          End Try
       End Sub
 
@@ -244,7 +244,7 @@ Namespace Main
       End Property
 
       ''' <summary>
-      ''' Returns the key of a brush resource, not a brush. No result and an Untested result both
+      ''' Returns the key of a brush resource, not a brush. No result and a NotFound result both
       ''' map to orange. An unknown enum value throws.
       ''' </summary>
       Public ReadOnly Property StatusColor As String
@@ -256,11 +256,11 @@ Namespace Main
                   Return "OrangeLightBrush"
                Else
                   Select Case DBDefinition.TestResult.Result
-                     Case TestResultType.Untested
+                     Case TestResultType.NotFound
                         Return "OrangeLightBrush"
-                     Case TestResultType.TestFailure
+                     Case TestResultType.NotPassed
                         Return "RedLightBrush"
-                     Case TestResultType.TestSuccess
+                     Case TestResultType.Passed
                         Return "GreenLightBrush"
                      Case Else
                         Throw New ApplicationException("Unexpected type for TestResult.Result: " + DBDefinition.TestResult.Result.ToString)

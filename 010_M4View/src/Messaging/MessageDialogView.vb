@@ -402,7 +402,7 @@ Public Class MessageData
             End If
             If StandardException IsNot Nothing Then
                 Select Case StandardException.Severity
-                    Case ExceptionSeverity.Information
+                    Case ExceptionSeverity.Info
                         Return MessageSeverity.Info
                     Case ExceptionSeverity.Warning
                         Return MessageSeverity.Warning
@@ -424,7 +424,7 @@ Public Class MessageData
             Select Case DisplaySeverity
                 ' Attention has no ExceptionSeverity of its own and is logged as Information.
                 Case MessageSeverity.Info, MessageSeverity.Attention
-                    Return ExceptionSeverity.Information
+                    Return ExceptionSeverity.Info
                 Case MessageSeverity.Warning
                     Return ExceptionSeverity.Warning
                 Case MessageSeverity.Exception
