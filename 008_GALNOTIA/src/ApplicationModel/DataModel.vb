@@ -37,7 +37,7 @@ Namespace ApplicationModel
     End Property
 
     Public Function GetRootNode(key As String) As DataRootNode
-        For Each item In _DataRootNodes
+        For Each item In DataRootNodes
             ' Returns the first node with a matching key, or Nothing if none matches.
             If item.Key = key Then Return item
         Next
@@ -127,9 +127,9 @@ Namespace ApplicationModel
         ' settings or user definitions.
         Dim creatorDBDefinitions = Me.DBDefinitions
 
-        If DBDefinitionInfo.DefinitionGuid.HasValue Then customDBDefinitions.Add(DBDefinitionInfo.DefinitionGuid.Value, creatorDBDefinitions(DBDefinitionInfo.DefinitionGuid.Value))
+        If DBDefinitionInfo.DefinitionGuid.HasValue Then customDBDefinitions(DBDefinitionInfo.DefinitionGuid.Value) = creatorDBDefinitions(DBDefinitionInfo.DefinitionGuid.Value)
 
-        For Each rootNode In _DataRootNodes
+        For Each rootNode In DataRootNodes
             AddCustomDBDefinitions(rootNode, customDBDefinitions, creatorDBDefinitions)
         Next
         Return customDBDefinitions
@@ -138,7 +138,7 @@ Namespace ApplicationModel
     ''' Walks the node and all its descendants depth-first and collects each referenced definition.
     ''' </summary>
     Private Sub AddCustomDBDefinitions(node As DataNode, customDefinitions As DBDefinitions, creatorDefinitions As DBDefinitions)
-        If node.DBDefinitionInfo.DefinitionGuid.HasValue Then customDefinitions.Add(node.DBDefinitionInfo.DefinitionGuid.Value, creatorDefinitions(node.DBDefinitionInfo.DefinitionGuid.Value))
+        If node.DBDefinitionInfo.DefinitionGuid.HasValue Then customDefinitions(node.DBDefinitionInfo.DefinitionGuid.Value) = creatorDefinitions(node.DBDefinitionInfo.DefinitionGuid.Value)
         For Each childNode In node.ChildNodes
             AddCustomDBDefinitions(childNode, customDefinitions, creatorDefinitions)
         Next

@@ -1,0 +1,86 @@
+Imports GALNOTIA.Tools
+
+''' <summary>The application model without a database: saving, validating values, deciding permissions.</summary>
+Public Class AppModelTests
+
+    Shared Sub New()
+        ' String fields ask the adapter of the model's DB for its size limits; no connection is made.
+        M4App.DBDefinition = TestDB.NewDefinition()
+    End Sub
+
+    Private Shared Function BuildModel() As AppModel
+        Dim model As New AppModel With {.AppModelKey = "TestModel"}
+        Dim customers = model.DataModel.AddNewRootNode("Customers")
+        For Each dataType As DataType In [Enum].GetValues(GetType(DataType))
+            customers.AddNewField("Col" & dataType.ToString()).DataType = dataType
+        Next
+        Dim orders = customers.AddNewChildNode("Orders")
+        orders.AddNewField("Amount").DataType = DataType.DecimalData
+        model.SelectionModel.AddNewSelectionList(customers, "Customer list")
+        Dim role = model.Roles.AddNewRole(model, "Sales")
+        Dim accessNode = model.AccessModel.AddNewModelNode(customers, "Customers")
+        Dim permit = accessNode.AddNewPermit("Sales only")
+        Dim readPermission = permit.AddNewPermission(ProcessType.Read)
+        readPermission.PermissionType = PermissionType.Roles
+        readPermission.PermissionRoles.Roles.Add(role)
+        model.NewsGroups.AddNewNewsGroup(model.NewsGroups, "General")
+        model.ComponentModel.AddNewDefinition("Customers")
+        Return model
+    End Function
+
+    <Fact>
+    Public Sub ModelGoesToXmlAndComesBackEqual()
+        Dim serializer As New XMLSerializer(Of AppModel)
+        Dim xml = serializer.GetXML(BuildModel())
+
+        Dim copy = serializer.GetObject(xml)
+
+        Assert.Equal(xml, serializer.GetXML(copy))
+        Dim customers = copy.DataModel.GetRootNode("Customers")
+        Assert.Equal(10, customers.Fields.Count)
+        Assert.Equal(DataType.DecimalData, customers.ChildNodes(0).Fields(0).DataType)
+        Assert.Same(copy.Roles(0), copy.AccessModel.AccessModelNodes(0).Permits(0).Permissions(0).PermissionRoles.Roles(0))
+    End Sub
+
+
+    <Fact>
+    Public Sub DataPropertiesAcceptValidAndRefuseInvalidValuesByDataType()
+        Dim customers = BuildModel().DataModel.GetRootNode("Customers")
+        Dim cases As New Dictionary(Of DataType, Object()) From {
+            {DataType.IntegerData, {5L, "five"}},
+            {DataType.DecimalData, {1.5D, "x"}},
+            {DataType.BooleanData, {"1", "maybe"}},
+            {DataType.DateData, {#2026-01-01#, "no date"}},
+            {DataType.TimeData, {New TimeSpan(8, 30, 0), "later"}},
+            {DataType.GUIDData, {Guid.NewGuid(), "not a guid"}},
+            {DataType.StringData, {"text", New String("x"c, 300)}}}
+
+        For Each item In cases
+            Dim properties = customers.Fields.First(Function(f) f.DataType = item.Key).DataProperties
+            Assert.True(properties.Validate(item.Value(0)).IsValid, item.Key.ToString() & " valid")
+            Assert.False(properties.Validate(item.Value(1)).IsValid, item.Key.ToString() & " refused")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ReadPermissionIsDecidedByTheUsersRoles()
+        Dim model = BuildModel()
+        Dim accessNode = model.AccessModel.AccessModelNodes(0)
+        M4App.UserRoles.Clear()
+        Assert.False(accessNode.ReadPermission())
+
+        M4App.UserRoles.Add(model.Roles(0))
+
+        Assert.True(accessNode.ReadPermission())
+    End Sub
+
+    <Fact>
+    Public Sub DBDefinitionPasswordIsStoredEncryptedAndReadBack()
+        Dim serializer As New XMLSerializer(Of DBDefinition)
+        Dim xml = serializer.GetXML(TestDB.NewDefinition("s3cret"))
+
+        Assert.DoesNotContain("s3cret", xml)
+        Assert.Equal("s3cret", serializer.GetObject(xml).Password)
+    End Sub
+
+End Class
