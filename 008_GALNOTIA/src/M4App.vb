@@ -32,6 +32,23 @@ Public Class M4App
     Public Shared Property ClientAppModel As ApplicationModel.AppModel
 
     ''' <summary>
+    ''' Reads the newest live model stored under AppSettings.AppModelKey from the selected DB into
+    ''' ClientAppModel, and the user's roles from its group reader into UserRoles.
+    ''' </summary>
+    Public Shared Sub LoadClientAppModel()
+        Dim info = AppModelDataAdapter.ReadAppModelInfos().FirstOrDefault(Function(i) i.IsLife AndAlso i.AppModelKey = AppSettings.AppModelKey)
+        If info Is Nothing Then Throw New Exceptions.StandardException("No live application model found. AppModelKey: " & AppSettings.AppModelKey)
+        ClientAppModel = AppModelDataAdapter.ReadAppModel(info.ID)
+
+        UserRoles.Clear()
+        If ClientAppModel.GroupReaderObject Is Nothing Then Exit Sub
+        For Each roleKey In ClientAppModel.GroupReaderObject.GetRoles(UserFullName)
+            Dim role = ClientAppModel.Roles.GetRole(roleKey)
+            If role IsNot Nothing Then UserRoles.Add(role)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Nothing until a DBDefinition is selected. After that it resolves through the adapter cache.
     ''' </summary>
     Public Shared ReadOnly Property DBAdapter() As IDBAdapter
