@@ -30,9 +30,11 @@ Namespace Common
     ''' </summary>
     Public Class ResourceAdapter
 
-        Private Const LANGUAGE_EN_RESOURCE As String = "Resources/Xaml/LanguageEN.xaml"
-        Private Const UI_LANGUAGE_RESOURCE As String = "Resources/Xaml/Language[UI].xaml"
-        Private Const APP_RESOURCE As String = "Resources/Xaml/AppResources.xaml"
+        ' Component URIs of this library: a plain relative Uri would resolve against the program.
+        Private Const RESOURCE_PATH As String = "/M4LibWpf;component/Resources/Xaml/"
+        Private Const LANGUAGE_EN_RESOURCE As String = RESOURCE_PATH & "LanguageEN.xaml"
+        Private Const UI_LANGUAGE_RESOURCE As String = RESOURCE_PATH & "Language[UI].xaml"
+        Private Const APP_RESOURCE As String = RESOURCE_PATH & "AppResources.xaml"
 
         Public Shared Sub SetResources()
             Dim indexAppResource As Integer?
@@ -64,13 +66,13 @@ Namespace Common
             If GALNOTIA.M4App.UserSettings.LanguageKey <> "" Then
                 For Each languageFile In GALNOTIA.M4App.LanguageFiles
                     If languageFile.LanguageKey = GALNOTIA.M4App.UserSettings.LanguageKey Then
-                        sLanguageResourceFileName = "Resources/Xaml/" + languageFile.FileName
+                        sLanguageResourceFileName = RESOURCE_PATH + languageFile.FileName
                         Exit For
                     End If
                 Next
             End If
             ' No matching user setting: use the installed OS UI language, e.g. de gives
-            ' Resources/Xaml/LanguageDE.xaml.
+            ' LanguageDE.xaml.
             If sLanguageResourceFileName = "" Then
                 sLanguageResourceFileName = UI_LANGUAGE_RESOURCE.Replace("[UI]", System.Globalization.CultureInfo.InstalledUICulture.TwoLetterISOLanguageName.ToUpper(GALNOTIA.M4App.InvariantCulture))
             End If

@@ -89,7 +89,7 @@ Namespace Components
         ''' <summary>
         ''' Returns this
         ''' </summary>
-        Protected Overridable ReadOnly Property Control As Object
+        Public Overridable ReadOnly Property Control As Object Implements IViewComponent.Control
             Get
                 Return Me
             End Get
@@ -99,7 +99,7 @@ Namespace Components
         ''' <summary>
         ''' Returns the collection of menu items for this component
         ''' </summary>
-        Public ReadOnly Property MenuItems As ObservableCollection(Of MenuData)
+        Public ReadOnly Property MenuItems As ObservableCollection(Of MenuData) Implements IViewComponent.MenuItems
             Get
                 ' Created on first read, so MenuItems is never Nothing and callers can add items
                 ' without a check.
@@ -117,14 +117,14 @@ Namespace Components
         ''' <summary>
         ''' Empty hook; cancel is ByRef so an override can pass a value back to the caller.
         ''' </summary>
-        Public Overridable Sub OnClosing(ByRef cancel As Boolean)
+        Public Overridable Sub OnClosing(ByRef cancel As Boolean) Implements IViewComponent.OnClosing
 
         End Sub
 
         ''' <summary>
         ''' Empty hook, so an override need not call the base.
         ''' </summary>
-        Public Overridable Sub OnLoading(view As ComponentView)
+        Public Overridable Sub OnLoading(view As ComponentView) Implements IViewComponent.OnLoading
 
         End Sub
 

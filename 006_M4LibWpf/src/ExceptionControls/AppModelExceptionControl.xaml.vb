@@ -27,15 +27,15 @@ Namespace ExceptionControls
         ''' act on the error from here.
         ''' </summary>
         Private Sub OnShowUserDBDefinitions(sender As Object, e As Navigation.RequestNavigateEventArgs)
-            SharedView.MainControlsView.ShowMainControl(MainControlType.UserDBDefinitions)
+            SharedView.MainControlsView.ShowMainControl(MainControlType.UserDBDefinitionsControl)
         End Sub
 
         Private Sub OnShowDBDefinitionSelector(sender As Object, e As Navigation.RequestNavigateEventArgs)
-            SharedView.MainControlsView.ShowMainControl(MainControlType.DBDefinitionSelector)
+            SharedView.MainControlsView.ShowMainControl(MainControlType.DBDefinitionSelectorControl)
         End Sub
 
         Private Sub OnShowAppDBCreator(sender As Object, e As Navigation.RequestNavigateEventArgs)
-            SharedView.MainControlsView.ShowMainControl(MainControlType.AppDBCreator)
+            SharedView.MainControlsView.ShowMainControl(MainControlType.AppDBCreatorControl)
         End Sub
 
         Private Sub OnCopyInfo(sender As Object, e As Navigation.RequestNavigateEventArgs)

@@ -26,15 +26,15 @@ Public Class DBTestExceptionControl
 #Region "Event Handlers"
 
     Private Sub OnShowUserDBDefinitions(sender As System.Object, e As System.Windows.Navigation.RequestNavigateEventArgs)
-        SharedView.MainControlsView.ShowMainControl(M4View.Main.MainControlType.UserDBDefinitions)
+        SharedView.MainControlsView.ShowMainControl(M4View.Main.MainControlType.UserDBDefinitionsControl)
     End Sub
 
     Private Sub OnShowDBDefinitionSelector(sender As System.Object, e As System.Windows.Navigation.RequestNavigateEventArgs)
-        SharedView.MainControlsView.ShowMainControl(M4View.Main.MainControlType.DBDefinitionSelector)
+        SharedView.MainControlsView.ShowMainControl(M4View.Main.MainControlType.DBDefinitionSelectorControl)
     End Sub
 
     Private Sub OnShowClient(ByVal sender As Object, ByVal e As System.Windows.Navigation.RequestNavigateEventArgs)
-        SharedView.MainControlsView.ShowMainControl(M4View.Main.MainControlType.Client)
+        SharedView.MainControlsView.ShowMainControl(M4View.Main.MainControlType.ClientControl)
     End Sub
 #End Region
 

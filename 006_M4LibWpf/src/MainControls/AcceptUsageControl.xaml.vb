@@ -23,7 +23,7 @@ Public Class AcceptUsageControl
     ''' </summary>
     Public ReadOnly Property ShowGermanAcceptUsageBackOffice() As Boolean
         Get
-            If M4App.AppSettings.M4AppType = M4AppType.M4Manager AndAlso M4App.UserSettings.LanguageKey = "DE" Then
+            If M4App.AppSettings.M4AppType = M4AppType.BackOffice AndAlso M4App.UserSettings.LanguageKey = "DE" Then
                 Return True
             Else
                 Return False
@@ -33,13 +33,13 @@ Public Class AcceptUsageControl
 
     Public ReadOnly Property ShowEnglishAcceptUsageBackOffice() As Boolean
         Get
-            Return M4App.AppSettings.M4AppType = M4AppType.M4Manager AndAlso ShowGermanAcceptUsageBackOffice = False
+            Return M4App.AppSettings.M4AppType = M4AppType.BackOffice AndAlso ShowGermanAcceptUsageBackOffice = False
         End Get
     End Property
 
     Public ReadOnly Property ShowGermanAcceptUsageCreator() As Boolean
         Get
-            If M4App.AppSettings.M4AppType = M4AppType.M4Creator AndAlso M4App.UserSettings.LanguageKey = "DE" Then
+            If M4App.AppSettings.M4AppType = M4AppType.Creator AndAlso M4App.UserSettings.LanguageKey = "DE" Then
                 Return True
             Else
                 Return False
@@ -49,7 +49,7 @@ Public Class AcceptUsageControl
 
     Public ReadOnly Property ShowEnglishAcceptUsageCreator() As Boolean
         Get
-            Return M4App.AppSettings.M4AppType = M4AppType.M4Creator AndAlso ShowGermanAcceptUsageCreator = False
+            Return M4App.AppSettings.M4AppType = M4AppType.Creator AndAlso ShowGermanAcceptUsageCreator = False
         End Get
     End Property
 
@@ -84,7 +84,7 @@ Public Class AcceptUsageControl
     Private Sub OnStart(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Try
             SharedView.BindingView.ApplyUsageAccepted()
-            SharedView.MainControlsView.ShowMainControl(MainControlType.Start)
+            SharedView.MainControlsView.ShowMainControl(MainControlType.StartControl)
         Catch ex As System.Exception
             MessageView.Show("Exception in AcceptUsageControl.OnStart: " & vbCrLf & ex.Message, ex)
         End Try

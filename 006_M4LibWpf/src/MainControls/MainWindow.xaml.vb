@@ -67,7 +67,7 @@ Partial Public Class MainWindow
 		' A component without a definition keeps the previous SizeToContent and ResizeMode.
 		If component.ComponentDefinition IsNot Nothing Then
 			Select Case component.ComponentDefinition.SizeToContent
-				Case SizeDimensions.Both
+				Case SizeDimensions.WidthAndHeight
 					SizeToContent = SizeToContent.WidthAndHeight
 				Case SizeDimensions.Height
 					SizeToContent = SizeToContent.Height
@@ -79,13 +79,13 @@ Partial Public Class MainWindow
 			Select Case component.ComponentDefinition.ResizeMode
 				Case ApplicationModel.ResizeMode.NoResize
 					ResizeMode = Windows.ResizeMode.NoResize
-				Case ApplicationModel.ResizeMode.CanMinimize
+				Case ApplicationModel.ResizeMode.Minimize
 					ResizeMode = Windows.ResizeMode.CanMinimize
-				Case ApplicationModel.ResizeMode.CanResize
+				Case ApplicationModel.ResizeMode.Resize
 					ResizeMode = Windows.ResizeMode.CanResize
-				Case ApplicationModel.ResizeMode.CanResizeWithGrip
+				Case ApplicationModel.ResizeMode.ResizeWithGrip
 					ResizeMode = Windows.ResizeMode.CanResizeWithGrip
-				Case ApplicationModel.ResizeMode.Default
+				Case ApplicationModel.ResizeMode.None
 					ResizeMode = Windows.ResizeMode.CanResize
 			End Select
 		End If
@@ -203,43 +203,43 @@ Partial Public Class MainWindow
 
 	Private Sub OnShowClient(sender As Object, e As Windows.RoutedEventArgs)
 
-		SharedView.MainControlsView.ShowMainControl(MainControlType.Client)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.ClientControl)
 
 	End Sub
 
 	Private Sub OnShowUserDBDefinitions(sender As Object, e As Windows.RoutedEventArgs)
 
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBData)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.UserDBDefinitionsControl)
 
 	End Sub
 
 	Private Sub OnShowDBDefinitionSelector(sender As Object, e As Windows.RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBSelector)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.DBDefinitionSelectorControl)
 
 	End Sub
 
 	Private Sub OnShowAppDBCreator(sender As Object, e As Windows.RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBCreator)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.AppDBCreatorControl)
 
 	End Sub
 
 	Private Sub OnShowAppModel(sender As Object, e As Windows.RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBModel)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.AppModelControl)
 
 	End Sub
 
 	Private Sub OnShowLicenses(sender As Object, e As Windows.RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.Registration)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.LicenseControl)
 
 	End Sub
 
 	Private Sub OnShowOptions(sender As Object, e As Windows.RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.Options)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.OptionsControl)
 
 	End Sub
 
 	Private Sub OnShowAbout(sender As Object, e As Windows.RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.About)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.AboutControl)
 
 	End Sub
 

@@ -21,27 +21,27 @@ Public Class StartControl
 #Region "Event handler"
 
 	''' <summary>
-	''' The Hyperlinks have no NavigateUri. The RequestNavigate handlers only ask the shared view to
+	''' The Hyperlinks' NavigateUri only makes them raise RequestNavigate. The handlers ask the shared view to
 	''' show a main control.
 	''' </summary>
 	Private Sub OnShowClient(sender As Object, e As RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.Client)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.ClientControl)
 	End Sub
 
 	Private Sub OnShowUserDBDefinitions(sender As Object, e As RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBData)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.UserDBDefinitionsControl)
 	End Sub
 
 	Private Sub OnShowDBDefinitionSelector(sender As Object, e As RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBSelector)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.DBDefinitionSelectorControl)
 	End Sub
 
 	Private Sub OnShowAppDBCreator(sender As Object, e As RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBCreator)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.AppDBCreatorControl)
 	End Sub
 
 	Private Sub OnShowAppModel(sender As Object, e As RoutedEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.DBModel)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.AppModelControl)
 	End Sub
 
 	''' <summary>
@@ -49,7 +49,7 @@ Public Class StartControl
 	''' open the same module.
 	''' </summary>
 	Private Sub OnShowLicenses(sender As Object, e As RequestNavigateEventArgs)
-		SharedView.MainControlsView.ShowMainControl(MainControlType.Registration)
+		SharedView.MainControlsView.ShowMainControl(MainControlType.LicenseControl)
 	End Sub
 
 #End Region

@@ -55,11 +55,10 @@ Namespace My
         End Property
 
         ''' <summary>
-        ''' MyGroupCollection groups the project's Window types here as default instances, created
-        ''' through Create__Instance__ and cleared through Dispose__Instance__.
+        ''' The project's Window types as default instances, created through Create__Instance__
+        ''' and cleared through Dispose__Instance__.
         ''' </summary>
-        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never),
-         Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")>
+        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)>
         Friend NotInheritable Class MyWindows
 
             Public Property MainWindow() As M4LibWpf.MainControls.MainWindow

@@ -15,7 +15,7 @@ Public Class ResourceKeyConverter
     If value Is Nothing Then Return Windows.DependencyProperty.UnsetValue
 
     ' Any non-null value is used through its ToString text, so the key need not be a String.
-    resource = Resources.GetResource(value.ToString)
+    resource = GALNOTIA.Tools.Resources.GetResource(value.ToString)
 
     ' Not found resource
     If resource Is Nothing Then Return Windows.DependencyProperty.UnsetValue

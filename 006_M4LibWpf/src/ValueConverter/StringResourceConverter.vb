@@ -35,7 +35,7 @@ Public Class StringResourceConverter
 
     If temp.Length <> 2 Then Throw New StandardException("Parameters count is not 2.")
     ' Both parts go to GetString in order, with the bound text as the third argument.
-    Return Resources.GetString(temp(0), temp(1), stringValue)
+    Return GALNOTIA.Tools.Resources.GetString(temp(0), temp(1), stringValue)
   End Function
 
   Public Function ConvertBack(ByVal value As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
