@@ -361,7 +361,7 @@ Namespace ApplicationModel
         ''' As a WithEvents field, assigning a new properties object moves the Handles subscription
         ''' to it, so only the current object's changes reach the handler below.
         ''' </summary>
-        Private WithEvents _DataProperties As New StringProperties(Me)
+        Private WithEvents _DataProperties As DataProperties = New StringProperties(Me)
 
         Private Sub OnDataPropertiesPropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles _DataProperties.PropertyChanged
             ' A change to type settings can make the existing default invalid, for example a value
