@@ -38,6 +38,12 @@ Public Class AppSettings
   Public Property SendTechnicalMessage As Boolean
 
   ''' <summary>
+  ''' Address of the licence and exception service; empty means the address M4Adapter names.
+  ''' </summary>
+  <DataMember>
+  Public Property ServiceAddress As String
+
+  ''' <summary>
   ''' The initializer only applies on construction. A deserialized instance keeps the stored value,
   ''' or the enum's zero value when the member is absent.
   ''' </summary>

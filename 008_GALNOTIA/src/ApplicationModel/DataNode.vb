@@ -572,7 +572,7 @@ Namespace ApplicationModel
         Public Function AddNewChildNode() As DataNode
             ' The index is computed against every table name in the application data model, not
             ' only this node's children, so the default name is unique across the model.
-            Dim newTableName As String = StringFunctions.GetIndexedName(M4App.AppSettings.DefaultTableName, AppModel.DataModel.GetTableNames)
+            Dim newTableName As String = StringFunctions.GetIndexedName(M4App.AppSettings.DefaultTableName, GetDataModel.GetTableNames)
             Dim retNode As DataNode = AddNewChildNode(newTableName)
             Return retNode
         End Function

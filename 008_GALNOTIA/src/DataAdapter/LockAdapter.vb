@@ -285,10 +285,9 @@ Public Class LockAdapter
         parameter = New Parameter
         parameter.Name = "@AliveDate"
         parameter.DataType = ApplicationModel.DataType.DateTimeData
-        ' The cutoff is fixed at 5 minutes and does not read LockExpireMinutes, which IsExpired
-        ' uses. With LockExpireMinutes = 10, a lock idle for 6 minutes is deleted here even though
-        ' IsExpired would still keep it.
-        parameter.Value = M4App.AppTime.AddMinutes(-5)
+        ' The same LockExpireMinutes as IsExpired, so only locks it would treat as expired are
+        ' deleted.
+        parameter.Value = M4App.AppTime.AddMinutes(-M4App.AppSettings.LockExpireMinutes)
         command.Parameters.Add(parameter)
 
         Return M4App.DBAdapter.Execute(command)

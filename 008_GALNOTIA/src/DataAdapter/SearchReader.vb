@@ -511,12 +511,12 @@ Namespace DataAdapter
                 parentTableQuoted = accessNode.ParentNode.DataNode.QuotedTableName
 
                 sql &= vbNewLine & "LEFT JOIN " & childTableQuoted & " ON "
-                ' When the parent references this node, the parent holds column M4ID<childTable>.
+                ' When the parent references this node, the parent holds column <childTable>M4ID.
                 ' Otherwise the child holds <parentTable>M4ID, e.g. tables A and B give B.AM4ID =
                 ' A.M4ID.
                 If TypeOf accessNode Is AccessRootNode AndAlso
                 DirectCast(accessNode, AccessRootNode).ParentIsChildNode Then
-                    sql &= childTableQuoted & "." & left & "M4ID" & right & " = " & parentTableQuoted & "." & left & "M4ID" & childTable & right
+                    sql &= childTableQuoted & "." & left & "M4ID" & right & " = " & parentTableQuoted & "." & left & childTable & "M4ID" & right
                 Else
                     sql &= childTableQuoted & "." & left & parentTable & "M4ID" & right & " = " & parentTableQuoted & "." & left & "M4ID" & right
                 End If

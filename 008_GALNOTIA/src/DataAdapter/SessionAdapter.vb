@@ -119,7 +119,7 @@ Public Class SessionAdapter
     End Function
 
     ''' <summary>
-    ''' Deletes every session row except the given one and returns the number removed.
+    ''' Deletes the given session's row and returns the number removed.
     ''' </summary>
     Public Shared Function ClearSession(sessionID As Guid) As Integer
 
@@ -130,7 +130,7 @@ Public Class SessionAdapter
         Dim parameter As Parameter
 
         sql = "DELETE FROM " & leftQuote & "M4Sessions" & rightQuote
-        sql &= vbNewLine & "WHERE " & leftQuote & "SessionID" & rightQuote & " <> @SessionID"
+        sql &= vbNewLine & "WHERE " & leftQuote & "SessionID" & rightQuote & " = @SessionID"
 
         command = New DBCommand(sql)
 
@@ -144,6 +144,10 @@ Public Class SessionAdapter
 
     End Function
 
+    ''' <summary>
+    ''' Counts the sessions other than the given one that were kept alive within the last five
+    ''' minutes, the other connected users.
+    ''' </summary>
     Public Shared Function GetNumberOfOtherSessions(sessionID As Guid) As Integer
 
         Dim sql As String
@@ -154,7 +158,7 @@ Public Class SessionAdapter
 
         sql = "SELECT COUNT(*) AS NUM"
         sql &= vbNewLine & "FROM " & leftQuote & "M4Sessions" & rightQuote
-        sql &= vbNewLine & "WHERE " & leftQuote & "AliveDate" & rightQuote & " < @AliveDate"
+        sql &= vbNewLine & "WHERE " & leftQuote & "AliveDate" & rightQuote & " >= @AliveDate"
         sql &= vbNewLine & "AND " & leftQuote & "SessionID" & rightQuote & " <> @SessionID"
 
         command = New DBCommand(sql)

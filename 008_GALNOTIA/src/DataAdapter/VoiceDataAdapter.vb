@@ -71,21 +71,21 @@ Namespace DataAdapter
       fields.Add("DeliveryDate")
       parameter = New Parameter
       parameter.Name = "@DeliveryDate"
-      parameter.DataType = DataType.DateData
+      parameter.DataType = DataType.DateTimeData
       parameter.Value = voiceCall.DeliveryDate
       dbCommand.Parameters.Add(parameter)
 
       fields.Add("EstablishDate")
       parameter = New Parameter
       parameter.Name = "@EstablishDate"
-      parameter.DataType = DataType.DateData
+      parameter.DataType = DataType.DateTimeData
       parameter.Value = voiceCall.EstablishDate
       dbCommand.Parameters.Add(parameter)
 
       fields.Add("ClearDate")
       parameter = New Parameter
       parameter.Name = "@ClearDate"
-      parameter.DataType = DataType.DateData
+      parameter.DataType = DataType.DateTimeData
       parameter.Value = voiceCall.ClearDate
       dbCommand.Parameters.Add(parameter)
 

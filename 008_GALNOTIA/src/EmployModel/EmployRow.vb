@@ -599,12 +599,12 @@ Public Class EmployRow
 
     End Sub
     ''' <summary>
-    ''' A self lock is released in the adapter, and a foreign lock record is dropped. In every case
-    ''' the type ends as None.
+    ''' A self lock, taken on the access root row, is released in the adapter, and a foreign lock
+    ''' record is dropped. In every case the type ends as None.
     ''' </summary>
     Public Sub RemoveEditLock()
         If EditLockType = LockType.Self Then
-            M4App.EditLockAdapter.RemoveSelfLock(M4ID)
+            M4App.EditLockAdapter.RemoveSelfLock(AccessRootRow.M4ID)
         ElseIf EditLockType = LockType.Foreign Then
             ForeignEditLock = Nothing
         End If

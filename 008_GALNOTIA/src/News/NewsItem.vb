@@ -60,6 +60,7 @@ Namespace News
             _Publish = True
             _MessageDate = Now
             _IsNew = isNew
+            If isNew Then M4ID = Guid.NewGuid
 
         End Sub
         Public Property M4Date As Date

@@ -106,11 +106,21 @@ Public Class M4Adapter
 
     Private Const DOMAIN_NAME = "https://licenseservice.example"
 
+    ''' <summary>
+    ''' AppSettings.ServiceAddress when set, else DOMAIN_NAME.
+    ''' </summary>
+    Private Shared ReadOnly Property ServiceAddress As String
+        Get
+            If M4App.AppSettings.ServiceAddress = "" Then Return DOMAIN_NAME
+            Return M4App.AppSettings.ServiceAddress
+        End Get
+    End Property
+
     Public Shared Function ValidateLicense(validationRequest As LicenseValidationRequest) As LicenseValidationResult
 
         Dim serviceAdapter As ServiceAdapter(Of LicenseValidationResult) = New ServiceAdapter(Of LicenseValidationResult)
 
-        Return serviceAdapter.PostWebObject($"{DOMAIN_NAME}/api/validatelicense", validationRequest)
+        Return serviceAdapter.PostWebObject($"{ServiceAddress}/api/validatelicense", validationRequest)
 
     End Function
 
@@ -118,7 +128,7 @@ Public Class M4Adapter
 
         Dim serviceAdapter As ServiceAdapter(Of LicenseRegistrationResult) = New ServiceAdapter(Of LicenseRegistrationResult)
 
-        Return serviceAdapter.PostWebObject($"{DOMAIN_NAME}/api/registerlicense", request)
+        Return serviceAdapter.PostWebObject($"{ServiceAddress}/api/registerlicense", request)
 
     End Function
 
@@ -126,7 +136,7 @@ Public Class M4Adapter
 
         Dim serviceAdapter As ServiceAdapter(Of ServiceResult) = New ServiceAdapter(Of ServiceResult)
 
-        Return serviceAdapter.PostWebObject($"{DOMAIN_NAME}/api/setsession", request)
+        Return serviceAdapter.PostWebObject($"{ServiceAddress}/api/setsession", request)
 
     End Function
 
@@ -134,7 +144,7 @@ Public Class M4Adapter
 
         Dim serviceAdapter As ServiceAdapter(Of ServiceResult) = New ServiceAdapter(Of ServiceResult)
 
-        Return serviceAdapter.PostWebObject($"{DOMAIN_NAME}/api/sendexception", request)
+        Return serviceAdapter.PostWebObject($"{ServiceAddress}/api/sendexception", request)
 
     End Function
 
