@@ -3,7 +3,7 @@ Imports System.Deployment.Application
 Imports System.Reflection
 Imports System.Resources
 Imports System.Windows
-Imports M4App
+Imports GALNOTIA.M4App
 Imports GALNOTIA.Tools
 
 Public Class Application
