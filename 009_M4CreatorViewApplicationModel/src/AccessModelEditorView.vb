@@ -2,7 +2,6 @@ Imports GALNOTIA.ApplicationModel
 Imports M4View.Common
 Imports M4View.Messaging
 Imports System.ComponentModel
-Imports M4.Common
 Imports M4View.Client
 
 #Region "Add Node Editor(s) here"

@@ -360,3 +360,56 @@ Public Class NodePermitView
 
 End Class
 #End Region
+
+''' <summary>
+''' Tree node of the access model. Items holds one AccessRootNodeView per model node, in the order
+''' of AccessModelNodes; each of them also lists the node's search parameters.
+''' </summary>
+Public Class AccessModelView
+    Inherits AppModelNodeView
+
+    Public Sub New(accessModel As AccessModel)
+        MyBase.New(accessModel)
+        Me.AccessModel = accessModel
+        For Each modelNode In accessModel.AccessModelNodes
+            AddModelNodeView(modelNode)
+        Next
+        _AddModelNodeCommand = New CommandView(AddressOf OnAddModelNodeCommand)
+        _AddModelNodeCommand.Header = "Add Model Node"
+    End Sub
+
+    Public Property AccessModel As AccessModel
+
+    Private Sub AddModelNodeView(modelNode As AccessModelNode)
+        Dim view As New AccessRootNodeView(modelNode)
+        view.Items.Add(New SearchParametersView(modelNode))
+        Items.Add(view)
+    End Sub
+
+    Public ReadOnly Property AddModelNodeCommand As CommandView
+    Private Sub OnAddModelNodeCommand(parameter As Object)
+        Try
+            Dim selectedItem = M4CreatorView.Common.SelectAppModelItemView.ShowDialog(GetType(DataRootNode), AppModelView.DataModelView.Items)
+            If TypeOf selectedItem Is DataRootNode Then
+                AddModelNodeView(AccessModel.AddNewModelNode(CType(selectedItem, DataRootNode)))
+            End If
+        Catch ex As Exception
+            MessageView.Show("Exception in AccessModelView.OnAddModelNodeCommand:" & vbCrLf & ex.Message, ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Every access node view in this tree whose access node is built on dataNode.
+    ''' </summary>
+    Public Function GetAttachedAccessNodeViews(dataNode As DataNode) As List(Of AccessNodeView)
+        Return GetAllChildItems.OfType(Of AccessNodeView).Where(Function(v) v.AccessNode.DataNode Is dataNode).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Every access field view in this tree whose access field gives access to dataField.
+    ''' </summary>
+    Public Function GetAttachedAccessFieldViews(dataField As DataField) As List(Of AccessFieldView)
+        Return GetAllChildItems.OfType(Of AccessFieldView).Where(Function(v) v.AccessField.DataField Is dataField).ToList()
+    End Function
+
+End Class

@@ -51,11 +51,11 @@ Public Class AccessNodeView
 
     Protected Overridable Sub SetImageKey()
         Select Case Me.AccessNode.AccessPermission.PermissionType
-            Case RootPermissionType.Full
+            Case RootPermissionType.Yes
                 Me.ImageKey = "KeysIcon"
-            Case RootPermissionType.ReadOnly
+            Case RootPermissionType.Roles
                 Me.ImageKey = "KeysGrayIcon"
-            Case RootPermissionType.None
+            Case RootPermissionType.No
                 Me.ImageKey = "KeysHalfGrayIcon"
             Case Else
                 ' Any RootPermissionType value without a case here throws, so a new enum
@@ -65,9 +65,15 @@ Public Class AccessNodeView
     End Sub
 
     Public Overrides Sub OnMoved(oldIndex As Integer, newIndex As Integer)
-        ' The indices go straight to AccessModelNode.Fields, so they must be positions in that
-        ' list.
-        AccessNode.AccessModelNode.Fields.Move(oldIndex, newIndex)
+        ' The indices go straight to the node list this node sits in, so they must be positions in
+        ' that list.
+        If AccessNode.IsAccessModelNode Then
+            AccessNode.AccessModelNode.AccessModel.AccessModelNodes.Move(oldIndex, newIndex)
+        ElseIf AccessNode.IsAccessRootNodeType Then
+            AccessNode.ParentNode.AccessRootNode.ChildRootNodes.Move(oldIndex, newIndex)
+        Else
+            AccessNode.ParentNode.ChildNodes.Move(oldIndex, newIndex)
+        End If
     End Sub
 
     Public Overrides ReadOnly Property Header() As String
@@ -155,10 +161,14 @@ Public Class AccessRootNodeView
     Public Property ChildRootNodesView() As AccessRootNodesView
 
     Public Overrides Sub Delete()
-        ' The parent item must be an AccessRootNodesView. The model removal goes through
-        ' AccessRootNode.Remove rather than through a parent collection.
-        Dim parentNode = CType(Me.Node, AccessRootNodesView)
-        parentNode.AccessRootNodeViews.Remove(Me)
+        ' The parent item must be an AccessRootNodesView, or the AccessModelView for a model node,
+        ' which also leaves AccessModelNodes. AccessRootNode.Remove detaches child root nodes.
+        If TypeOf Me.Node Is AccessModelView Then
+            CType(Me.Node, AccessModelView).AccessModel.AccessModelNodes.Remove(AccessRootNode)
+        Else
+            Dim parentNode = CType(Me.Node, AccessRootNodesView)
+            parentNode.AccessRootNodeViews.Remove(Me)
+        End If
         AccessRootNode.Remove()
         DeleteItem()
     End Sub
@@ -515,9 +525,9 @@ Public Class FieldPermissionsView
         If permit.Permissions.Count = 0 Then
             ' Opening this view writes to the model. A permit with no permissions gets Create,
             ' Read, Update and Delete added, and they are shown in that order.
-            AddPermission(Me.Permit.AddNewPermission(ProcessType.Create))
+            AddPermission(Me.Permit.AddNewPermission(ProcessType.Add))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Read))
-            AddPermission(Me.Permit.AddNewPermission(ProcessType.Update))
+            AddPermission(Me.Permit.AddNewPermission(ProcessType.Write))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Delete))
         Else
             For Each permission In permit.Permissions
@@ -576,11 +586,11 @@ Public Class FieldPermissionView
 
     Private Sub SetImageKey()
         Select Case Permission.PermissionType
-            Case PermissionType.Granted
+            Case PermissionType.Yes
                 Me.ImageKey = "KeyIcon"
-            Case PermissionType.Inherited
+            Case PermissionType.None
                 Me.ImageKey = "KeyGreenIcon"
-            Case PermissionType.Denied
+            Case PermissionType.No
                 Me.ImageKey = "KeyRedIcon"
             Case PermissionType.Roles
                 ' In Roles mode, a permission with no roles shows the same red icon as Denied,
@@ -680,15 +690,15 @@ Public Class NodePermissionsView
         ' Summary here. Remove is added as well when AccessNode.IsAccessModelNode is true,
         ' giving seven entries instead of six.
         If node.Permissions.Count = 0 Then
-            AddPermission(Me.Permit.AddNewPermission(ProcessType.Create))
+            AddPermission(Me.Permit.AddNewPermission(ProcessType.Add))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Read))
-            AddPermission(Me.Permit.AddNewPermission(ProcessType.Update))
+            AddPermission(Me.Permit.AddNewPermission(ProcessType.Write))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Delete))
-            AddPermission(Me.Permit.AddNewPermission(ProcessType.Print))
-            AddPermission(Me.Permit.AddNewPermission(ProcessType.Summary))
+            AddPermission(Me.Permit.AddNewPermission(ProcessType.Export))
+            AddPermission(Me.Permit.AddNewPermission(ProcessType.History))
             If Me.Permit.AccessNode.IsAccessModelNode Then
                 'Permission to remove a node does not exist for RootNode.
-                AddPermission(Me.Permit.AddNewPermission(ProcessType.Remove))
+                AddPermission(Me.Permit.AddNewPermission(ProcessType.Search))
             End If
         Else
             ' Add existing permissions
@@ -748,11 +758,11 @@ Public Class NodePermissionView
 
     Private Sub SetImageKey()
         Select Case Permission.PermissionType
-            Case PermissionType.Granted
+            Case PermissionType.Yes
                 Me.ImageKey = "KeyIcon"
-            Case PermissionType.Inherited
+            Case PermissionType.None
                 Me.ImageKey = "KeyGreenIcon"
-            Case PermissionType.Denied
+            Case PermissionType.No
                 Me.ImageKey = "KeyRedIcon"
             Case PermissionType.Roles
                 ' In Roles mode, an empty role list shows red like Denied. An unlisted type
@@ -836,5 +846,160 @@ Public Class ParameterDataFieldView
             Return Condition.Header
         End Get
     End Property
+
+End Class
+
+''' <summary>
+''' Lists the child access nodes of an access node, in the order of its ChildNodes, and adds new
+''' ones for child data nodes.
+''' </summary>
+Public Class AccessNodesView
+    Inherits AppModelNodeView
+
+    Public Sub New(parentView As AccessNodeView)
+        MyBase.New(parentView.AccessNode)
+        AccessNode = parentView.AccessNode
+        For Each childNode In AccessNode.ChildNodes
+            AddAccessNodeView(childNode)
+        Next
+        _AddChildNodeCommand = New CommandView(AddressOf OnAddChildNodeCommand)
+        _AddChildNodeCommand.Header = "Add Child Node"
+    End Sub
+
+    Public Overrides ReadOnly Property Header As String
+        Get
+            Return "Child Nodes"
+        End Get
+    End Property
+
+    Public Property AccessNode As AccessNode
+
+    Public ReadOnly Property AccessNodeViews As New List(Of AccessNodeView)
+
+    Private Sub AddAccessNodeView(childNode As AccessNode)
+        Dim view As New AccessNodeView(childNode)
+        AccessNodeViews.Add(view)
+        Items.Add(view)
+    End Sub
+
+    Public ReadOnly Property AddChildNodeCommand As CommandView
+    Private Sub OnAddChildNodeCommand(parameter As Object)
+        Try
+            Dim selectedItem = SelectAppModelItemView.ShowDialog(GetType(DataNode), New DataNodeView(AccessNode.DataNode).Items)
+            If TypeOf selectedItem Is DataNode Then
+                AddAccessNodeView(AccessNode.AddNewChildNode(CType(selectedItem, DataNode)))
+            End If
+        Catch ex As Exception
+            MessageView.Show("Exception in AccessNodesView.OnAddChildNodeCommand:" & vbCrLf & ex.Message, ex)
+        End Try
+    End Sub
+
+End Class
+
+''' <summary>
+''' Lists the access fields of an access node, in the order of its Fields.
+''' </summary>
+Public Class AccessFieldsView
+    Inherits AppModelNodeView
+
+    Public Sub New(accessNode As AccessNode)
+        MyBase.New(accessNode)
+        Me.AccessNode = accessNode
+        For Each field In accessNode.Fields
+            AddAccessFieldView(field)
+        Next
+        _AddAccessFieldCommand = New CommandView(AddressOf OnAddAccessFieldCommand)
+        _AddAccessFieldCommand.Header = "Add Access Field"
+    End Sub
+
+    Public Overrides ReadOnly Property Header As String
+        Get
+            Return "Fields"
+        End Get
+    End Property
+
+    Public Property AccessNode As AccessNode
+
+    Public ReadOnly Property AccessFieldViews As New List(Of AccessFieldView)
+
+    Private Sub AddAccessFieldView(field As AccessField)
+        Dim view As New AccessFieldView(field)
+        AccessFieldViews.Add(view)
+        Items.Add(view)
+    End Sub
+
+    Public Sub AddAccessField(dataField As DataField)
+        AddAccessFieldView(AccessNode.AddNewAccessField(dataField))
+    End Sub
+
+    ''' <summary>
+    ''' Gives access to the ID fields of the data node that have no access field yet.
+    ''' </summary>
+    Public Sub AddAccessIDFields()
+        For Each idField In AccessNode.DataNode.IDFields
+            If Not AccessNode.Fields.Any(Function(f) f.DataField Is idField) Then AddAccessField(idField)
+        Next
+    End Sub
+
+    Public ReadOnly Property AddAccessFieldCommand As CommandView
+    Private Sub OnAddAccessFieldCommand(parameter As Object)
+        Try
+            Dim types As New List(Of Type) From {GetType(DataField), GetType(IDDataField), GetType(StandardDataField)}
+            Dim selectedItem = SelectAppModelItemView.ShowDialog(types, New DataNodeView(AccessNode.DataNode).Items)
+            If TypeOf selectedItem Is DataField Then AddAccessField(CType(selectedItem, DataField))
+        Catch ex As Exception
+            MessageView.Show("Exception in AccessFieldsView.OnAddAccessFieldCommand:" & vbCrLf & ex.Message, ex)
+        End Try
+    End Sub
+
+End Class
+
+''' <summary>
+''' Tree item of one access field, holding its permits.
+''' </summary>
+Public Class AccessFieldView
+    Inherits AppModelNodeView
+
+    Public Sub New(accessField As AccessField)
+        MyBase.New(accessField)
+        Me.AccessField = accessField
+        For Each permit In accessField.Permits
+            AddPermitView(permit)
+        Next
+        _AddPermitCommand = New CommandView(AddressOf OnAddPermitCommand)
+        _AddPermitCommand.Header = "Add Permit"
+    End Sub
+
+    <Browsable(True), Category("AccessFieldView"), ExpandableObject()>
+    Public Property AccessField As AccessField
+
+    Public ReadOnly Property PermitViews As New List(Of FieldPermitView)
+
+    Private Sub AddPermitView(permit As Permit)
+        Dim view As New FieldPermitView(permit)
+        PermitViews.Add(view)
+        Items.Add(view)
+    End Sub
+
+    Public ReadOnly Property AddPermitCommand As CommandView
+    Private Sub OnAddPermitCommand(parameter As Object)
+        Try
+            AddPermitView(AccessField.AddNewPermit())
+        Catch ex As Exception
+            MessageView.Show("Exception in AccessFieldView.OnAddPermitCommand:" & vbCrLf & ex.Message, ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The parent item must be an AccessFieldsView. The field leaves the node's Fields before the
+    ''' view leaves the view list.
+    ''' </summary>
+    Public Overrides Sub Delete()
+        With CType(Node, AccessFieldsView)
+            .AccessNode.Fields.Remove(AccessField)
+            .AccessFieldViews.Remove(Me)
+        End With
+        DeleteItem()
+    End Sub
 
 End Class

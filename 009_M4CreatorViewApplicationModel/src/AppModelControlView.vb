@@ -1,7 +1,5 @@
 Imports GALNOTIA.ApplicationModel
-Imports M4.Common
 Imports GALNOTIA.Dialogs
-Imports M4.Messaging
 Imports GALNOTIA.Tools
 Imports M4View.Common
 Imports M4View.Messaging
@@ -523,7 +521,7 @@ Public Class AppModelControlView
     Dim result As MessageResult
     Dim data As MessageData
     If _AppModelView Is Nothing OrElse _AppModelView.AppModel Is Nothing Then
-      MessageView.Show("No application model found.", MessageSeverity.Error)
+      MessageView.Show("No application model found.", MessageSeverity.Exception)
       LogManager.LogException("Exception in AppModelControlView.OnCloseCommand: Me._AppModelView or Me._AppModelView.AppModel is null.")
       Return True
     End If

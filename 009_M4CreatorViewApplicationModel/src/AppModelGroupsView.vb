@@ -10,20 +10,20 @@ Imports M4View.Messaging
 ''' the model on each later selection.
 ''' </summary>
 Public Class AppModelGroupsView
-    Implements ComponentModel.INotifyPropertyChanged
+    Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region "INotifyPropertyChanged"
     ''' <summary>
     ''' Event on property changed.
     ''' </summary>
-    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
     ''' <summary>
     ''' Private method raising the property changed event.
     ''' The method fails, when the property propertyName cannot be resolved.
     ''' </summary>
     ''' <param name="propertyName">The name of the property to raise the event for.</param>
     Protected Sub RaisePropertyChanged(ByVal propertyName As String)
-        RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(propertyName))
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
     End Sub
 #End Region
 

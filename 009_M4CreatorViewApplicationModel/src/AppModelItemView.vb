@@ -7,20 +7,20 @@ Imports M4View.Messaging
 ''' View of the base class <see cref="AppModelItem">AppModelItem</see>.
 ''' </summary>
 Public Class AppModelItemView
-    Implements ComponentModel.INotifyPropertyChanged
+    Implements System.ComponentModel.INotifyPropertyChanged
 
 #Region "INotifyPropertyChanged"
     ''' <summary>
     ''' Event on property changed.
     ''' </summary>
-    Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
     ''' <summary>
     ''' Private method raising the property changed event.
     ''' The method fails, when the property propertyName cannot be resolved.
     ''' </summary>
     ''' <param name="propertyName">The name of the property to raise the event for.</param>
     Protected Sub RaisePropertyChanged(ByVal propertyName As String)
-        RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(propertyName))
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
     End Sub
 #End Region
 
@@ -28,7 +28,7 @@ Public Class AppModelItemView
     ''' Gets or sets the application model item represented by the current view.
     ''' </summary>
     ''' <returns>An instance of <see cref="AppModelItem">AppModelItem</see>.</returns>
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Property AppModelItem As AppModelItem
 
     ''' <summary>
@@ -115,7 +115,7 @@ Public Class AppModelItemView
     ''' This method is called, when a the base class <see cref="AppModelItem">AppModelItem</see>
     ''' raised the PropertyChanged event.
     ''' </summary>
-    Protected Overridable Sub OnItemPropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
+    Protected Overridable Sub OnItemPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
         If e Is Nothing Then Throw New ArgumentNullException(NameOf(e))
         '   A general property, when changed, may change other properties of this view.
         Select Case e.PropertyName
@@ -138,8 +138,8 @@ Public Class AppModelItemView
     ''' Gets the text to be presetnted with the respective 
     ''' <see cref="AppModelItem">AppModelItem</see> control or node.
     ''' </summary>
-    <ComponentModel.Browsable(True)>
-    <ComponentModel.Category("AppModelItemView")>
+    <System.ComponentModel.Browsable(True)>
+    <System.ComponentModel.Category("AppModelItemView")>
     Public Overridable ReadOnly Property Header As String
         Get
             ' Reads through AppModelItem, which DeleteItem sets to Nothing.
@@ -147,7 +147,7 @@ Public Class AppModelItemView
         End Get
     End Property
 
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Property ImageKey As String
         Get
             Return _ImageKey
@@ -163,7 +163,7 @@ Public Class AppModelItemView
     ''' <summary>
     ''' Used to grey-out the object during Cut/Move commanding.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Property IsInactive As Boolean
         Get
             Return _IsCutted
@@ -188,7 +188,7 @@ Public Class AppModelItemView
     ''' </summary>
     Private _IsCutted As Boolean
 
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Property IsSelected As Boolean
         Get
             Return _IsSelected
@@ -208,7 +208,7 @@ Public Class AppModelItemView
     End Property
     Protected _CanMove As Boolean
 
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Property Node As AppModelNodeView
         Get
             Return _Node
@@ -237,7 +237,7 @@ Public Class AppModelItemView
     ''' Overridden methods may create anew or modify the actual collection.
     ''' Defined by this type as nothing.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public Overridable ReadOnly Property Items As ObjectModel.ObservableCollection(Of AppModelItemView)
         Get
             ' Nothing tells binding this item has no children. Subclasses override to supply them.
@@ -251,7 +251,7 @@ Public Class AppModelItemView
     Public Overridable Sub OnMoved(oldIndex As Integer, newIndex As Integer)
     End Sub
 
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public ReadOnly Property CopyGuidCommand As CommandView
         Get
             Return _CopyGuidCommand
@@ -267,7 +267,7 @@ Public Class AppModelItemView
         End Try
     End Sub
 
-    <ComponentModel.Browsable(False)>
+    <System.ComponentModel.Browsable(False)>
     Public ReadOnly Property DeleteCommand As CommandView
         Get
             Return _DeleteCommand
@@ -284,7 +284,7 @@ Public Class AppModelItemView
 
     Private Sub DeleteAppModelItem()
         If AppModelItem.IsMandatory Then
-            MessageView.Show("Item is mandatory!", MessageSeverity.Information)
+            MessageView.Show("Item is mandatory!", MessageSeverity.Info)
             Return
         End If
         ' OnDelete is the confirmation hook, and subclasses may override it. Delete runs only when

@@ -33,7 +33,7 @@ Public Class ClassDefinitionView
   ''' <summary>
   ''' Updates the test status when the DefinedClassName property changes on the main object. 
   ''' </summary>
-  Private Sub OnClassDefinitionPropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Handles _ClassDefinition.PropertyChanged
+  Private Sub OnClassDefinitionPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _ClassDefinition.PropertyChanged
     ' Only a change of DefinedClassName resets the status. Other property changes keep the last
     ' test result until Test runs again.
     Select Case e.PropertyName

@@ -4,6 +4,7 @@
 Public Enum DBReportType
     Creation
     Verification
+    StatusUpdatesSinceDate
 End Enum
 
 Public Enum CreationAction

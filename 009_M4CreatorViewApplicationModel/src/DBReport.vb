@@ -123,7 +123,8 @@ Public Class DBReport
 
 	''' <summary>
 	''' In a since-date report, any status dated before startDate is dropped first. Changed and
-	''' Deleted appear only in that report type. Unknown and NotNeeded never appear.
+	''' Verified appear only in that report type. Undefined, WillBeCreatedWithFirstColumn and NotNeeded
+	''' never appear.
 	''' </summary>
 	Private Shared Function IsToAdd(status As DBStatusData, startDate As Date, reportType As DBReportType) As Boolean
 		If reportType = DBReportType.StatusUpdatesSinceDate Then
@@ -131,7 +132,7 @@ Public Class DBReport
 		End If
 
 		Select Case status.Status
-			Case DBStatus.NoError
+			Case DBStatus.Added
 				Return True
 			Case DBStatus.Changed
 				If reportType = DBReportType.StatusUpdatesSinceDate Then
@@ -141,21 +142,21 @@ Public Class DBReport
 				End If
 			Case DBStatus.Created
 				Return True
-			Case DBStatus.Deleted
+			Case DBStatus.Verified
 				If reportType = DBReportType.StatusUpdatesSinceDate Then
 					Return True
 				Else
 					Return False
 				End If
-			Case DBStatus.ExistingError
+			Case DBStatus.Exception
 				Return True
-			Case DBStatus.ExistingWarning
+			Case DBStatus.Refuted
 				Return True
-			Case DBStatus.ReCreated
+			Case DBStatus.Altered
 				Return True
-			Case DBStatus.Unknown
+			Case DBStatus.Undefined, DBStatus.WillBeCreatedWithFirstColumn
 				Return False
-			Case DBStatus.Warning
+			Case DBStatus.CreationAborted, DBStatus.NegativeResultIgnored
 				Return True
 			Case DBStatus.NotNeeded
 				Return False

@@ -100,7 +100,7 @@ Public Class DataFieldView
          Dim report As DBReport = DBReport.GetReport(DataField, timeStart, Now, DBReportType.Creation)
          If report.TableReports.Count = 0 Then
             MessageView.Show("No database objects have been created or modified." &
-                             vbNewLine & "No invalid objects have been found.", MessageSeverity.Information)
+                             vbNewLine & "No invalid objects have been found.", MessageSeverity.Info)
          Else
             DBReportView.ShowDialog(report)
          End If
@@ -123,16 +123,16 @@ Public Class DataFieldView
                DataField.StatusMain.SetStatus(DBStatus.Created, creationResult.Message)
                ' The first field created in a table still marked StandardTable also marks the
                ' table as created and records its table name.
-               If DataField.ParentNode.StatusMain.Status = DBStatus.StandardTable Then
+               If DataField.ParentNode.StatusMain.Status = DBStatus.WillBeCreatedWithFirstColumn Then
                   DataField.ParentNode.CreatedTableName = DataField.ParentNode.TableName
                   DataField.ParentNode.StatusMain.SetStatus(DBStatus.Created, "Created with field " & DataField.ColumnName & ".")
                End If
             Case CreationAction.Altered
                DataField.StatusMain.SetStatus(DBStatus.Altered, creationResult.Message)
             Case CreationAction.Aborted
-               DataField.StatusMain.SetStatus(DBStatus.Aborted, creationResult.Message)
+               DataField.StatusMain.SetStatus(DBStatus.CreationAborted, creationResult.Message)
             Case CreationAction.IgnoreDiscrepant
-               DataField.StatusMain.SetStatus(DBStatus.DiscrepantIgnored, creationResult.Message)
+               DataField.StatusMain.SetStatus(DBStatus.NegativeResultIgnored, creationResult.Message)
             Case CreationAction.NotNeeded
                DataField.StatusMain.SetStatus(DBStatus.NotNeeded)
             Case CreationAction.None
@@ -152,16 +152,16 @@ Public Class DataFieldView
             Select Case creationResult.Action
                Case CreationAction.Created
                   DataField.StatusHistory.SetStatus(DBStatus.Created, creationResult.Message)
-                  If DataField.ParentNode.StatusHistory.Status = DBStatus.StandardTable Then
+                  If DataField.ParentNode.StatusHistory.Status = DBStatus.WillBeCreatedWithFirstColumn Then
                      DataField.ParentNode.CreatedHistoryTableName = DataField.ParentNode.HistoryTableName
                      DataField.ParentNode.StatusHistory.SetStatus(DBStatus.Created, "Created with field " & DataField.ColumnName & ".")
                   End If
                Case CreationAction.Altered
                   DataField.StatusHistory.SetStatus(DBStatus.Altered, creationResult.Message)
                Case CreationAction.Aborted
-                  DataField.StatusHistory.SetStatus(DBStatus.Aborted, creationResult.Message)
+                  DataField.StatusHistory.SetStatus(DBStatus.CreationAborted, creationResult.Message)
                Case CreationAction.IgnoreDiscrepant
-                  DataField.StatusHistory.SetStatus(DBStatus.DiscrepantIgnored, creationResult.Message)
+                  DataField.StatusHistory.SetStatus(DBStatus.NegativeResultIgnored, creationResult.Message)
                Case CreationAction.NotNeeded
                   DataField.StatusHistory.SetStatus(DBStatus.NotNeeded)
                Case CreationAction.None
@@ -271,7 +271,7 @@ Public Class DataFieldView
             DataField.SetCreatedColumnName(historyTable)
             creationInfo.SetAction(CreationAction.Created)
             creationInfo.Messages.Add("Column added.")
-         Case TestResultType.DiscrepantType
+         Case TestResultType.NotPassed
             ' IgnoreDiscrepantColumnType is checked before options.AlterFields, so an ignored
             ' field is never altered, whatever the dialog options are.
             If DataField.IgnoreDiscrepantColumnType Then
@@ -301,7 +301,7 @@ Public Class DataFieldView
             DBObjectsAdapter.AlterColumn(DataField, historyTable)
             creationInfo.SetAction(CreationAction.Altered)
             creationInfo.Messages.Add("Column altered.")
-         Case TestResultType.Verified
+         Case TestResultType.Passed
             creationInfo.SetAction(CreationAction.None)
             creationInfo.Messages.Add("Column was valid.")
          Case Else
@@ -326,7 +326,7 @@ Public Class DataFieldView
          ' Text columns longer than the adapter's MaxStringSizeForIndex never get an index,
          ' even when one is configured, and an existing one is dropped. For example, with a
          ' limit of 900, MaxLength 1000 drops the index and MaxLength 900 keeps it.
-         If field.DataType = DataType.Text AndAlso CType(field.DataProperties, StringProperties).MaxLength > field.ParentNode.DBAdapter.MaxStringSizeForIndex Then
+         If field.DataType = DataType.StringData AndAlso CType(field.DataProperties, StringProperties).MaxLength > field.ParentNode.DBAdapter.MaxStringSizeForIndex Then
             If result.Result = TestResultType.NotFound Then
                creationInfo.Messages.Add("No index applied. Max string size exceeds max index size of " & field.ParentNode.DBAdapter.MaxStringSizeForIndex & ".")
             Else
@@ -340,11 +340,11 @@ Public Class DataFieldView
                   DBObjectsAdapter.AddIndex(field, historyTable)
                   creationInfo.Messages.Add("Index added.")
                   creationInfo.SetAction(CreationAction.Altered)
-               Case TestResultType.DiscrepantType
+               Case TestResultType.NotPassed
                   DBObjectsAdapter.AlterIndex(field, historyTable)
                   creationInfo.Messages.Add("Index altered.")
                   creationInfo.SetAction(CreationAction.Altered)
-               Case TestResultType.Verified
+               Case TestResultType.Passed
                   creationInfo.Messages.Add("Index was valid.")
                Case Else
                   Throw New Exception("DataFieldView.CreateIndex. Unexpected result: " & result.Result.ToString)
@@ -362,11 +362,11 @@ Public Class DataFieldView
                DBObjectsAdapter.AddForeignKey(idField)
                creationInfo.Messages.Add("Foreign key added.")
                creationInfo.SetAction(CreationAction.Altered)
-            Case TestResultType.DiscrepantType
+            Case TestResultType.NotPassed
                DBObjectsAdapter.AlterForeignKey(idField)
                creationInfo.Messages.Add("Foreign key altered.")
                creationInfo.SetAction(CreationAction.Altered)
-            Case TestResultType.Verified
+            Case TestResultType.Passed
                creationInfo.Messages.Add("Foreign key was valid.")
             Case Else
                Throw New Exception("DataFieldView.CreateForeignKey. Unexpected result: " & result.Result.ToString)
@@ -399,7 +399,7 @@ Public Class DataFieldView
       VerifyColumnObjects()
       Dim report As DBReport = DBReport.GetReport(DataField, timeStart, Now, DBReportType.Verification)
       If report.TableReports.Count = 0 Then
-         MessageView.Show("No invalid objects have been found.", MessageSeverity.Information)
+         MessageView.Show("No invalid objects have been found.", MessageSeverity.Info)
       Else
          DBReportView.ShowDialog(report)
       End If
@@ -453,7 +453,7 @@ Public Class DataFieldView
          Case TestResultType.NotFound
             abnormality = True
             messages.Add("Column not found.")
-         Case TestResultType.DiscrepantType
+         Case TestResultType.NotPassed
             ' An ignored type mismatch only counts as a discrepancy, which is the verification
             ' counterpart of IgnoreDiscrepant in CreateColumn.
             If DataField.IgnoreDiscrepantColumnType Then
@@ -464,7 +464,7 @@ Public Class DataFieldView
                abnormality = True
                messages.Add(result.Description)
             End If
-         Case TestResultType.Verified
+         Case TestResultType.Passed
             messages.Add("Column verified.")
          Case Else
             Throw New Exception("DataFieldView.VerifyColumnObjects. Unexpected result: " & result.Result.ToString)
@@ -479,7 +479,7 @@ Public Class DataFieldView
       Else
          ' For oversized text columns, a missing index is the expected state, because
          ' CreateIndex never creates one. Only an index that exists is abnormal.
-         If DataField.DataType = DataType.Text AndAlso CType(DataField.DataProperties, StringProperties).MaxLength > DataField.ParentNode.DBAdapter.MaxStringSizeForIndex Then
+         If DataField.DataType = DataType.StringData AndAlso CType(DataField.DataProperties, StringProperties).MaxLength > DataField.ParentNode.DBAdapter.MaxStringSizeForIndex Then
             If indexResult.Result = TestResultType.NotFound Then
                messages.Add("Index defined, but max string size exceeds max index size of " & DataField.ParentNode.DBAdapter.MaxStringSizeForIndex & ".")
             Else
@@ -491,10 +491,10 @@ Public Class DataFieldView
                Case TestResultType.NotFound
                   abnormality = True
                   messages.Add("Index not found.")
-               Case TestResultType.DiscrepantType
+               Case TestResultType.NotPassed
                   abnormality = True
                   messages.Add(indexResult.Description)
-               Case TestResultType.Verified
+               Case TestResultType.Passed
                   messages.Add("Index verified.")
                Case Else
                   ' This message reports result.Result, the column result, and not
@@ -512,10 +512,10 @@ Public Class DataFieldView
                Case TestResultType.NotFound
                   abnormality = True
                   messages.Add("Foreign key not found.")
-               Case TestResultType.DiscrepantType
+               Case TestResultType.NotPassed
                   abnormality = True
                   messages.Add(fkResult.Description)
-               Case TestResultType.Verified
+               Case TestResultType.Passed
                   messages.Add("Foreign key verified.")
                Case Else
                   ' This message reports result.Result, the column result, and not
@@ -530,9 +530,9 @@ Public Class DataFieldView
       End If
 
       If abnormality Then
-         statusData.SetStatus(DBStatus.Abnormal, String.Join(vbNewLine, messages))
+         statusData.SetStatus(DBStatus.Refuted, String.Join(vbNewLine, messages))
       ElseIf discrepancy Then
-         statusData.SetStatus(DBStatus.DiscrepantIgnored, String.Join(vbNewLine, messages))
+         statusData.SetStatus(DBStatus.NegativeResultIgnored, String.Join(vbNewLine, messages))
       Else
          statusData.SetStatus(DBStatus.Verified, String.Join(vbNewLine, messages))
       End If
@@ -572,7 +572,7 @@ Public Class DataFieldView
          MessageView.Show("No default value defined.", MessageSeverity.Warning)
          Return
       End If
-      Dim result As MessageResult = MessageView.Show("Update field " & DataField.ColumnName & " with default value " & defaultValue.ToString & "?", MessageButtons.YesNo, MessageSeverity.Information)
+      Dim result As MessageResult = MessageView.Show("Update field " & DataField.ColumnName & " with default value " & defaultValue.ToString & "?", MessageButtons.YesNo, MessageSeverity.Info)
       ' Any answer other than No, not only Yes, starts the update.
       If result <> MessageResult.No Then
          ' UpdateNull returns the number of rows that were changed, and that count is shown to
@@ -610,7 +610,7 @@ Public Class DataFieldView
       If DataField.ParentNode.WriteHistory Then
          hasHistoryColumn = DataField.ParentNode.DBAdapter.ColumnExists(DataField.ParentNode.HistoryTableName, DataField.ColumnName)
       End If
-      Me.attachedAccessFieldViews = AppModelView.AccessModelView.GetAttachedAccessFieldViews(DataField)
+      Me.attachedAccessFieldViews = If(AppModelView Is Nothing, New List(Of AccessFieldView), AppModelView.AccessModelView.GetAttachedAccessFieldViews(DataField))
       Me.attachedSelectionFieldViews = GetAttachedSelectionFields()
 
       ' With no columns and no dependent fields, a plain yes/no prompt is enough.
@@ -694,9 +694,9 @@ Public Class DataFieldView
 
       Dim dialogResult As DeleteDBObjectDialogResult = DeleteDBObjectDialogView.ShowDialog(deleteData)
 
-      ' None drops the existing columns and removes the field. DeleteOnly removes the field
+      ' DeleteAndDrop drops the existing columns and removes the field. DeleteOnly removes the field
       ' from the model but keeps the columns. Any other result cancels the deletion.
-      If dialogResult = DeleteDBObjectDialogResult.None Then
+      If dialogResult = DeleteDBObjectDialogResult.DeleteAndDrop Then
          If hasColumn Then
             DBObjectsAdapter.DropColumn(DataField, False)
          End If
@@ -715,6 +715,7 @@ Public Class DataFieldView
    ''' </summary>
    Private Function GetAttachedSelectionFields() As List(Of SelectionFieldView)
       Dim list As New List(Of SelectionFieldView)
+      If AppModelView Is Nothing Then Return list
       For Each selectionListEntry As SelectionListView In AppModelView.SelectionModelView.SelectionListViews
          For Each selectionView As SelectionFieldView In selectionListEntry.SelectionFieldViews
             If selectionView.SelectionField.DataField Is DataField Then

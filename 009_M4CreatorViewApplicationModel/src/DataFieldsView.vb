@@ -71,7 +71,7 @@ Public Class DataFieldsView
 		Dim dataFieldView = New DataFieldView(dataField)
 		DataFieldViews.Add(dataFieldView)
 		Me.Items.Add(dataFieldView)
-		If isNew Then
+		If isNew AndAlso AppModelView IsNot Nothing Then
 			For Each anv In AppModelView.AccessModelView.GetAttachedAccessNodeViews(DataNode)
 				anv.FieldsView.AddAccessField(dataField)
 			Next

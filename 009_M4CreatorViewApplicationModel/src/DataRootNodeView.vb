@@ -8,6 +8,7 @@ Public Class DataRootNodeView
     Public Sub New(dataRootNode As DataRootNode)
         MyBase.New(dataRootNode)
         Me.DataRootNode = dataRootNode
+        _CanMove = True
     End Sub
     ''' <summary>
     ''' Reuses the view's indices on the model list, so both lists must keep the same order.

@@ -3,8 +3,8 @@ Public Class DataViewFunctions
 
 	''' <summary>
 	''' The order of the checks sets the priority when writing history. Both NotNeeded or both
-	''' Unknown come first, then an error on either side, then warning, added and changed. E.g. main
-	''' Warning with history ExistingError gives the exception icon.
+	''' Undefined come first, then an error on either side, then warning, added and changed. E.g. main
+	''' CreationAborted with history Exception gives the exception icon.
 	''' </summary>
 	Public Shared Function GetImageKey(dataModelItem As DataModelItem, writeHistory As Boolean) As String
 		If dataModelItem Is Nothing Then Throw New ArgumentNullException(NameOf(dataModelItem))
@@ -12,19 +12,19 @@ Public Class DataViewFunctions
 			If dataModelItem.StatusMain.Status = DBStatus.NotNeeded AndAlso
 						dataModelItem.StatusHistory.Status = DBStatus.NotNeeded Then
 				Return "StatusNotNeededIcon"
-			ElseIf dataModelItem.StatusMain.Status = DBStatus.Unknown AndAlso
-					  dataModelItem.StatusHistory.Status = DBStatus.Unknown Then
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.Undefined AndAlso
+					  dataModelItem.StatusHistory.Status = DBStatus.Undefined Then
 				Return "StatusUnknownIcon"
-			ElseIf dataModelItem.StatusMain.Status = DBStatus.ExistingError OrElse
-					  dataModelItem.StatusHistory.Status = DBStatus.ExistingError Then
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.Exception OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.Exception Then
 				Return "StatusExceptionIcon"
-			ElseIf dataModelItem.StatusMain.Status = DBStatus.Warning OrElse
-					  dataModelItem.StatusHistory.Status = DBStatus.Warning OrElse
-					  dataModelItem.StatusMain.Status = DBStatus.ExistingWarning OrElse
-					  dataModelItem.StatusHistory.Status = DBStatus.ExistingWarning Then
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.CreationAborted OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.CreationAborted OrElse
+					  dataModelItem.StatusMain.Status = DBStatus.Refuted OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.Refuted Then
 				Return "StatusWarningIcon"
-			ElseIf dataModelItem.StatusMain.Status = DBStatus.NoError OrElse
-					  dataModelItem.StatusHistory.Status = DBStatus.NoError OrElse
+			ElseIf dataModelItem.StatusMain.Status = DBStatus.Added OrElse
+					  dataModelItem.StatusHistory.Status = DBStatus.Added OrElse
 					  dataModelItem.StatusMain.Status = DBStatus.Created OrElse
 					  dataModelItem.StatusHistory.Status = DBStatus.Created Then
 				Return "StatusAddedIcon"
@@ -43,13 +43,13 @@ Public Class DataViewFunctions
 			Select Case dataModelItem.StatusMain.Status
 				Case DBStatus.NotNeeded
 					Return "StatusNotNeededIcon"
-				Case DBStatus.NoError, DBStatus.Created
+				Case DBStatus.Added, DBStatus.Created
 					Return "StatusAddedIcon"
 				Case DBStatus.Changed
 					Return "StatusChangedIcon"
-				Case DBStatus.ExistingWarning, DBStatus.Warning
+				Case DBStatus.Refuted, DBStatus.CreationAborted
 					Return "StatusWarningIcon"
-				Case DBStatus.ExistingError
+				Case DBStatus.Exception
 					Return "StatusExceptionIcon"
 			End Select
 			If dataModelItem.StatusMain.IsStatusOk Then

@@ -31,3 +31,32 @@ Public Class DeleteDBObjectData
 
 
 End Class
+
+Public Enum DeleteDBObjectType
+    Table
+    Column
+End Enum
+
+Public Enum DeleteDBObjectDialogResult
+    DeleteAndDrop
+    DeleteOnly
+    Cancel
+End Enum
+
+Public Interface IDeleteDBObjectDialog
+    ''' <summary>
+    ''' Callers must handle all three results, including Cancel, before changing anything.
+    ''' </summary>
+    Function ShowDialog(deleteDBObjectData As DeleteDBObjectData) As DeleteDBObjectDialogResult
+    Property DeleteDBObjectData As DeleteDBObjectData
+    ReadOnly Property HasAttachedItems As Boolean
+    ReadOnly Property AttachedItems As String
+    ReadOnly Property DeleteItems As String
+    ReadOnly Property DialogHeader As String
+    ReadOnly Property ObjectsToDeleteGroupHeader As String
+    ReadOnly Property DropHeader As String
+    ReadOnly Property RemoveOnlyHeader As String
+    ReadOnly Property WarningMessage As String
+    ReadOnly Property ToDeleteItems As String
+    Property DropDBObject As Boolean
+End Interface

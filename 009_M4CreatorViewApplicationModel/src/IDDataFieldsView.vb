@@ -84,6 +84,7 @@ Public Class IDDataFieldsView
 	End Sub
 
 	Private Sub DeleteAttachedAccessIDFields([field] As DataFieldView)
+		If AppModelView Is Nothing Then Return
 		Dim accessFieldViews = AppModelView.AccessModelView.GetAttachedAccessFieldViews([field].DataField)
 		For Each accessFieldView In accessFieldViews
 			accessFieldView.Delete()

@@ -3,4 +3,5 @@ Public Interface IUpdateIDFieldDialog
     ''' As a Sub, any outcome has to be read back from the passed view.
     ''' </summary>
     Sub ShowDialog(view As UpdateIDFieldView)
+    Property View As UpdateIDFieldView
 End Interface

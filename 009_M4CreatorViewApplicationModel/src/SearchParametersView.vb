@@ -1,5 +1,4 @@
 Imports GALNOTIA.ApplicationModel
-Imports M4.Messaging
 Imports M4View.Common
 Imports M4View.Messaging
 
@@ -100,7 +99,7 @@ Public Class SearchParameterView
   ''' The header is taken from CreatorHeader, so a change there must be passed on as a Header
   ''' change for the tree label to update.
   ''' </summary>
-  Private Sub OnSearchParameterPropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) _
+  Private Sub OnSearchParameterPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) _
  Handles _SearchParameter.PropertyChanged
     Select Case e.PropertyName
       Case "CreatorHeader"

@@ -22,5 +22,7 @@ Public Interface ISelectAppModelItemDialog
     ''' Types of AppModelItems that can be selected.
     ''' </param>
     Function ShowDialog(itemTypes As Generic.List(Of Type), items As Collections.ObjectModel.ObservableCollection(Of AppModelItemView)) As AppModelItem
+
+    ReadOnly Property Items As Collections.ObjectModel.ObservableCollection(Of AppModelItemView)
 End Interface
 End Namespace

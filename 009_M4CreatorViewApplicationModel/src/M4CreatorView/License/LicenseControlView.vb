@@ -154,7 +154,7 @@ Public Class LicenseControlView
         ' Unlike the command handlers, this has no exception handling, so failures reach the
         ' caller.
         If SelectedLicense Is Nothing Then
-            MessageView.Show("No license selected!", M4View.Messaging.MessageButtons.OK, M4View.Messaging.MessageSeverity.Information)
+            MessageView.Show("No license selected!", M4View.Messaging.MessageButtons.OK, M4View.Messaging.MessageSeverity.Info)
             Exit Sub
         End If
 

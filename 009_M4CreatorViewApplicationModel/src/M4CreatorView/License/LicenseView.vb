@@ -61,7 +61,7 @@ Public Class LicenseView
                 Return "License Is Corrupt"
             Else
                 Select Case License.ValidationResult.RegistrationStatus
-                    Case LicenseRegistrationStatus.Unknown
+                    Case LicenseRegistrationStatus.None
                         Return "Unknown"
                     Case LicenseRegistrationStatus.NotFound
                         Return "Not Found"
@@ -69,9 +69,9 @@ Public Class LicenseView
                         Return "Not Required"
                     Case LicenseRegistrationStatus.NotRegistered
                         Return "Not Registered"
-                    Case LicenseRegistrationStatus.DifferentServer
+                    Case LicenseRegistrationStatus.RegisteredForeign
                         Return "Different Server"
-                    Case LicenseRegistrationStatus.Registered
+                    Case LicenseRegistrationStatus.RegisteredSelf
                         Return "Registered"
                     Case Else
                         Throw New UnexpectedTypeException(License.ValidationResult.RegistrationStatus)
@@ -88,19 +88,19 @@ Public Class LicenseView
                 Return MessageStatusColor.Red
             Else
                 Select Case License.ValidationResult.RegistrationStatus
-                    Case LicenseRegistrationStatus.Unknown
-                        Return MessageStatusColor.Yellow
+                    Case LicenseRegistrationStatus.None
+                        Return MessageStatusColor.Orange
                     Case LicenseRegistrationStatus.NotFound
-                        Return MessageStatusColor.Yellow
+                        Return MessageStatusColor.Orange
                     Case LicenseRegistrationStatus.NotRequired
                         Return MessageStatusColor.Green
                     Case LicenseRegistrationStatus.NotRegistered
-                        Return MessageStatusColor.Yellow
-                    Case LicenseRegistrationStatus.DifferentServer
+                        Return MessageStatusColor.Orange
+                    Case LicenseRegistrationStatus.RegisteredForeign
                         ' A different server is the only registration status shown red. The other
                         ' failing statuses are yellow.
                         Return MessageStatusColor.Red
-                    Case LicenseRegistrationStatus.Registered
+                    Case LicenseRegistrationStatus.RegisteredSelf
                         Return MessageStatusColor.Green
                     Case Else
                         Throw New UnexpectedTypeException(License.ValidationResult.RegistrationStatus)
@@ -124,7 +124,7 @@ Public Class LicenseView
                 result = "License has been altered and is invalid."
             Else
                 Select Case License.ValidationResult.RegistrationStatus
-                    Case LicenseRegistrationStatus.Unknown
+                    Case LicenseRegistrationStatus.None
                         result = "Online validation failed and registration status is unknown."
                     Case LicenseRegistrationStatus.NotFound
                         result = "The license was not found on the registration server."
@@ -132,9 +132,9 @@ Public Class LicenseView
                         result = "The license is a multi server license and does not require registration."
                     Case LicenseRegistrationStatus.NotRegistered
                         result = "The license is not registered."
-                    Case LicenseRegistrationStatus.DifferentServer
+                    Case LicenseRegistrationStatus.RegisteredForeign
                         result = "The license is registered for different server."
-                    Case LicenseRegistrationStatus.Registered
+                    Case LicenseRegistrationStatus.RegisteredSelf
                         result = "The license is registered."
                     Case Else
                         Throw New UnexpectedTypeException(License.ValidationResult.RegistrationStatus)
