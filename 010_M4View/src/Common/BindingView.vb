@@ -136,7 +136,7 @@ Namespace Common
     End Property
 
     ''' <summary>
-    ''' CreatorOfModels may always switch. Other app types may choose only while no definition is
+    ''' Creator may always switch. Other app types may choose only while no definition is
     ''' set, so the choice locks once made.
     ''' </summary>
     Public ReadOnly Property CanSelectDB As Boolean
@@ -205,7 +205,7 @@ Namespace Common
     End Property
 
     ''' <summary>
-    ''' The three CreatorOfModels pages share this exact condition. Keep them aligned with the one
+    ''' The three Creator pages share this exact condition. Keep them aligned with the one
     ''' raised in RaiseChanges.
     ''' </summary>
     Public ReadOnly Property CanShowAppDBObjects As Boolean

@@ -422,7 +422,7 @@ Public Class MessageData
     Public ReadOnly Property ExceptionSeverity As ExceptionSeverity
         Get
             Select Case DisplaySeverity
-                ' Attention has no ExceptionSeverity of its own and is logged as Information.
+                ' Attention has no ExceptionSeverity of its own and is logged as Info.
                 Case MessageSeverity.Info, MessageSeverity.Attention
                     Return ExceptionSeverity.Info
                 Case MessageSeverity.Warning
