@@ -84,9 +84,10 @@ Public Class AppControler
             Case MainControlType.ClientControl
                 ShowPage(GetClientPage())
             Case MainControlType.StartControl
-                ' Asked for once the terms are accepted: the start goes on to the database.
+                ' Asked for once the terms are accepted: the start goes on to the database, after
+                ' this request has moved the menu check.
                 If M4App.DBDefinition Is Nothing Then
-                    ShowFirstPage()
+                    mainWindow.Dispatcher.BeginInvoke(New Action(AddressOf ShowFirstPage))
                 Else
                     ShowPage(New StartControl)
                 End If
