@@ -23,6 +23,7 @@ Public Class AppModelTests
         Dim readPermission = permit.AddNewPermission(ProcessType.Read)
         readPermission.PermissionType = PermissionType.Roles
         readPermission.PermissionRoles.Roles.Add(role)
+        readPermission.PermissionTypeOnNoRoleMatch = RolePermissionType.No
         model.NewsGroups.AddNewNewsGroup(model.NewsGroups, "General")
         model.ComponentModel.AddNewDefinition("Customers")
         Return model
