@@ -1,12 +1,10 @@
-Imports System.Data.Common
 Imports System.ComponentModel
 Imports MySql.Data.MySqlClient
 Imports Microsoft.VisualBasic.FileIO
 Imports GALNOTIA.Exceptions
 Imports GALNOTIA.DBInterface
 Imports GALNOTIA.ApplicationModel
-Imports M4.M4App
-Imports M4.ToolAccess
+Imports GALNOTIA.M4App
 
 Partial Friend Class DBAdapter
    Implements IDBAdapter, IDisposable
@@ -200,7 +198,7 @@ Partial Friend Class DBAdapter
          ' TimeSpan values are passed as text and parsed invariantly, for example "01:30:00"
          ' becomes 1 h 30 min. A text that does not parse throws FormatException here, before any
          ' connection is opened.
-         If Parameter.DataType = DataType.TimeSpan AndAlso Parameter.Value IsNot Nothing Then
+         If Parameter.DataType = DataType.TimeData AndAlso Parameter.Value IsNot Nothing Then
             myParameter.Value = TimeSpan.Parse(Parameter.Value.ToString(), InvariantCulture)
          Else
             myParameter.Value = Parameter.Value
@@ -215,24 +213,24 @@ Partial Friend Class DBAdapter
 
    Private Function GetMyDBType(ByVal dataType As DataType, ByVal size As Long) As MySqlDbType
       Select Case dataType
-         Case DataType.AutoIncrement
+         Case DataType.AutoIncrementData
             GetMyDBType = MySqlDbType.Int64
-         Case DataType.Bool
+         Case DataType.BooleanData
             ' Bool parameters are sent as BIT, while columns are created as TINYINT(1).
             GetMyDBType = MySqlDbType.Bit
-         Case DataType.DateTime
+         Case DataType.DateTimeData
             GetMyDBType = MySqlDbType.DateTime
-         Case DataType.Date
+         Case DataType.DateData
             GetMyDBType = MySqlDbType.Date
-         Case DataType.TimeSpan
+         Case DataType.TimeData
             GetMyDBType = MySqlDbType.Time
-         Case DataType.Decimal
+         Case DataType.DecimalData
             GetMyDBType = MySqlDbType.Decimal
-         Case DataType.Guid
+         Case DataType.GUIDData
             GetMyDBType = MySqlDbType.Guid
-         Case DataType.Long
+         Case DataType.IntegerData
             GetMyDBType = MySqlDbType.Int64
-         Case DataType.String
+         Case DataType.StringData
             ' The parameter type grows with the declared size. For example, 200 gives VarString,
             ' 300 gives Text, 100000 gives MediumText, and 6000000 gives LongText.
             Select Case size
@@ -245,7 +243,7 @@ Partial Friend Class DBAdapter
                Case Else
                   GetMyDBType = MySqlDbType.LongText
             End Select
-         Case DataType.WideString
+         Case DataType.ImagePathData
             GetMyDBType = MySqlDbType.VarString
          Case Else
             Throw New UnexpectedDataTypeException(dataType)
@@ -386,12 +384,12 @@ Partial Friend Class DBAdapter
       command.CommandText = sql
 
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_NAME"
       parameter.Value = tableName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_SCHEMA"
       parameter.Value = Me.DBDefinition.SchemaName
       command.Parameters.Add(parameter)
@@ -485,23 +483,23 @@ Partial Friend Class DBAdapter
 
       messages = New List(Of String)
       If columnInfo Is Nothing Then
-         Return New TestResult(TestResultType.CreateAction, "Column does Not exist.")
+         Return New TestResult(TestResultType.NotFound, "Column does Not exist.")
       Else
          Select Case columnData.DataField.DataType
-            Case DataType.AutoIncrement
+            Case DataType.AutoIncrementData
                ' Autoincrement column
                If columnInfo.EXTRA <> "auto_increment" Then messages.Add("Data type Is Not auto increment.")
             ' Only the base type is checked, not the display width in TINYINT(1).
-            Case DataType.Bool
+            Case DataType.BooleanData
                ' tinyint(1)
                If columnInfo.DATA_TYPE <> "tinyint" Then messages.Add("Data type Is Not tinyint.")
-            Case DataType.DateTime
+            Case DataType.DateTimeData
                If columnInfo.DATA_TYPE <> "datetime" Then messages.Add("Data type is not datetime.")
-            Case DataType.Date
+            Case DataType.DateData
                If columnInfo.DATA_TYPE <> "date" Then messages.Add("Data type is not date.")
-            Case DataType.TimeSpan
+            Case DataType.TimeData
                If columnInfo.DATA_TYPE <> "time" Then messages.Add("Data type is not time.")
-            Case DataType.Decimal
+            Case DataType.DecimalData
                If columnInfo.DATA_TYPE <> "decimal" Then
                   messages.Add("Data type is not decimal.")
                Else
@@ -515,7 +513,7 @@ Partial Friend Class DBAdapter
                                   & " Current decimal places: " & columnInfo.NUMERIC_SCALE.ToString(CurrentCulture))
                   End If
                End If
-            Case DataType.Guid
+            Case DataType.GUIDData
                ' Check column type
                If columnInfo.DATA_TYPE <> "char" Then
                   messages.Add("Data type for guid is not char.")
@@ -524,7 +522,7 @@ Partial Friend Class DBAdapter
                                & "Required length: 36" _
                                & " Current length: " & columnInfo.CHARACTER_MAXIMUM_LENGTH)
                End If
-            Case DataType.Long
+            Case DataType.IntegerData
                integerProperties = CType(columnData.DataField.DataProperties, IntegerProperties)
                ' This must stay in step with the rule in GetColumnType. Integers need bigint once
                ' the range leaves ±Integer.MaxValue. MinValue is compared against -2147483647, so
@@ -538,7 +536,7 @@ Partial Friend Class DBAdapter
                      messages.Add("Data type is not int.")
                   End If
                End If
-            Case DataType.String
+            Case DataType.StringData
                stringProperties = CType(columnData.DataField.DataProperties, StringProperties)
                Select Case stringProperties.MaxLength
                   Case Is <= MaxLengthVarChar
@@ -563,7 +561,7 @@ Partial Friend Class DBAdapter
                         messages.Add("Data type is not longtext.")
                      End If
                End Select
-            Case DataType.WideString
+            Case DataType.ImagePathData
                If columnInfo.DATA_TYPE <> "varchar" OrElse columnInfo.CHARACTER_SET_NAME <> "utf8" Then
                   messages.Add("Data type is not nvarchar.")
                ElseIf columnInfo.CHARACTER_MAXIMUM_LENGTH <> columnData.DataField.DataProperties.Size Then
@@ -575,20 +573,20 @@ Partial Friend Class DBAdapter
          End Select
          ' GUID columns get their new-GUID default from a trigger rather than COLUMN_DEFAULT, so
          ' here the trigger's presence is checked instead of the default value.
-         If columnData.DataField.DataType = DataType.Guid Then
+         If columnData.DataField.DataType = DataType.GUIDData Then
             Dim guidProperties As GuidProperties
 
             guidProperties = CType(columnData.DataField.DataProperties, GuidProperties)
-            Dim triggerExists As Boolean = Me.TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger))
+            Dim triggerExists As Boolean = Me.TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.Trigger))
             If guidProperties.NewGuidIsDefaultValue Then
                If Not triggerExists Then
                   messages.Add("New Guid is defined as default value, but trigger " &
-                               columnData.Identifier(IdentifierType.CreateGuidTrigger) & " to set new Guid was not found.")
+                               columnData.Identifier(IdentifierType.Trigger) & " to set new Guid was not found.")
                End If
             Else
                If triggerExists Then
                   messages.Add("New Guid is not defined as default value, but trigger " &
-                               columnData.Identifier(IdentifierType.CreateGuidTrigger) & " to set new Guid was found.")
+                               columnData.Identifier(IdentifierType.Trigger) & " to set new Guid was found.")
                End If
             End If
          Else
@@ -607,9 +605,9 @@ Partial Friend Class DBAdapter
             If columnInfo.IsNullable Then messages.Add("Not nullable defined, but column is nullable.")
          End If
          If messages.Count = 0 Then
-            Return New TestResult(TestResultType.OK, "Column matches definition.")
+            Return New TestResult(TestResultType.Passed, "Column matches definition.")
          Else
-            Return New TestResult(TestResultType.ConfigureAction, String.Join(vbCrLf, messages))
+            Return New TestResult(TestResultType.NotPassed, String.Join(vbCrLf, messages))
          End If
       End If
    End Function
@@ -619,7 +617,7 @@ Partial Friend Class DBAdapter
       If columnData.DataField.DefaultValue IsNot Nothing AndAlso columnData.DataField.DefaultValue.ToString() <> "" Then
          ' Fixed default value
          Select Case columnData.DataField.DataType
-            Case DataType.Bool
+            Case DataType.BooleanData
                ' DirectCast requires the default to be a boxed Boolean. Any other type throws
                ' InvalidCastException.
                If DirectCast(columnData.DataField.DefaultValue, Boolean) Then
@@ -627,13 +625,13 @@ Partial Friend Class DBAdapter
                Else
                   Return "0"
                End If
-            Case DataType.Long
+            Case DataType.IntegerData
                Return (Convert.ToInt64(columnData.DataField.DefaultValue)).ToString(InvariantCulture)
-            Case DataType.Decimal
-               ' Invariant formatting always uses "." as the decimal separator, so 12.5 becomes
-               ' "12.5" and never "12,5".
-               Return (CDec(columnData.DataField.DefaultValue)).ToString(InvariantCulture)
-            Case DataType.DateTime
+            Case DataType.DecimalData
+               ' Invariant formatting with the defined decimal places, as the server reports it:
+               ' 12.5 with 2 decimals becomes "12.50" and never "12,50".
+               Return (CDec(columnData.DataField.DefaultValue)).ToString("F" & CType(columnData.DataField.DataProperties, DecimalProperties).Decimals, InvariantCulture)
+            Case DataType.DateTimeData
                Dim dateValue As Date = CDate(columnData.DataField.DefaultValue)
                If addStringDelimiter Then
                   ' The separators are escaped so they stay literal whatever the current culture,
@@ -642,17 +640,21 @@ Partial Friend Class DBAdapter
                Else
                   Return dateValue.ToString("yyyy\-MM\-dd\ HH\:mm\:ss")
                End If
-            Case DataType.Date
+            Case DataType.DateData
                Dim dateValue As Date = CDate(columnData.DataField.DefaultValue)
                If addStringDelimiter Then
                   Return "'" & dateValue.ToString("yyyy\-MM\-dd") & "'"
                Else
                   Return dateValue.ToString("yyyy\-MM\-dd")
                End If
-            Case DataType.TimeSpan
+            Case DataType.TimeData
                Dim timeValue As TimeSpan = TimeSpan.Parse(columnData.DataField.DefaultValue.ToString())
-               Return "'" & timeValue.ToString("hh\:mm\:ss") & "'"
-            Case DataType.String, DataType.WideString
+               If addStringDelimiter Then
+                  Return "'" & timeValue.ToString("hh\:mm\:ss") & "'"
+               Else
+                  Return timeValue.ToString("hh\:mm\:ss")
+               End If
+            Case DataType.StringData, DataType.ImagePathData
                If addStringDelimiter Then
                   Return "'" & columnData.DataField.DefaultValue.ToString() & "'"
                Else
@@ -664,7 +666,7 @@ Partial Friend Class DBAdapter
          End Select
       Else
          ' No fixed default value
-         If columnData.DataField.DataType = DataType.DateTime OrElse columnData.DataField.DataType = DataType.Date Then
+         If columnData.DataField.DataType = DataType.DateTimeData OrElse columnData.DataField.DataType = DataType.DateData Then
             If CType(columnData.DataField.DataProperties, DateProperties).SystemDateIsDefaultValue Then
                ' SystemDate is default
                Return "CURRENT_TIMESTAMP"
@@ -710,17 +712,17 @@ Partial Friend Class DBAdapter
       command.CommandText = sql
 
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_SCHEMA"
       parameter.Value = Me.DBDefinition.SchemaName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_NAME"
       parameter.Value = tableName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@COLUMN_NAME"
       parameter.Value = columnName
       command.Parameters.Add(parameter)
@@ -737,11 +739,20 @@ Partial Friend Class DBAdapter
             ' VerifyColumn do not depend on how the server spells them.
             columnInfo2.DATA_TYPE = dataRow2.Item("DATA_TYPE").ToString().ToLower(InvariantCulture)
             columnInfo2.COLUMN_DEFAULT = dataRow2.Item("COLUMN_DEFAULT").ToString()
+            ' MariaDB reports a missing default as NULL, quotes literal defaults and writes
+            ' current_timestamp(); they are read in MySQL's plain form.
+            If columnInfo2.COLUMN_DEFAULT = "NULL" Then columnInfo2.COLUMN_DEFAULT = ""
+            If columnInfo2.COLUMN_DEFAULT.Length > 1 AndAlso columnInfo2.COLUMN_DEFAULT.StartsWith("'") AndAlso columnInfo2.COLUMN_DEFAULT.EndsWith("'") Then
+               columnInfo2.COLUMN_DEFAULT = columnInfo2.COLUMN_DEFAULT.Substring(1, columnInfo2.COLUMN_DEFAULT.Length - 2).Replace("''", "'")
+            End If
+            If columnInfo2.COLUMN_DEFAULT = "current_timestamp()" Then columnInfo2.COLUMN_DEFAULT = "CURRENT_TIMESTAMP"
             If dataRow2.Item("IS_NULLABLE").ToString().ToUpper(InvariantCulture) = "YES" Then
                columnInfo2.IsNullable = True
             End If
             columnInfo2.EXTRA = dataRow2.Item("EXTRA").ToString().ToLower(InvariantCulture)
             columnInfo2.CHARACTER_SET_NAME = dataRow2.Item("CHARACTER_SET_NAME").ToString().ToLower(InvariantCulture)
+            ' MariaDB 10.6+ and MySQL 8.0.30+ name NVARCHAR's character set utf8mb3.
+            If columnInfo2.CHARACTER_SET_NAME = "utf8mb3" Then columnInfo2.CHARACTER_SET_NAME = "utf8"
             ' DBNull lengths, precisions and scales read as 0, for example the length of a numeric
             ' column.
             If dataRow2.Item("CHARACTER_MAXIMUM_LENGTH") Is DBNull.Value Then
@@ -773,7 +784,7 @@ Partial Friend Class DBAdapter
       Dim whQUOTE As String = LeftQuote
       Dim whQUOTEc As String = RightQuote
 
-      If columnData.DataField.DataType = DataType.Guid Then
+      If columnData.DataField.DataType = DataType.GUIDData Then
          guidIsDefault = CType(columnData.DataField.DataProperties, GuidProperties).NewGuidIsDefaultValue
       End If
       columnDefinition = GetColumnType(columnData, guidIsDefault)
@@ -790,7 +801,7 @@ Partial Friend Class DBAdapter
       ' created nullable (skipNotNull = guidIsDefault) so existing rows can be added without a
       ' value. Then the trigger is set, NULLs are filled with UUID(), and only then is NOT NULL
       ' applied. Changing this order makes the NOT NULL step meet NULL rows.
-      If columnData.DataField.DataType = DataType.Guid Then
+      If columnData.DataField.DataType = DataType.GUIDData Then
          If guidIsDefault Then
             ' Default value is a new GUID
             SetGUIDTrigger(columnData)
@@ -800,8 +811,8 @@ Partial Friend Class DBAdapter
             End If
          Else
             ' Default value is not a new GUID
-            If TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger)) Then
-               DropTrigger(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger))
+            If TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.Trigger)) Then
+               DropTrigger(columnData.TableName, columnData.Identifier(IdentifierType.Trigger))
             End If
          End If
       End If
@@ -810,7 +821,7 @@ Partial Friend Class DBAdapter
    Private Sub IDBAdapter_AlterColumn(columnData As ColumnData) Implements IDBAdapter.AlterColumn
       Dim guidIsDefault As Boolean
 
-      If columnData.DataField.DataType = DataType.Guid Then
+      If columnData.DataField.DataType = DataType.GUIDData Then
          guidIsDefault = CType(columnData.DataField.DataProperties, GuidProperties).NewGuidIsDefaultValue
       End If
 
@@ -823,12 +834,12 @@ Partial Friend Class DBAdapter
       ' This runs after the NULL fill so the NOT NULL change meets no NULL rows. The trigger is
       ' set afterwards so it belongs to the final column.
       SetColumnTypeAndNull(columnData)
-      If columnData.DataField.DataType = DataType.Guid Then
+      If columnData.DataField.DataType = DataType.GUIDData Then
          If guidIsDefault Then
             SetGUIDTrigger(columnData)
          Else
-            If TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger)) Then
-               DropTrigger(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger))
+            If TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.Trigger)) Then
+               DropTrigger(columnData.TableName, columnData.Identifier(IdentifierType.Trigger))
             End If
          End If
       End If
@@ -863,26 +874,26 @@ Partial Friend Class DBAdapter
       Dim defaultValue As String
 
       Select Case columnData.DataField.DataType
-         Case DataType.AutoIncrement
+         Case DataType.AutoIncrementData
             ' The AUTO_INCREMENT column is also made the primary key, so a table can hold only one
             ' such column.
             GetColumnType = "INT AUTO_INCREMENT PRIMARY KEY"
-         Case DataType.Bool
+         Case DataType.BooleanData
             GetColumnType = "TINYINT(1)"
-         Case DataType.DateTime
+         Case DataType.DateTimeData
             GetColumnType = "DATETIME"
-         Case DataType.Date
+         Case DataType.DateData
             GetColumnType = "DATE"
-         Case DataType.TimeSpan
+         Case DataType.TimeData
             GetColumnType = "TIME"
-         Case DataType.Decimal
+         Case DataType.DecimalData
             decimalProperties = CType(columnData.DataField.DataProperties, DecimalProperties)
             GetColumnType = "DECIMAL(" _
                            & decimalProperties.Size.ToString(InvariantCulture) & "," _
                            & decimalProperties.Decimals.ToString(InvariantCulture) & ")"
-         Case DataType.Guid
+         Case DataType.GUIDData
             GetColumnType = "CHAR(36)"
-         Case DataType.Long
+         Case DataType.IntegerData
             integerProperties = CType(columnData.DataField.DataProperties, IntegerProperties)
             ' This must match the check in VerifyColumn. For example, MaxValue 3000000000 gives
             ' BIGINT, and a range of -1000..1000 gives INT.
@@ -891,7 +902,7 @@ Partial Friend Class DBAdapter
             Else
                GetColumnType = "INT"
             End If
-         Case DataType.String
+         Case DataType.StringData
             stringProperties = CType(columnData.DataField.DataProperties, StringProperties)
             Select Case stringProperties.MaxLength
                Case Is <= MaxLengthVarChar
@@ -905,7 +916,7 @@ Partial Friend Class DBAdapter
                Case Else
                   GetColumnType = "LONGTEXT"
             End Select
-         Case DataType.WideString
+         Case DataType.ImagePathData
             GetColumnType = "NVARCHAR(" & columnData.DataField.DataProperties.Size & ")"
          Case Else
             Throw New UnexpectedDataTypeException(columnData.DataField.DataType)
@@ -929,15 +940,14 @@ Partial Friend Class DBAdapter
 
       ' Any existing trigger is dropped and recreated, so repeated calls leave exactly one current
       ' version instead of failing on a duplicate name.
-      If TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger)) Then
-         DropTrigger(columnData.TableName, columnData.Identifier(IdentifierType.CreateGuidTrigger))
+      If TriggerExists(columnData.TableName, columnData.Identifier(IdentifierType.Trigger)) Then
+         DropTrigger(columnData.TableName, columnData.Identifier(IdentifierType.Trigger))
       End If
-      sql = "CREATE TRIGGER " & columnData.Identifier(IdentifierType.CreateGuidTrigger)
+      sql = "CREATE TRIGGER " & columnData.Identifier(IdentifierType.Trigger)
       sql &= vbCrLf & "BEFORE INSERT ON " & columnData.QuotedTableName
       sql &= vbCrLf & "FOR EACH ROW"
-      ' UUID() is assigned unconditionally, so any value supplied in the INSERT is replaced by a
-      ' new GUID.
-      sql &= vbCrLf & "SET NEW." & columnData.DataField.QuotedColumnName & " = UUID();"
+      ' UUID() is assigned only when the INSERT supplies no value, so a given GUID is kept.
+      sql &= vbCrLf & "IF NEW." & columnData.DataField.QuotedColumnName & " IS NULL THEN SET NEW." & columnData.DataField.QuotedColumnName & " = UUID(); END IF;"
       Execute(sql)
    End Sub
 
@@ -978,7 +988,7 @@ Partial Friend Class DBAdapter
       Next
 
       Select Case triggerType
-         Case TriggerType.Create
+         Case TriggerType.Insert
             triggerTypeText = "INSERT"
          Case TriggerType.Update
             triggerTypeText = "UPDATE"
@@ -1055,22 +1065,22 @@ Partial Friend Class DBAdapter
       command.CommandText = sql
 
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@INDEX_NAME"
       parameter.Value = indexName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_SCHEMA"
       parameter.Value = Me.DBDefinition.SchemaName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_NAME"
       parameter.Value = tableName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@COLUMN_NAME"
       parameter.Value = columnName
       command.Parameters.Add(parameter)
@@ -1100,7 +1110,7 @@ Partial Friend Class DBAdapter
       command.CommandText = sql
 
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@INDEX_NAME"
       ' MySQL always names a primary key index PRIMARY, whatever name the model gives it.
       If columnData.IndexType = IndexType.PrimaryKey Then
@@ -1110,17 +1120,17 @@ Partial Friend Class DBAdapter
       End If
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_SCHEMA"
       parameter.Value = Me.DBDefinition.SchemaName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TABLE_NAME"
       parameter.Value = columnData.TableName
       command.Parameters.Add(parameter)
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@COLUMN_NAME"
       parameter.Value = columnData.DataField.ColumnName
       command.Parameters.Add(parameter)
@@ -1130,21 +1140,21 @@ Partial Friend Class DBAdapter
       ' yields exactly one row.
       Select Case dataTable2.Rows.Count
          Case 0
-            Return New TestResult(TestResultType.CreateAction, "Index does not exist")
+            Return New TestResult(TestResultType.NotFound, "Index does not exist")
          Case 1
-            If columnData.IndexType = IndexType.Index Then
+            If columnData.IndexType = IndexType.NotUnique Then
                ' Index
                If dataTable2.Rows(0).Item("NON_UNIQUE").ToString() = "1" Then
-                  Return New TestResult(TestResultType.OK, "Valid index found")
+                  Return New TestResult(TestResultType.Passed, "Valid index found")
                Else
-                  Return New TestResult(TestResultType.ConfigureAction, "Invalid index found. Created index is unique")
+                  Return New TestResult(TestResultType.NotPassed, "Invalid index found. Created index is unique")
                End If
             Else
                ' Unique index
                If dataTable2.Rows(0).Item("NON_UNIQUE").ToString() = "0" Then
-                  Return New TestResult(TestResultType.OK, "Valid index found")
+                  Return New TestResult(TestResultType.Passed, "Valid index found")
                Else
-                  Return New TestResult(TestResultType.ConfigureAction, "Invalid index found. Created index is not unique")
+                  Return New TestResult(TestResultType.NotPassed, "Invalid index found. Created index is not unique")
                End If
             End If
          Case Else
@@ -1164,7 +1174,7 @@ Partial Friend Class DBAdapter
             sql &= $"{vbCrLf}ADD PRIMARY KEY ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc});"
          Case IndexType.Unique
             sql &= $"{vbCrLf}ADD UNIQUE INDEX {whQUOTE}{columnData.IndexName}{whQUOTEc} ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc});"
-         Case IndexType.Index
+         Case IndexType.NotUnique
             sql &= $"{vbCrLf}ADD INDEX {whQUOTE}{columnData.IndexName}{whQUOTEc} USING BTREE ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc});"
       End Select
       Execute(sql)
@@ -1209,14 +1219,14 @@ Partial Friend Class DBAdapter
       Dim foreignKeyInfo As ForeignKeyInfo
       Dim messages As List(Of String)
 
-      foreignKeyInfo = GetForeignKeyInfo(idColumnData.Identifier(IdentifierType.ForeignKeyConstraint))
+      foreignKeyInfo = GetForeignKeyInfo(idColumnData.Identifier(IdentifierType.ForeignKey))
       messages = New List(Of String)
       If foreignKeyInfo Is Nothing Then
-         Return New TestResult(TestResultType.CreateAction, "ForeignKey does not exist")
+         Return New TestResult(TestResultType.NotFound, "ForeignKey does not exist")
       Else
          ' Only Restrict and Cascade are checked. Any other rule passes without a message.
          Select Case idColumnData.IDDataField.ForeignKeyUpdateRule
-            Case ForeignKey.Restrict
+            Case ForeignKey.Restricted
                If foreignKeyInfo.UPDATE_RULE <> "RESTRICT" Then
                   messages.Add("Incorrect update rule: " & foreignKeyInfo.UPDATE_RULE)
                End If
@@ -1226,7 +1236,7 @@ Partial Friend Class DBAdapter
                End If
          End Select
          Select Case idColumnData.IDDataField.ForeignKeyDeleteRule
-            Case ForeignKey.Restrict
+            Case ForeignKey.Restricted
                If foreignKeyInfo.DELETE_RULE <> "RESTRICT" Then
                   messages.Add("Incorrect delete rule: " & foreignKeyInfo.DELETE_RULE)
                End If
@@ -1236,9 +1246,9 @@ Partial Friend Class DBAdapter
                End If
          End Select
          If messages.Count = 0 Then
-            Return New TestResult(TestResultType.OK, "Foreign key matches definition.")
+            Return New TestResult(TestResultType.Passed, "Foreign key matches definition.")
          Else
-            Return New TestResult(TestResultType.ConfigureAction, String.Join(vbCrLf, messages))
+            Return New TestResult(TestResultType.NotPassed, String.Join(vbCrLf, messages))
          End If
       End If
    End Function
@@ -1269,7 +1279,7 @@ Partial Friend Class DBAdapter
       command.CommandText = sql
 
       parameter = New Parameter()
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@CONSTRAINT_NAME"
       parameter.Value = keyName
       command.Parameters.Add(parameter)
@@ -1305,18 +1315,18 @@ Partial Friend Class DBAdapter
       End If
 
       sql = "ALTER TABLE " & whQUOTE & idColumnData.TableName & whQUOTEC
-      sql &= vbCrLf & "ADD CONSTRAINT " & whQUOTE & idColumnData.Identifier(IdentifierType.ForeignKeyConstraint) & whQUOTEC
+      sql &= vbCrLf & "ADD CONSTRAINT " & whQUOTE & idColumnData.Identifier(IdentifierType.ForeignKey) & whQUOTEC
       sql &= vbCrLf & "FOREIGN KEY (" & whQUOTE & idColumnData.DataField.ColumnName & whQUOTEC & ")"
       sql &= vbCrLf & "REFERENCES " & whQUOTE & idColumnData.ForeignTableName & whQUOTEC _
          & " (" & whQUOTE & idColumnData.ForeignColumnName & whQUOTEC & ")"
       Select Case idColumnData.IDDataField.ForeignKeyDeleteRule
-         Case ForeignKey.Restrict
+         Case ForeignKey.Restricted
             sql &= vbCrLf & "ON DELETE RESTRICT"
          Case ForeignKey.Cascade
             sql &= vbCrLf & "ON DELETE CASCADE"
       End Select
       Select Case idColumnData.IDDataField.ForeignKeyUpdateRule
-         Case ForeignKey.Restrict
+         Case ForeignKey.Restricted
             sql &= vbCrLf & "ON UPDATE RESTRICT"
          Case ForeignKey.Cascade
             sql &= vbCrLf & "ON UPDATE CASCADE"
@@ -1337,7 +1347,7 @@ Partial Friend Class DBAdapter
       whQUOTEC = RightQuote
 
       sql = "ALTER TABLE " & whQUOTE & idColumnData.TableName & whQUOTEC
-      sql &= vbCrLf & "DROP FOREIGN KEY " & whQUOTE & idColumnData.Identifier(IdentifierType.ForeignKeyConstraint) & whQUOTEC & ";"
+      sql &= vbCrLf & "DROP FOREIGN KEY " & whQUOTE & idColumnData.Identifier(IdentifierType.ForeignKey) & whQUOTEC & ";"
 
       command = New DBCommand(sql)
       Execute(command)
@@ -1360,17 +1370,17 @@ Partial Friend Class DBAdapter
       command.CommandText = sql
 
       parameter = New Parameter
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@SchemaName"
       parameter.Value = DBDefinition.SchemaName
       command.Parameters.Add(parameter)
       parameter = New Parameter
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TableName"
       parameter.Value = tableName
       command.Parameters.Add(parameter)
       parameter = New Parameter
-      parameter.DataType = DataType.String
+      parameter.DataType = DataType.StringData
       parameter.Name = "@TriggerName"
       parameter.Value = triggerName
       command.Parameters.Add(parameter)
@@ -1394,15 +1404,15 @@ Partial Friend Class DBAdapter
    Private Sub DropM4IdentifierObjects(idColumnData As IDColumnData) Implements IDBAdapter.DropM4IdentifierObjects
       ' The foreign key is dropped before the column index because MySQL refuses to drop an index
       ' that a foreign key constraint still needs.
-      If GetForeignKeyInfo(idColumnData.Identifier(IdentifierType.ForeignKeyConstraint)) IsNot Nothing Then
+      If GetForeignKeyInfo(idColumnData.Identifier(IdentifierType.ForeignKey)) IsNot Nothing Then
          DropForeignKey(idColumnData)
       End If
       DropM4IdentifierObjects(DirectCast(idColumnData, ColumnData))
    End Sub
 
    Private Sub DropM4IdentifierObjects(columnData As ColumnData) Implements IDBAdapter.DropM4IdentifierObjects
-      If ColumnIndexExists(columnData.Identifier(IdentifierType.ColumnIndex), columnData.TableName, columnData.DataField.ColumnName) Then
-         DropColumnIndex(columnData.Identifier(IdentifierType.ColumnIndex), columnData.TableName, columnData.DataField.ColumnName)
+      If ColumnIndexExists(columnData.Identifier(IdentifierType.Index), columnData.TableName, columnData.DataField.ColumnName) Then
+         DropColumnIndex(columnData.Identifier(IdentifierType.Index), columnData.TableName, columnData.DataField.ColumnName)
       End If
 
    End Sub
@@ -1457,7 +1467,7 @@ Partial Friend Class DBAdapter
          myConnection = New MySqlConnection(Me.connectionString)
          myConnection.Open()
       Catch ex As Exception
-         Return New TestResult(TestResultType.ConfigureAction, "Open connection failed.",
+         Return New TestResult(TestResultType.NotPassed, "Open connection failed.",
                                "Exception message: " & ex.Message)
       Finally
          If myConnection IsNot Nothing Then
@@ -1467,11 +1477,12 @@ Partial Friend Class DBAdapter
 
       Try
          myConnection = New MySqlConnection(Me.connectionString)
-         myConnection.Ping()
-         Return New TestResult(TestResultType.OK, "Connection test passed.",
+         myConnection.Open()
+         If Not myConnection.Ping() Then Throw New StandardException("Ping returned False.")
+         Return New TestResult(TestResultType.Passed, "Connection test passed.",
                                "Open connection and ping successfully completed.")
       Catch ex As Exception
-         Return New TestResult(TestResultType.ConfigureAction, "Connection ping failed.",
+         Return New TestResult(TestResultType.NotPassed, "Connection ping failed.",
                                "Open connection successfully completed." & vbCrLf _
                                & "Connection ping failed." & vbCrLf _
                                & vbCrLf _

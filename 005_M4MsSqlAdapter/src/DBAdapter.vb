@@ -182,12 +182,14 @@ Partial Friend Class DBAdapter
         msCommand.CommandText = command.CommandText
         msCommand.CommandType = command.CommandType
         msCommand.CommandTimeout = command.CommandTimeout
+        ' Inside a transaction SqlClient runs a command only with the connection's transaction.
+        If transConn IsNot Nothing Then msCommand.Transaction = transConn.Transaction
         Dim msParameter As SqlClient.SqlParameter
         For Each parameter As DBInterface.Parameter In command.Parameters
             msParameter = New SqlClient.SqlParameter
             msParameter.Direction = parameter.Direction
             ' Data type TimeSpan is passed as string value like '9:00:00'.
-            If parameter.DataType = ApplicationModel.DataType.Time AndAlso parameter.Value IsNot Nothing Then
+            If parameter.DataType = ApplicationModel.DataType.TimeData AndAlso parameter.Value IsNot Nothing Then
                 msParameter.Value = TimeSpan.Parse(parameter.Value.ToString(), M4App.InvariantCulture)
             ElseIf parameter.Value Is Nothing Then
                 msParameter.Value = DBNull.Value
@@ -202,29 +204,29 @@ Partial Friend Class DBAdapter
         Return msCommand
     End Function
 
-    Private Function GetMsDBType(dataType As DataType, size As Long) As SqlClient.SqlDbType
-        Dim msDataType As SqlClient.SqlDbType
+    Private Function GetMsDBType(dataType As DataType, size As Long) As SqlDbType
+        Dim msDataType As SqlDbType
         Select Case dataType
             ' Autoincrement and Integer are both sent as bigint, whatever the width of the column.
-            Case DataType.Autoincrement
+            Case DataType.AutoIncrementData
                 msDataType = SqlDbType.BigInt
-            Case DataType.Bool
+            Case DataType.BooleanData
                 msDataType = SqlDbType.Bit
-            Case DataType.DateTime
+            Case DataType.DateTimeData
                 msDataType = SqlDbType.DateTime
-            Case DataType.[Date]
+            Case DataType.DateData
                 msDataType = SqlDbType.Date
-            Case DataType.Time
+            Case DataType.TimeData
                 msDataType = SqlDbType.Time
-            Case DataType.Decimal
+            Case DataType.DecimalData
                 msDataType = SqlDbType.Decimal
-            Case DataType.Guid
+            Case DataType.GUIDData
                 msDataType = SqlDbType.UniqueIdentifier
-            Case DataType.Integer
+            Case DataType.IntegerData
                 msDataType = SqlDbType.BigInt
-            Case DataType.[String]
+            Case DataType.StringData
                 msDataType = SqlDbType.NVarChar
-            Case DataType.Password
+            Case DataType.ImagePathData
                 msDataType = SqlDbType.VarChar
             Case Else
                 Throw New UnexpectedDataTypeException(dataType)
@@ -341,13 +343,13 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@TABLE_NAME"
         parameter.Value = tableName
         command.Parameters.Add(parameter)
 
         parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@TABLE_CATALOG"
         parameter.Value = DBDefinition.SchemaName
         command.Parameters.Add(parameter)
@@ -450,32 +452,32 @@ Partial Friend Class DBAdapter
         Dim errorList As New List(Of String)
 
         If colInfo Is Nothing Then
-            Return New TestResult(TestResultType.Missing, "Column does not exist.")
+            Return New TestResult(TestResultType.NotFound, "Column does not exist.")
         End If
 
         Dim def As String
         Select Case columnData.DataField.DataType
-            Case DataType.Autoincrement
+            Case DataType.AutoIncrementData
                 If colInfo.UniqueIdentifier = False Then
                     errorList.Add("No identity defined. Data type is not auto increment.")
                 End If
-            Case DataType.Bool
+            Case DataType.BooleanData
                 If colInfo.DATA_TYPE <> "bit" Then
                     errorList.Add("Data type is not bit.")
                 End If
-            Case DataType.[Date]
+            Case DataType.DateData
                 If colInfo.DATA_TYPE <> "date" Then
                     errorList.Add("Data type is not date.")
                 End If
-            Case DataType.DateTime
+            Case DataType.DateTimeData
                 If colInfo.DATA_TYPE <> "datetime" Then
                     errorList.Add("Data type is not datetime.")
                 End If
-            Case DataType.Time
+            Case DataType.TimeData
                 If colInfo.DATA_TYPE <> "time" Then
                     errorList.Add("Data type is not time.")
                 End If
-            Case DataType.[Decimal]
+            Case DataType.DecimalData
                 If colInfo.DATA_TYPE <> "decimal" Then
                     errorList.Add("Data type is not decimal.")
                 Else
@@ -489,11 +491,11 @@ Partial Friend Class DBAdapter
                                       & " Current decimal places: " & colInfo.NUMERIC_SCALE.ToString(M4App.CurrentCulture))
                     End If
                 End If
-            Case DataType.Guid
+            Case DataType.GUIDData
                 If colInfo.DATA_TYPE <> "uniqueidentifier" Then
                     errorList.Add("Data type for guid is not uniqueidentifier.")
                 End If
-            Case DataType.Integer
+            Case DataType.IntegerData
                 Dim intProp As IntegerProperties = columnData.DataField.DataProperties
                 ' The lower bound is -Int32.MaxValue, not Int32.MinValue. A MinValue of
                 ' -2147483648 therefore expects bigint. This must stay identical to the test in
@@ -505,7 +507,7 @@ Partial Friend Class DBAdapter
                 ElseIf colInfo.DATA_TYPE <> "int" Then
                     errorList.Add("Data type is not int.")
                 End If
-            Case DataType.[String]
+            Case DataType.StringData
                 If colInfo.DATA_TYPE <> "nvarchar" Then
                     errorList.Add("Data type is not nvarchar.")
                     ' The length checks below only make sense for nvarchar, so they are skipped
@@ -521,7 +523,7 @@ Partial Friend Class DBAdapter
                 ElseIf colInfo.CHARACTER_MAXIMUM_LENGTH <> -1 Then
                     errorList.Add("Data type is not nvarchar(max).")
                 End If
-            Case DataType.Password
+            Case DataType.ImagePathData
                 If colInfo.DATA_TYPE <> "nvarchar" Then
                     errorList.Add("Data type is not nvarchar.")
                 ElseIf colInfo.CHARACTER_MAXIMUM_LENGTH <> columnData.DataField.DataProperties.Size Then
@@ -557,9 +559,9 @@ Partial Friend Class DBAdapter
         End If
 
         If errorList.Count = 0 Then
-            Return New TestResult(TestResultType.Valid, "Column matches definition.")
+            Return New TestResult(TestResultType.Passed, "Column matches definition.")
         Else
-            Return New TestResult(TestResultType.Invalid, String.Join(vbNewLine, errorList))
+            Return New TestResult(TestResultType.NotPassed, String.Join(vbNewLine, errorList))
         End If
     End Function
 
@@ -586,19 +588,19 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@TABLE_CATALOG"
         parameter.Value = DBDefinition.SchemaName
         command.Parameters.Add(parameter)
 
         parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@TABLE_NAME"
         parameter.Value = columnData.TableName
         command.Parameters.Add(parameter)
 
         parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@COLUMN_NAME"
         parameter.Value = columnData.DataField.ColumnName
         command.Parameters.Add(parameter)
@@ -753,7 +755,7 @@ Partial Friend Class DBAdapter
         ' 255 means no index is recreated.
         If hasIndex Then
             ' Recreate index
-            If columnData.DataField.DataType <> DataType.String OrElse
+            If columnData.DataField.DataType <> DataType.StringData OrElse
                 DirectCast(columnData.DataField.DataProperties, StringProperties).MaxLength <= MaxStringSizeForIndex Then
                 AddColumnIndex(columnData)
             End If
@@ -841,23 +843,23 @@ Partial Friend Class DBAdapter
     Private Function GetColumnType(columnData As ColumnData) As String
         Dim columnType As String
         Select Case columnData.DataField.DataType
-            Case DataType.Autoincrement
+            Case DataType.AutoIncrementData
                 columnType = "int identity(1, 1)"
-            Case DataType.Bool
+            Case DataType.BooleanData
                 columnType = "bit"
-            Case DataType.[Date]
+            Case DataType.DateData
                 columnType = "date"
-            Case DataType.DateTime
+            Case DataType.DateTimeData
                 columnType = "datetime"
-            Case DataType.Time
+            Case DataType.TimeData
                 columnType = "time"
-            Case DataType.[Decimal]
+            Case DataType.DecimalData
                 Dim decProp As DecimalProperties = columnData.DataField.DataProperties
                 columnType = "decimal(" & decProp.Size.ToString(M4App.InvariantCulture) _
                     & "," & decProp.Decimals.ToString(M4App.InvariantCulture) & ")"
-            Case DataType.Guid
+            Case DataType.GUIDData
                 columnType = "uniqueidentifier"
-            Case DataType.Integer
+            Case DataType.IntegerData
                 Dim intProp As IntegerProperties = columnData.DataField.DataProperties
                 ' Keep this test identical to the one in VerifyColumn. For example, MaxValue
                 ' 2147483648 gives bigint and MaxValue 2147483647 gives int.
@@ -866,14 +868,14 @@ Partial Friend Class DBAdapter
                 Else
                     columnType = "int"
                 End If
-            Case DataType.[String]
+            Case DataType.StringData
                 Dim strProp As StringProperties = columnData.DataField.DataProperties
                 If strProp.MaxLength <= MaxLengthVarChar Then
                     columnType = "nvarchar(" & strProp.MaxLength.ToString(M4App.InvariantCulture) & ")"
                 Else
                     columnType = "nvarchar(max)"
                 End If
-            Case DataType.Password
+            Case DataType.ImagePathData
                 columnType = "nvarchar(" & columnData.DataField.DataProperties.Size & ")"
             Case Else
                 Throw New UnexpectedDataTypeException(columnData.DataField.DataType)
@@ -895,44 +897,44 @@ Partial Friend Class DBAdapter
             Dim dt As DateTime
             Dim ts As TimeSpan
             Select Case columnData.DataField.DataType
-                Case DataType.Bool
+                Case DataType.BooleanData
                     If DirectCast(columnData.DataField.DefaultValue, Boolean) Then
                         Return "((1))"
                     Else
                         Return "((0))"
                     End If
-                Case DataType.Integer
+                Case DataType.IntegerData
                     l = Convert.ToInt64(columnData.DataField.DefaultValue)
                     Return "((" & l.ToString(M4App.InvariantCulture) & "))"
-                Case DataType.[Decimal]
+                Case DataType.DecimalData
                     dec = CDec(columnData.DataField.DefaultValue)
                     Return "((" & dec.ToString(M4App.InvariantCulture) & "))"
-                Case DataType.Date
+                Case DataType.DateData
                     dt = CDate(columnData.DataField.DefaultValue)
                     ' The escaped separators keep "-" and ":" as literal characters instead of the
                     ' culture's date and time separators.
                     Return "('" & dt.ToString("yyyy\-MM\-dd") & "')"
-                Case DataType.DateTime
+                Case DataType.DateTimeData
                     dt = CDate(columnData.DataField.DefaultValue)
                     ' Only hours and minutes are kept, so any seconds in the default are dropped.
                     Return "('" & dt.ToString("yyyy\-MM\-dd HH\:mm") & "')"
-                Case DataType.Time
+                Case DataType.TimeData
                     ts = TimeSpan.Parse(columnData.DataField.DefaultValue.ToString)
                     ' For example, "9:30:45" gives "('09:30')". Seconds are not part of the
                     ' default.
                     Return "('" & ts.ToString("hh\:mm") & "')"
-                Case DataType.String, DataType.Password
+                Case DataType.StringData, DataType.ImagePathData
                     Return "(N'" & Replace(columnData.DataField.DefaultValue.ToString, "'", "''") & "')"
                 Case Else
                     Throw New UnexpectedDataTypeException("M4MsSqlAdapter.DBAdapter.GetDefaultValue: Unexpected data type for default value.",
                                                           columnData.DataField.DataType)
             End Select
-        ElseIf columnData.DataField.DataType = DataType.Date OrElse
-                columnData.DataField.DataType = DataType.DateTime Then
+        ElseIf columnData.DataField.DataType = DataType.DateData OrElse
+                columnData.DataField.DataType = DataType.DateTimeData Then
             If DirectCast(columnData.DataField.DataProperties, DateProperties).SystemDateIsDefaultValue Then
                 Return "(getdate())"
             End If
-        ElseIf columnData.DataField.DataType = DataType.Guid AndAlso
+        ElseIf columnData.DataField.DataType = DataType.GUIDData AndAlso
                 DirectCast(columnData.DataField.DataProperties, GuidProperties).NewGuidIsDefaultValue Then
             Return "(newid())"
         End If
@@ -1024,7 +1026,7 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@INDEX_NAME"
         parameter.Value = indexName
         command.Parameters.Add(parameter)
@@ -1049,7 +1051,7 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@KEY_NAME"
         parameter.Value = keyName
         command.Parameters.Add(parameter)
@@ -1074,7 +1076,7 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@INDEX_NAME"
         parameter.Value = columnData.IndexName
         command.Parameters.Add(parameter)
@@ -1083,20 +1085,20 @@ Partial Friend Class DBAdapter
 
         Select Case dt.Rows.Count
             Case 0
-                Return New TestResult(TestResultType.Missing, "Index does not exist.")
+                Return New TestResult(TestResultType.NotFound, "Index does not exist.")
             Case 1
                 ' Both PrimaryKey and Unique types fall to the ElseIf branch and expect a unique
                 ' index.
-                If columnData.IndexType = IndexType.NonUnique Then
+                If columnData.IndexType = IndexType.NotUnique Then
                     If Not CBool(dt.Rows(0)("is_unique")) Then
-                        Return New TestResult(TestResultType.Valid, "Valid index found.")
+                        Return New TestResult(TestResultType.Passed, "Valid index found.")
                     Else
-                        Return New TestResult(TestResultType.Invalid, "Invalid index found. Created index is unique.")
+                        Return New TestResult(TestResultType.NotPassed, "Invalid index found. Created index is unique.")
                     End If
                 ElseIf CBool(dt.Rows(0)("is_unique")) Then
-                    Return New TestResult(TestResultType.Valid, "Valid index found.")
+                    Return New TestResult(TestResultType.Passed, "Valid index found.")
                 Else
-                    Return New TestResult(TestResultType.Invalid, "Invalid index found. Created index is not unique.")
+                    Return New TestResult(TestResultType.NotPassed, "Invalid index found. Created index is not unique.")
                 End If
             Case Else
                 Throw New DBExecutionException("VerifyColumnIndex: select returned more than 1 row.", command)
@@ -1127,7 +1129,7 @@ Partial Friend Class DBAdapter
                 sql &= vbNewLine & "On [" & columnData.TableName _
                     & "] ([" & columnData.DataField.ColumnName & "])"
                 sql &= vbNewLine & "On [PRIMARY];"
-            Case IndexType.NonUnique
+            Case IndexType.NotUnique
                 ' CREATE NONCLUSTERED INDEX [index]
                 ' ON [table] ([column])
                 ' ON [PRIMARY]
@@ -1171,13 +1173,13 @@ Partial Friend Class DBAdapter
         Dim errorList As New List(Of String)
 
         If foreignKeyInfo Is Nothing Then
-            Return New TestResult(TestResultType.Missing, "ForeignKey does Not exist.")
+            Return New TestResult(TestResultType.NotFound, "ForeignKey does Not exist.")
         End If
 
         ' Rules other than NoAction and Cascade are not checked and add no error. The expected
         ' strings are the ones REFERENTIAL_CONSTRAINTS reports.
         Select Case idColumnData.IDDataField.ForeignKeyUpdateRule
-            Case ForeignKey.NoAction
+            Case ForeignKey.Restricted
                 If foreignKeyInfo.UPDATE_RULE <> "NO ACTION" Then
                     errorList.Add("Incorrect update rule: " & foreignKeyInfo.UPDATE_RULE)
                 End If
@@ -1188,7 +1190,7 @@ Partial Friend Class DBAdapter
         End Select
 
         Select Case idColumnData.IDDataField.ForeignKeyDeleteRule
-            Case ForeignKey.NoAction
+            Case ForeignKey.Restricted
                 If foreignKeyInfo.DELETE_RULE <> "NO ACTION" Then
                     errorList.Add("Incorrect delete rule: " & foreignKeyInfo.DELETE_RULE)
                 End If
@@ -1199,9 +1201,9 @@ Partial Friend Class DBAdapter
         End Select
 
         If errorList.Count = 0 Then
-            Return New TestResult(TestResultType.Valid, "Foreign key matches definition.")
+            Return New TestResult(TestResultType.Passed, "Foreign key matches definition.")
         Else
-            Return New TestResult(TestResultType.Invalid, String.Join(vbNewLine, errorList))
+            Return New TestResult(TestResultType.NotPassed, String.Join(vbNewLine, errorList))
         End If
     End Function
 
@@ -1226,7 +1228,7 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@CONSTRAINT_NAME"
         parameter.Value = keyName
         command.Parameters.Add(parameter)
@@ -1273,13 +1275,13 @@ Partial Friend Class DBAdapter
         Select Case idColumnData.IDDataField.ForeignKeyDeleteRule
             ' Leaving out ON DELETE gives NO ACTION on the server, which is what VerifyForeignKey
             ' expects.
-            Case ForeignKey.NoAction
+            Case ForeignKey.Restricted
                 ' =Do nothing. "NO ACTION", when no referenced value, is default when option is omitted.
             Case ForeignKey.Cascade
                 sql &= vbNewLine & "On DELETE CASCADE"
         End Select
         Select Case idColumnData.IDDataField.ForeignKeyUpdateRule
-            Case ForeignKey.NoAction
+            Case ForeignKey.Restricted
                 ' =Do nothing. "NO ACTION", when no referenced value, is default when option is omitted.
             Case ForeignKey.Cascade
                 sql &= vbNewLine & "On UPDATE CASCADE"
@@ -1312,7 +1314,7 @@ Partial Friend Class DBAdapter
         command.CommandText = sql
 
         Dim parameter As Parameter = New Parameter
-        parameter.DataType = DataType.String
+        parameter.DataType = DataType.StringData
         parameter.Name = "@TriggerName"
         parameter.Value = triggerName
         command.Parameters.Add(parameter)
@@ -1409,7 +1411,7 @@ Partial Friend Class DBAdapter
             oConn = New SqlConnection(connectionString)
             oConn.Open()
         Catch ex As Exception
-            Return New TestResult(TestResultType.Invalid, "Open connection failed.", "Exception message: " & ex.Message)
+            Return New TestResult(TestResultType.NotPassed, "Open connection failed.", "Exception message: " & ex.Message)
         Finally
             If oConn IsNot Nothing Then
                 oConn.Dispose()
@@ -1426,9 +1428,9 @@ Partial Friend Class DBAdapter
             oComm = New SqlCommand("SELECT NULL", oConn)
             oComm.ExecuteNonQuery()
 
-            Return New TestResult(TestResultType.Valid, "Connection test passed.", "Open connection and SQL command successfully completed.")
+            Return New TestResult(TestResultType.Passed, "Connection test passed.", "Open connection and SQL command successfully completed.")
         Catch ex As Exception
-            Return New TestResult(TestResultType.Invalid, "SQL command failed.",
+            Return New TestResult(TestResultType.NotPassed, "SQL command failed.",
                                   "Open connection successfully completed." & vbNewLine _
                                   & "SQL command failed." & vbNewLine _
                                   & vbNewLine _

@@ -198,8 +198,13 @@ Partial Friend Class DBAdapter
     ''' Creates the Concat function.
     ''' </summary>
     Function Concat(values As List(Of String)) As String Implements IDBAdapter.Concat
-        ' Oracle's CONCAT takes exactly two arguments. The values are joined unquoted, as given.
-        Return "CONCAT(" & String.Join(",", values) & ")"
+        ' Oracle's CONCAT takes exactly two arguments, so more values are nested:
+        ' CONCAT(CONCAT(a,b),c). The values are joined unquoted, as given.
+        Dim result As String = values(0)
+        For i As Integer = 1 To values.Count - 1
+            result = "CONCAT(" & result & "," & values(i) & ")"
+        Next
+        Return result
     End Function
 
     Public Function NewGuid() As String Implements IDBAdapter.NewGuid
@@ -208,7 +213,7 @@ Partial Friend Class DBAdapter
     End Function
 
     Public Function SystemDate() As String Implements IDBAdapter.SystemDate
-        Return "GETDATE()"
+        Return "SYSDATE"
     End Function
 
     ''' <summary>
@@ -243,7 +248,7 @@ Partial Friend Class DBAdapter
                 ' A Nothing value is sent as SQL NULL.
                 oraParameter.Value = DBNull.Value
             Else
-                If parameter.DataType = DataType.Bool Then
+                If parameter.DataType = DataType.BooleanData Then
                     If CBool(parameter.Value) Then
                         ' Booleans are stored as 1 or 0 to fit the NUMBER(1) columns created by
                         ' GetColumnType.
@@ -251,7 +256,7 @@ Partial Friend Class DBAdapter
                     Else
                         oraParameter.Value = 0
                     End If
-                ElseIf parameter.DataType = DataType.Guid Then
+                ElseIf parameter.DataType = DataType.GUIDData Then
                     ' A Guid is sent as its 16-byte array to fit RAW(16) columns. ToByteArray puts
                     ' the first three groups in little-endian order, so the stored bytes differ
                     ' from the order of the Guid's text form.
@@ -271,21 +276,21 @@ Partial Friend Class DBAdapter
 
     Private Function GetOraDBType(dataType As DataType, size As Long) As OracleDbType
         Select Case dataType
-            Case DataType.AutoIncrement
+            Case DataType.AutoIncrementData
                 Return OracleDbType.Int64
-            Case DataType.Bool
+            Case DataType.BooleanData
                 ' Int16 carries the 0 or 1 of NUMBER(1) bool columns.
                 Return OracleDbType.Int16
-            Case DataType.DateTime, DataType.Date
+            Case DataType.DateTimeData, DataType.DateData
                 Return OracleDbType.Date
-            Case DataType.Time
+            Case DataType.TimeData
                 ' IntervalDS matches the INTERVAL DAY(0) TO SECOND(6) type used for Time columns.
                 Return OracleDbType.IntervalDS
-            Case DataType.Decimal
+            Case DataType.DecimalData
                 Return OracleDbType.Decimal
-            Case DataType.Guid
+            Case DataType.GUIDData
                 Return OracleDbType.Raw
-            Case DataType.Int
+            Case DataType.IntegerData
                 Return OracleDbType.Int64
             Case DataType.StringData
                 If size <= 2000 Then
@@ -293,7 +298,7 @@ Partial Friend Class DBAdapter
                 Else
                     Return OracleDbType.Clob
                 End If
-            Case DataType.XMLData
+            Case DataType.ImagePathData
                 ' XML parameters are always bound as NVarchar2, whatever their size.
                 Return OracleDbType.NVarchar2
             Case Else
@@ -615,23 +620,23 @@ Partial Friend Class DBAdapter
 
         ' A missing column is a Fail; a column that exists but differs is only a Warning (670).
         If columnInfo Is Nothing Then
-            Return New TestResult(TestResultType.Fail, "Column does Not exist.")
+            Return New TestResult(TestResultType.NotFound, "Column does Not exist.")
         End If
 
         Select Case columnData.DataField.DataType
-            Case DataType.DateTime, DataType.Date
+            Case DataType.DateTimeData, DataType.DateData
                 If columnInfo.DATA_TYPE <> "DATE" Then failureMessageParts.Add("Data type is not Date.")
-            Case DataType.Time
+            Case DataType.TimeData
                 ' This text must equal the DATA_TYPE Oracle reports for the type created in
                 ' GetColumnType.
                 If columnInfo.DATA_TYPE <> "INTERVAL DAY(0) TO SECOND(6)" Then failureMessageParts.Add("Data type is not intervals.")
-            Case DataType.AutoIncrement
+            Case DataType.AutoIncrementData
                 ' An AutoIncrement column needs both the sequence and the trigger made by
                 ' CreateSequenceAndTrigger.
                 If Not columnInfo.SEQUENCE_EXISTS Then failureMessageParts.Add("No sequence found for column defined as AutoIncrementData.")
                 If Not columnInfo.TRIGGER_EXISTS Then failureMessageParts.Add("No trigger found for column defined as AutoIncrementData.")
                 If columnInfo.DATA_TYPE <> "NUMBER" Then failureMessageParts.Add("Data type is not number.")
-            Case DataType.Bool
+            Case DataType.BooleanData
                 If columnInfo.DATA_TYPE <> "NUMBER" Then failureMessageParts.Add("Data type is not number.")
                 ' Bool columns are created as NUMBER(1). A NUMBER with no precision reads as 0
                 ' here (739).
@@ -639,7 +644,7 @@ Partial Friend Class DBAdapter
                     failureMessageParts.Add("Incorrect length of boolean field. Expected length: 1 Current length: " & _
                         columnInfo.DATA_PRECISION.ToString & ".")
                 End If
-            Case DataType.Decimal
+            Case DataType.DecimalData
                 If columnInfo.DATA_TYPE <> "NUMBER" Then
                     failureMessageParts.Add("Data type is not number.")
                 Else
@@ -655,7 +660,7 @@ Partial Friend Class DBAdapter
                             columnInfo.DATA_SCALE.ToString(M4App.CurrentCulture))
                     End If
                 End If
-            Case DataType.Guid
+            Case DataType.GUIDData
                 If columnInfo.DATA_TYPE <> "RAW" Then
                     failureMessageParts.Add("Data type for guid is not raw.")
                 Else
@@ -665,7 +670,7 @@ Partial Friend Class DBAdapter
                             CStr(columnInfo.DATA_LENGTH))
                     End If
                 End If
-            Case DataType.Int
+            Case DataType.IntegerData
                 ' We need to check if data type is "NUMBER" here to be consistent with the old way of interacting with Oracle.
                 Dim intProperties As IntegerProperties = columnData.DataField.DataProperties
                 If columnInfo.DATA_TYPE <> "NUMBER" Then failureMessageParts.Add("Data type is not number.")
@@ -691,7 +696,7 @@ Partial Friend Class DBAdapter
                 Else
                     If columnInfo.DATA_TYPE <> "NCLOB" Then failureMessageParts.Add("Data type is not nclob.")
                 End If
-            Case DataType.XMLData
+            Case DataType.ImagePathData
                 If columnInfo.DATA_TYPE <> "NVARCHAR2" Then
                     failureMessageParts.Add("Data type is not nvarchar2.")
                 Else
@@ -720,9 +725,9 @@ Partial Friend Class DBAdapter
         End If
 
         If failureMessageParts.Count = 0 Then
-            Return New TestResult(TestResultType.OK, "Column matches definition.")
+            Return New TestResult(TestResultType.Passed, "Column matches definition.")
         Else
-            Return New TestResult(TestResultType.Warning, String.Join(vbCrLf, failureMessageParts))
+            Return New TestResult(TestResultType.NotPassed, String.Join(vbCrLf, failureMessageParts))
         End If
 
     End Function
@@ -734,8 +739,8 @@ Partial Friend Class DBAdapter
         Dim sql As String
         Dim table As DataTable
         Dim columnInfo As New ColumnInfo
-        Dim idSequenceName As String = columnData.Identifier(IdentifierType.IDSequence)
-        Dim idTriggerName As String = columnData.Identifier(IdentifierType.IDTrigger)
+        Dim idSequenceName As String = columnData.Identifier(IdentifierType.Sequence)
+        Dim idTriggerName As String = columnData.Identifier(IdentifierType.Trigger)
 
         sql = "SELECT"
         ' DATA_DEFAULT is a LONG column and cannot be used in an expression. It is read again as
@@ -844,7 +849,7 @@ Partial Friend Class DBAdapter
 
         ' The sequence and trigger come after the column because the trigger refers to it and
         ' GetStartValue reads its MAX.
-        If columnData.DataField.DataType = DataType.AutoIncrement Then
+        If columnData.DataField.DataType = DataType.AutoIncrementData Then
             CreateSequenceAndTrigger(columnData)
         End If
 
@@ -864,7 +869,7 @@ Partial Friend Class DBAdapter
 
         ' Changing a column to AutoIncrement creates any missing sequence or trigger. Changing it
         ' away from AutoIncrement drops them.
-        If columnData.DataField.DataType = DataType.AutoIncrement Then
+        If columnData.DataField.DataType = DataType.AutoIncrementData Then
             CreateSequenceAndTrigger(columnData)
         Else
             DropSequenceAndTrigger(columnData)
@@ -894,18 +899,18 @@ Partial Friend Class DBAdapter
         Dim defaultValue As String
 
         Select Case columnData.DataField.DataType
-            Case DataType.AutoIncrement
+            Case DataType.AutoIncrementData
                 sqlType = "NUMBER(22)"
-            Case DataType.Bool
+            Case DataType.BooleanData
                 sqlType = "NUMBER(1)"
-            Case DataType.DateTime, DataType.Date
+            Case DataType.DateTimeData, DataType.DateData
                 sqlType = "DATE"
-            Case DataType.Decimal
+            Case DataType.DecimalData
                 Dim decimalProperties As DecimalProperties = columnData.DataField.DataProperties
                 sqlType = "NUMBER(" & decimalProperties.Size.ToString(M4App.InvariantCulture) & "," & decimalProperties.Decimals.ToString(M4App.InvariantCulture) & ")"
-            Case DataType.Guid
+            Case DataType.GUIDData
                 sqlType = "RAW(16)"
-            Case DataType.Int
+            Case DataType.IntegerData
                 Dim integerProperties As IntegerProperties = columnData.DataField.DataProperties
                 sqlType = "NUMBER(" & integerProperties.Size.ToString(M4App.InvariantCulture) & ")"
             Case DataType.StringData
@@ -915,9 +920,9 @@ Partial Friend Class DBAdapter
                 Else
                     sqlType = "NCLOB"
                 End If
-            Case DataType.Time
+            Case DataType.TimeData
                 sqlType = "INTERVAL DAY(0) TO SECOND(6)"
-            Case DataType.XMLData
+            Case DataType.ImagePathData
                 sqlType = "NVARCHAR2(" & columnData.DataField.DataProperties.Size & ")"
             Case Else
                 Throw New UnexpectedDataTypeException(columnData.DataField.DataType)
@@ -954,7 +959,7 @@ Partial Friend Class DBAdapter
             columnData.DataField.DefaultValue.ToString <> "" Then
 
             Select Case columnData.DataField.DataType
-                Case DataType.Bool
+                Case DataType.BooleanData
                     ' DirectCast needs a boxed Boolean. A default stored as another type, such as
                     ' the string "True", throws InvalidCastException.
                     If DirectCast(columnData.DataField.DefaultValue, Boolean) Then
@@ -962,25 +967,25 @@ Partial Friend Class DBAdapter
                     Else
                         Return "0"
                     End If
-                Case DataType.Int
+                Case DataType.IntegerData
                     Dim longValue As Long = Convert.ToInt64(columnData.DataField.DefaultValue)
                     Return longValue.ToString(M4App.InvariantCulture)
-                Case DataType.Decimal
+                Case DataType.DecimalData
                     Dim decValue As Decimal = CDec(columnData.DataField.DefaultValue)
                     Return decValue.ToString(M4App.InvariantCulture)
-                Case DataType.DateTime, DataType.Date
+                Case DataType.DateTimeData, DataType.DateData
                     Dim dtValue As DateTime = CDate(columnData.DataField.DefaultValue)
                     ' Only the date is kept, and the time of day is dropped. The slashes are
                     ' escaped so that the culture's date separator is not substituted, which keeps
                     ' the text in line with the 'YYYY/MM/DD' mask.
                     Return "TO_DATE('" & dtValue.ToString("yyyy\/MM\/dd") & "', 'YYYY/MM/DD')"
-                Case DataType.Time
+                Case DataType.TimeData
                     Dim t As TimeSpan = TimeSpan.Parse(columnData.DataField.DefaultValue.ToString)
                     ' "hh" is the hours component (0 to 23), so the days and fractions of the
                     ' TimeSpan are lost. For example, "1:30" gives interval '0 01:30:00', and
                     ' "1.02:00:00" gives '0 02:00:00'. day(0) allows no day part.
                     Return "interval '0 " & t.ToString("hh\:mm\:ss") & "' day(0) to second"
-                Case DataType.StringData, DataType.XMLData
+                Case DataType.StringData, DataType.ImagePathData
                     ' The N prefix makes a national literal to match NVARCHAR2 and NCLOB. Single
                     ' quotes are doubled, so O'Brien becomes N'O''Brien'.
                     Return "N'" & columnData.DataField.DefaultValue.ToString.Replace("'", "''") & "'"
@@ -990,11 +995,11 @@ Partial Friend Class DBAdapter
             End Select
 
         Else
-            If columnData.DataField.DataType = DataType.Date OrElse columnData.DataField.DataType = DataType.DateTime Then
+            If columnData.DataField.DataType = DataType.DateData OrElse columnData.DataField.DataType = DataType.DateTimeData Then
                 If CType(columnData.DataField.DataProperties, DateProperties).SystemDateIsDefaultValue Then
                     Return "SYSDATE"
                 End If
-            ElseIf columnData.DataField.DataType = DataType.Guid Then
+            ElseIf columnData.DataField.DataType = DataType.GUIDData Then
                 If CType(columnData.DataField.DataProperties, GuidProperties).NewGuidIsDefaultValue Then
                     Return "SYS_GUID()"
                 End If
@@ -1018,9 +1023,9 @@ Partial Friend Class DBAdapter
         Dim whens As New List(Of String)
 
         Select Case triggerType
-            Case TriggerType.BeforeInsert
+            Case TriggerType.Insert
                 triggerOperation = "INSERT"
-            Case TriggerType.BeforeUpdate
+            Case TriggerType.Update
                 triggerOperation = "UPDATE"
             Case Else
                 Throw New ApplicationException("Exception in DBAdapter.GetNonM4IDFieldTrigger. Unexpected TriggerType: " & _
@@ -1116,7 +1121,7 @@ Partial Friend Class DBAdapter
         Dim sql As String
         Dim Left As String = LeftQuote
         Dim Right As String = RightQuote
-        Dim idSequenceName As String = columnData.Identifier(IdentifierType.IDSequence)
+        Dim idSequenceName As String = columnData.Identifier(IdentifierType.Sequence)
 
         ' Each object is created only if it is missing, so repeated calls do not fail on existing
         ' objects.
@@ -1127,7 +1132,7 @@ Partial Friend Class DBAdapter
             Execute(sql)
         End If
 
-        Dim idTriggerName As String = columnData.Identifier(IdentifierType.IDTrigger)
+        Dim idTriggerName As String = columnData.Identifier(IdentifierType.Trigger)
 
         If TriggerExists(idTriggerName) = False Then
             sql = "CREATE TRIGGER " & Left & idTriggerName & Right
@@ -1176,8 +1181,8 @@ Partial Friend Class DBAdapter
 
     Private Sub DropSequenceAndTrigger(columnData As ColumnData)
 
-        DropTrigger(columnData.Identifier(IdentifierType.IDTrigger))
-        DropSequence(columnData.Identifier(IdentifierType.IDSequence))
+        DropTrigger(columnData.Identifier(IdentifierType.Trigger))
+        DropSequence(columnData.Identifier(IdentifierType.Sequence))
 
     End Sub
 
@@ -1352,21 +1357,21 @@ Partial Friend Class DBAdapter
 
         Select Case table.Rows.Count
             Case 0
-                Return New TestResult(TestResultType.Fail, "Index does Not exist.")
+                Return New TestResult(TestResultType.NotFound, "Index does Not exist.")
             Case 1
                 ' A unique index reports UNIQUENESS = 'UNIQUE', and any other index 'NONUNIQUE'.
                 ' Both PrimaryKey and Unique expect 'UNIQUE'.
-                If columnData.IndexType = IndexType.Standard Then
+                If columnData.IndexType = IndexType.NotUnique Then
                     If table.Rows(0)("UNIQUENESS").ToString = "NONUNIQUE" Then
-                        Return New TestResult(TestResultType.OK, "Valid index found.")
+                        Return New TestResult(TestResultType.Passed, "Valid index found.")
                     Else
-                        Return New TestResult(TestResultType.Warning, "Invalid index found. Created index Is unique.")
+                        Return New TestResult(TestResultType.NotPassed, "Invalid index found. Created index Is unique.")
                     End If
                 Else
                     If table.Rows(0)("UNIQUENESS").ToString = "UNIQUE" Then
-                        Return New TestResult(TestResultType.OK, "Valid index found.")
+                        Return New TestResult(TestResultType.Passed, "Valid index found.")
                     Else
-                        Return New TestResult(TestResultType.Warning, "Invalid index found. Created index Is Not unique.")
+                        Return New TestResult(TestResultType.NotPassed, "Invalid index found. Created index Is Not unique.")
                     End If
                 End If
             Case Else
@@ -1389,7 +1394,7 @@ Partial Friend Class DBAdapter
                 sql &= ControlChars.NewLine & "ADD CONSTRAINT " & Left & columnData.IndexName & Right & " PRIMARY KEY (" & Left & columnData.DataField.ColumnName & Right & ") ENABLE"
             Case IndexType.Unique
                 sql = "CREATE UNIQUE INDEX " & Left & columnData.IndexName & Right & " ON " & Left & columnData.TableName & Right & " (" & Left & columnData.DataField.ColumnName & Right & ")"
-            Case IndexType.Standard
+            Case IndexType.NotUnique
                 sql = "CREATE INDEX " & Left & columnData.IndexName & Right & " ON " & Left & columnData.TableName & Right & " (" & Left & columnData.DataField.ColumnName & Right & ")"
             Case Else
                 Throw New StandardException("Unexpected index type: " & columnData.IndexType.ToString)
@@ -1448,28 +1453,28 @@ Partial Friend Class DBAdapter
         Dim failureMessageParts As New List(Of String)
 
         If foreignKeyInfo Is Nothing Then
-            Return New TestResult(TestResultType.Fail, "ForeignKey does not exist.")
+            Return New TestResult(TestResultType.NotFound, "ForeignKey does not exist.")
         End If
 
         ' Can not update foreign key in an oracle database.
         Select Case idColumnData.IDDataField.ForeignKeyUpdateRule
-            Case ForeignKey.NoAction
+            Case ForeignKey.Restricted
                 If foreignKeyInfo.DEFERRABLE = "DEFERRABLE" Then failureMessageParts.Add("Incorrect update rule: " & foreignKeyInfo.DEFERRABLE)
             Case ForeignKey.Cascade
                 If foreignKeyInfo.DEFERRABLE <> "DEFERRABLE" Then failureMessageParts.Add("Incorrect update rule: " & foreignKeyInfo.DEFERRABLE)
         End Select
 
         Select Case idColumnData.IDDataField.ForeignKeyDeleteRule
-            Case ForeignKey.NoAction
+            Case ForeignKey.Restricted
                 If foreignKeyInfo.DELETE_RULE = "CASCADE" Then failureMessageParts.Add("Incorrect delete rule: " & foreignKeyInfo.DELETE_RULE)
             Case ForeignKey.Cascade
                 If foreignKeyInfo.DELETE_RULE <> "CASCADE" Then failureMessageParts.Add("Incorrect delete rule: " & foreignKeyInfo.DELETE_RULE)
         End Select
 
         If failureMessageParts.Count = 0 Then
-            Return New TestResult(TestResultType.OK, "Foreign key matches definition.")
+            Return New TestResult(TestResultType.Passed, "Foreign key matches definition.")
         Else
-            Return New TestResult(TestResultType.Warning, String.Join(vbCrLf, failureMessageParts))
+            Return New TestResult(TestResultType.NotPassed, String.Join(vbCrLf, failureMessageParts))
         End If
 
     End Function
@@ -1640,13 +1645,13 @@ Partial Friend Class DBAdapter
     Public Sub DropM4IdentifierObjects(columnData As ColumnData) Implements IDBAdapter.DropM4IdentifierObjects
 
         ' Drop the column m4id trigger if it exists.
-        If TriggerExists(columnData.Identifier(IdentifierType.IDTrigger)) Then
-            DropTrigger(columnData.Identifier(IdentifierType.IDTrigger))
+        If TriggerExists(columnData.Identifier(IdentifierType.Trigger)) Then
+            DropTrigger(columnData.Identifier(IdentifierType.Trigger))
         End If
 
         ' Drop the column m4id sequence if it exists.
-        If SequenceExists(columnData.Identifier(IdentifierType.IDSequence)) Then
-            DropSequence(columnData.Identifier(IdentifierType.IDSequence))
+        If SequenceExists(columnData.Identifier(IdentifierType.Sequence)) Then
+            DropSequence(columnData.Identifier(IdentifierType.Sequence))
         End If
 
         ' Drop the column m4id primary key if it exists.
@@ -1656,7 +1661,7 @@ Partial Friend Class DBAdapter
 
         ' Drop the column m4id index if it exists.
         If ColumnIndexExists(columnData.Identifier(IdentifierType.Index), columnData.TableName, columnData.DataField.ColumnName) Then
-            DropColumnIndex(columnData)
+            DropColumnIndex(columnData.Identifier(IdentifierType.Index))
         End If
 
     End Sub
@@ -1724,7 +1729,7 @@ Partial Friend Class DBAdapter
             ' away.
             dbConnection.Open()
         Catch ex As Exception
-            Return New TestResult(TestResultType.Warning, "Open connection failed.", "Exception message: " & ex.Message)
+            Return New TestResult(TestResultType.NotPassed, "Open connection failed.", "Exception message: " & ex.Message)
         Finally
             If dbConnection IsNot Nothing Then
                 dbConnection.Dispose()
@@ -1737,10 +1742,10 @@ Partial Friend Class DBAdapter
             ' This goes through GetNewConnection, so the configured schema switch is exercised
             ' too. Failures are reported as Warning, not Fail.
             Execute(sql)
-            Return New TestResult(TestResultType.OK, "Connection test passed.",
+            Return New TestResult(TestResultType.Passed, "Connection test passed.",
                 "Open connection and Select successfully completed.")
         Catch ex As Exception
-            Return New TestResult(TestResultType.Warning, "Select failed.",
+            Return New TestResult(TestResultType.NotPassed, "Select failed.",
                 "Open connection successfully completed." & vbNewLine &
                 "Exception message: " & ex.Message)
         Finally

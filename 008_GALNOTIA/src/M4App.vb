@@ -98,6 +98,9 @@ Public Class M4App
             ' The adapter gets its definition before it is cached, so callers never receive one
             ' without it.
             adapter.DBDefinition = dbDefinition
+            ' The new adapter holds the definition's current state, so it stays cached until the
+            ' next relevant edit.
+            dbDefinition.HasChangedAfterAdapterCreation = False
             ' Dictionary.Add throws on a duplicate key, so it only adds when the key is absent.
             If Not dbAdapters.ContainsKey(dbDefinition.Guid) Then
                 dbAdapters.Add(dbDefinition.Guid, adapter)

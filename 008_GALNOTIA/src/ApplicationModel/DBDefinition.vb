@@ -123,8 +123,8 @@ Namespace ApplicationModel
         End Property
 
         ''' <summary>
-        ''' Set by OnPropertyChanged on any change that matters for the connection; nothing in this
-        ''' class clears it.
+        ''' Set by OnPropertyChanged on any change that matters for the connection; cleared by
+        ''' M4App.GetDBAdapter when it builds an adapter from the current state.
         ''' </summary>
         Public HasChangedAfterAdapterCreation As Boolean
 

@@ -28,9 +28,11 @@ Public Class ClassLoader(Of T)
         ' second wrap.
         Dim assembly = AssemblyLoader.LoadAssembly(assemblyLocater)
         Try
-            ' CreateInstance uses the parameterless constructor. A type that does not convert to T
-            ' is wrapped with the assembly and class names.
-            Return CType(assembly.CreateInstance(className), T)
+            ' CreateInstance uses the parameterless constructor. A class that is not found, or a
+            ' type that does not convert to T, is wrapped with the assembly and class names.
+            Dim instance As Object = assembly.CreateInstance(className)
+            If instance Is Nothing Then Throw New TypeLoadException("Class not found.")
+            Return CType(instance, T)
         Catch ex As Exception
             Throw New StandardException("Exception in ClassLoader.GetObject: " & _
                                         "Assembly: " & assemblyLocater & " " & _
