@@ -362,8 +362,8 @@ End Class
 #End Region
 
 ''' <summary>
-''' Tree node of the access model. Items holds one AccessRootNodeView per model node, in the order
-''' of AccessModelNodes; each of them also lists the node's search parameters.
+''' Tree node of the access model. Items holds one AccessModelNodeView per model node, in the order
+''' of AccessModelNodes.
 ''' </summary>
 Public Class AccessModelView
     Inherits AppModelNodeView
@@ -381,9 +381,7 @@ Public Class AccessModelView
     Public Property AccessModel As AccessModel
 
     Private Sub AddModelNodeView(modelNode As AccessModelNode)
-        Dim view As New AccessRootNodeView(modelNode)
-        view.Items.Add(New SearchParametersView(modelNode))
-        Items.Add(view)
+        Items.Add(New AccessModelNodeView(modelNode))
     End Sub
 
     Public ReadOnly Property AddModelNodeCommand As CommandView

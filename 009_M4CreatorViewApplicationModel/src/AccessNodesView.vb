@@ -161,14 +161,40 @@ Public Class AccessRootNodeView
     Public Property ChildRootNodesView() As AccessRootNodesView
 
     Public Overrides Sub Delete()
-        ' The parent item must be an AccessRootNodesView, or the AccessModelView for a model node,
-        ' which also leaves AccessModelNodes. AccessRootNode.Remove detaches child root nodes.
-        If TypeOf Me.Node Is AccessModelView Then
-            CType(Me.Node, AccessModelView).AccessModel.AccessModelNodes.Remove(AccessRootNode)
-        Else
-            Dim parentNode = CType(Me.Node, AccessRootNodesView)
-            parentNode.AccessRootNodeViews.Remove(Me)
-        End If
+        ' The parent item must be an AccessRootNodesView. The model removal goes through
+        ' AccessRootNode.Remove rather than through a parent collection.
+        Dim parentNode = CType(Me.Node, AccessRootNodesView)
+        parentNode.AccessRootNodeViews.Remove(Me)
+        AccessRootNode.Remove()
+        DeleteItem()
+    End Sub
+End Class
+
+''' <summary>
+''' Tree item of a model node: an access root node that sits directly under the AccessModelView and
+''' also lists its search parameters. A model node has no AccessPermission of its own.
+''' </summary>
+Public Class AccessModelNodeView
+    Inherits AccessRootNodeView
+
+    Public Sub New(modelNode As AccessModelNode)
+        MyBase.New(modelNode)
+        SearchParametersView = New SearchParametersView(modelNode)
+        Items.Add(SearchParametersView)
+    End Sub
+
+    <Browsable(False)>
+    Public Property SearchParametersView As SearchParametersView
+
+    Protected Overrides Sub SetImageKey()
+        Me.ImageKey = "KeysIcon"
+    End Sub
+
+    ''' <summary>
+    ''' The node leaves AccessModelNodes; AccessRootNode.Remove detaches its child root nodes.
+    ''' </summary>
+    Public Overrides Sub Delete()
+        CType(Me.Node, AccessModelView).AccessModel.AccessModelNodes.Remove(AccessRootNode)
         AccessRootNode.Remove()
         DeleteItem()
     End Sub

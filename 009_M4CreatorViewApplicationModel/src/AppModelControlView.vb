@@ -168,9 +168,7 @@ Public Class AppModelControlView
       SetAppModelChanged(False)
     Else
       SetAppModelFromDB(fromDB)
-      If _AppModelView Is Nothing Then
-        SetAppModelView(New AppModelView(appModel))
-      End If
+      SetAppModelView(New AppModelView(appModel))
       menuClose.IsEnabled = True
       menuSave.IsEnabled = Not fromDB
       menuSaveCopy.IsEnabled = True

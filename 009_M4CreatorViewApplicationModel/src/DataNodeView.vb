@@ -123,12 +123,13 @@ Public Class DataNodeView
     ''' <summary>
     ''' A missing table is marked WillBeCreatedWithFirstColumn; the first field view that adds a
     ''' column marks it Created. Child nodes follow their parent, so foreign keys find its table.
+    ''' The ID fields come first, then the standard fields, then the node's own fields.
     ''' </summary>
     Public Sub CreateDBObjects(options As DBCreationOptions)
         SetTableStatus(DataNode.StatusMain, DataNode.TableName, DBStatus.WillBeCreatedWithFirstColumn, "Will be created with first column.")
         SetHistoryTableStatus(DBStatus.WillBeCreatedWithFirstColumn, "Will be created with first column.")
         IDDataFieldsView.CreateDBObjects(options)
-        StandardFieldsView.CreateDBObjects(options)
+        If HasStandardColumns() Then StandardFieldsView.CreateDBObjects(options)
         DataFieldsView.CreateDBObjects(options)
         For Each childView In ChildNodeViews
             childView.CreateDBObjects(options)
@@ -139,12 +140,24 @@ Public Class DataNodeView
         SetTableStatus(DataNode.StatusMain, DataNode.TableName, DBStatus.Refuted, "Table not found.")
         SetHistoryTableStatus(DBStatus.Refuted, "Table not found.")
         IDDataFieldsView.VerifyDBObjects()
-        StandardFieldsView.VerifyDBObjects()
+        If HasStandardColumns() Then StandardFieldsView.VerifyDBObjects()
         DataFieldsView.VerifyDBObjects()
         For Each childView In ChildNodeViews
             childView.VerifyDBObjects()
         Next
     End Sub
+
+    ''' <summary>
+    ''' Only an M4Node gets the standard fields as columns; on other nodes they are not needed.
+    ''' </summary>
+    Private Function HasStandardColumns() As Boolean
+        If DataNode.DataNodeType = DataNodeType.M4Node Then Return True
+        For Each field In DataNode.StandardFields
+            field.StatusMain.SetStatus(DBStatus.NotNeeded)
+            field.StatusHistory.SetStatus(DBStatus.NotNeeded)
+        Next
+        Return False
+    End Function
 
     Private Sub SetHistoryTableStatus(missingStatus As DBStatus, missingMessage As String)
         If DataNode.WriteHistory Then

@@ -114,32 +114,41 @@ Public Class AppDBCreatorView
 
                 ' Init local status
                 For Each DataRootNodeView As ApplicationModel.DataRootNodeView In _AppDataModelView.DataRootNodeViews
-
-                    ' Root nodes and fields share one status dictionary keyed by Guid. A known
-                    ' Guid restores both main and history status. An unknown one gets a new pair
-                    ' built from the node, so the next run finds it.
-                    If GALNOTIA.M4App.UserSettings.AppDBStatus.ContainsKey(DataRootNodeView.DataRootNode.Guid) Then
-                        DataRootNodeView.DataRootNode.StatusMain = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataRootNodeView.DataRootNode.Guid).DBStatusMain
-                        DataRootNodeView.DataRootNode.StatusHistory = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataRootNodeView.DataRootNode.Guid).DBStatusHistory
-                    Else
-                        GALNOTIA.M4App.UserSettings.AppDBStatus.Add(DataRootNodeView.DataRootNode.Guid, New GALNOTIA.ApplicationModel.DBStatusPair(DataRootNodeView.DataRootNode))
-                    End If
-
-                    ' ContainsKey runs before Add, so a field Guid seen twice in this pass is
-                    ' restored instead of throwing a duplicate-key exception.
-                    For Each DataField As GALNOTIA.ApplicationModel.DataField In DataRootNodeView.DataRootNode.AllFields
-                        If GALNOTIA.M4App.UserSettings.AppDBStatus.ContainsKey(DataField.Guid) Then
-                            DataField.StatusMain = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataField.Guid).DBStatusMain
-                            DataField.StatusHistory = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataField.Guid).DBStatusHistory
-                        Else
-                            GALNOTIA.M4App.UserSettings.AppDBStatus.Add(DataField.Guid, New GALNOTIA.ApplicationModel.DBStatusPair(DataField))
-                        End If
-                    Next
+                    InitStatus(DataRootNodeView.DataRootNode)
                 Next
             End If
             Return _AppDataModelView
         End Get
     End Property
+
+    ''' <summary>
+    ''' Restores the stored status of the node, its fields and its child nodes.
+    ''' </summary>
+    Private Sub InitStatus(DataNode As GALNOTIA.ApplicationModel.DataNode)
+        ' Nodes and fields share one status dictionary keyed by Guid. A known
+        ' Guid restores both main and history status. An unknown one gets a new pair
+        ' built from the node, so the next run finds it.
+        If GALNOTIA.M4App.UserSettings.AppDBStatus.ContainsKey(DataNode.Guid) Then
+            DataNode.StatusMain = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataNode.Guid).DBStatusMain
+            DataNode.StatusHistory = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataNode.Guid).DBStatusHistory
+        Else
+            GALNOTIA.M4App.UserSettings.AppDBStatus.Add(DataNode.Guid, New GALNOTIA.ApplicationModel.DBStatusPair(DataNode))
+        End If
+
+        ' ContainsKey runs before Add, so a field Guid seen twice in this pass is
+        ' restored instead of throwing a duplicate-key exception.
+        For Each DataField As GALNOTIA.ApplicationModel.DataField In DataNode.AllFields
+            If GALNOTIA.M4App.UserSettings.AppDBStatus.ContainsKey(DataField.Guid) Then
+                DataField.StatusMain = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataField.Guid).DBStatusMain
+                DataField.StatusHistory = GALNOTIA.M4App.UserSettings.AppDBStatus.Item(DataField.Guid).DBStatusHistory
+            Else
+                GALNOTIA.M4App.UserSettings.AppDBStatus.Add(DataField.Guid, New GALNOTIA.ApplicationModel.DBStatusPair(DataField))
+            End If
+        Next
+        For Each ChildNode As GALNOTIA.ApplicationModel.DataNode In DataNode.ChildNodes
+            InitStatus(ChildNode)
+        Next
+    End Sub
     Private _AppDataModelView As ApplicationModel.DataModelView
 End Class
 End Namespace

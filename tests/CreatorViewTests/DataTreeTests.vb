@@ -1,0 +1,82 @@
+''' <summary>The model tree's data part: editing the model and creating its tables on the test DB.</summary>
+Public Class DataTreeTests
+
+    Public Sub New()
+        TestFronts.Register()
+    End Sub
+
+    <Fact>
+    Public Sub TreeAddsNodesAndFieldsToTheModelAndItsAccessAndSelectionLists()
+        Dim model As New AppModel
+        Dim customers = model.DataModel.AddNewRootNode("CvtTreeCustomers")
+        Dim modelNode = model.AccessModel.AddNewModelNode(customers)
+        Dim selectionList = model.SelectionModel.AddNewSelectionList(customers)
+        Dim view As New AppModelView(model)
+        Dim customersView = view.DataModelView.DataRootNodeViews.Single
+
+        view.DataModelView.AddRootNodeCommand.Execute(Nothing)
+        customersView.AddChildNodeCommand.Execute(Nothing)
+        customersView.DataFieldsView.AddFieldCommand.Execute(Nothing)
+
+        Assert.Equal(2, model.DataModel.DataRootNodes.Count)
+        Dim child = Assert.Single(customers.ChildNodes)
+        Assert.Same(customers, Assert.Single(customersView.ChildNodeViews(0).IDDataFieldsView.DataFieldViews).DataField.ParentNode.ParentNode)
+        Dim field = Assert.Single(customers.Fields)
+        Assert.Contains(modelNode.Fields, Function(f) f.DataField Is field)
+        Assert.Contains(selectionList.Fields, Function(f) f.DataField Is field)
+        Assert.Single(view.AccessModelView.GetAttachedAccessFieldViews(field))
+    End Sub
+
+    <Fact>
+    Public Sub FieldViewCreatesAndVerifiesColumnIndexAndForeignKeyThenDropsAColumn()
+        TestFronts.DropTables("CvtOrders", "CvtCustomers")
+        Dim model As New AppModel
+        model.DataModel.ForeignKeyDeleteRule = ForeignKey.Cascade
+        Dim customers = model.DataModel.AddNewRootNode("CvtCustomers")
+        Dim orders = customers.AddNewChildNode("CvtOrders")
+        orders.AddNewField("Amount").IndexType = IndexType.NotUnique
+        Dim view As New AppModelView(model)
+        Dim customersView = view.DataModelView.DataRootNodeViews.Single
+        customersView.StandardFieldsView.CreateDBObjects(New DBCreationOptions)
+        Dim ordersView = customersView.ChildNodeViews.Single
+        Dim idFieldView = ordersView.IDDataFieldsView.DataFieldViews.Single
+
+        idFieldView.CreateDBObjectsCommand.Execute(Nothing)
+        Dim created = TestFronts.LastReport.TableReports.Single.FieldReports.Single.StatusMain
+        Assert.Equal("Column added." & vbCrLf & "Index added." & vbCrLf & "Foreign key added.", created.Message)
+        idFieldView.VerifyDBObjectsCommand.Execute(Nothing)
+        Assert.Equal(DBStatus.Verified, idFieldView.DataField.StatusMain.Status)
+        Assert.Equal("Column verified." & vbNewLine & "Index verified." & vbNewLine & "Foreign key verified.", idFieldView.DataField.StatusMain.Message)
+
+        Dim amountView = ordersView.DataFieldsView.DataFieldViews.Single
+        amountView.CreateDBObjectsCommand.Execute(Nothing)
+        TestFronts.DeleteAnswer = DeleteDBObjectDialogResult.Cancel
+        amountView.DeleteCommand.Execute(Nothing)
+        Assert.Single(orders.Fields)
+        TestFronts.DeleteAnswer = DeleteDBObjectDialogResult.DeleteAndDrop
+        amountView.DeleteCommand.Execute(Nothing)
+
+        Assert.Equal({"CvtOrders.Amount"}, TestFronts.LastDeleteData.ObjectsToDelete)
+        Assert.Empty(orders.Fields)
+        Assert.False(M4App.DBAdapter.ColumnExists("CvtOrders", "Amount"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportListsWhatARunCreatedAndNothingOnARunThatFindsAllValid()
+        TestFronts.DropTables("CvtReport")
+        Dim model As New AppModel
+        model.DataModel.AddNewRootNode("CvtReport").AddNewField("Note")
+        Dim view As New DataModelView(model.DataModel)
+
+        view.CreateDBObjects()
+        Dim table = TestFronts.LastReport.TableReports.Single
+        Assert.Equal(DBReportType.Creation, TestFronts.LastReport.ReportType)
+        Assert.Equal("CvtReport", table.TableName)
+        Assert.Equal(DBStatus.Created, table.StatusMain.Status)
+        Assert.Contains(table.FieldReports, Function(f) f.ColumnName = "Note" AndAlso f.StatusMain.Status = DBStatus.Created)
+
+        view.CreateDBObjects()
+        Assert.Empty(TestFronts.LastReport.TableReports)
+    End Sub
+
+End Class
