@@ -20,6 +20,12 @@ Public Class NewsGroupsView
 
     Public Property NewsGroups As NewsGroups
 
+    Public Overrides ReadOnly Property Header As String
+        Get
+            Return "News Groups"
+        End Get
+    End Property
+
     Public ReadOnly Property NewsGroupViews As New List(Of NewsGroupView)
 
     Private Sub AddNewsGroupView(group As NewsGroup)
