@@ -1,8 +1,9 @@
 Imports GALNOTIA.DBInterface
 
 ''' <summary>
-''' The program's state for the DB tests: the test database selected, the settings the programs
-''' ship, the service stand-in on loopback and the system tables made anew from AppModelDataNode.xml.
+''' The program's state for the DB tests: a new, empty database of their own beside the test
+''' database, the settings the programs ship, the service stand-in on loopback and the system
+''' tables made from AppModelDataNode.xml.
 ''' </summary>
 Public Module TestApp
 
@@ -10,7 +11,13 @@ Public Module TestApp
 
     Public Sub Start()
         If Service IsNot Nothing Then Return
-        TestDB.UseTestDB()
+        Dim definition = TestDB.NewDefinition()
+        definition.SchemaName &= "_app"
+        Dim server = M4App.GetDBAdapter(TestDB.NewDefinition())
+        Dim schema = server.LeftQuote & definition.SchemaName & server.RightQuote
+        server.Execute("DROP DATABASE IF EXISTS " & schema)
+        server.Execute("CREATE DATABASE " & schema)
+        M4App.DBDefinition = definition
         M4App.AppSettings.LockExpireMinutes = 10
         M4App.AppSettings.HistoryTableSuffix = "History"
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
@@ -20,7 +27,6 @@ Public Module TestApp
         Service = New M4ServiceStandIn.ServiceStandIn($"http://127.0.0.1:{port}/")
         Service.Start()
         M4App.AppSettings.ServiceAddress = $"http://127.0.0.1:{port}"
-        DropTables(M4App.AppModelDataNode.AppDataModel)
         CreateTables(M4App.AppModelDataNode.AppDataModel)
     End Sub
 
