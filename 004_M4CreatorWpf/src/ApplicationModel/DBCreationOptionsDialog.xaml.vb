@@ -28,7 +28,7 @@ Namespace ApplicationModel
             ' DialogResult is nullable. Closing any other way leaves it Nothing, which If treats
             ' as False, i.e. cancel.
             If DialogResult Then
-                Return New DBCreationOptions With {.AlterFields = Global.M4.M4App.UserSettings.AlterFields}
+                Return New DBCreationOptions With {.AlterFields = GALNOTIA.M4App.UserSettings.AlterFields}
             Else
                 Return Nothing
 

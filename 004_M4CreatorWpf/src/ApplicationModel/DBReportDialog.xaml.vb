@@ -33,9 +33,9 @@ Namespace ApplicationModel
             Me.Report = report
             ' For any other ReportType, Header stays unset and the title is blank.
             Select Case report.ReportType
-                Case DBReportType.Create
+                Case DBReportType.Creation
                     Me.Header = "Database Creation Report"
-                Case DBReportType.Verify
+                Case DBReportType.Verification
                     Me.Header = "Database Verification Report"
             End Select
             ' Header and Report raise no change notifications, so the DataContext is set only

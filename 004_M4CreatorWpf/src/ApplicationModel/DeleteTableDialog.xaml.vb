@@ -6,7 +6,7 @@ Imports M4View
 Namespace ApplicationModel
     ''' <summary>
     ''' Asks whether to drop the listed tables or columns in the database or only remove them from
-    ''' the Data Model. ShowDialog returns Drop, DoNotDrop or Cancel.
+    ''' the Data Model. ShowDialog returns DeleteAndDrop, DeleteOnly or Cancel.
     ''' </summary>
     Public Class DeleteTableDialog
         Implements IDeleteDBObjectDialog
@@ -28,7 +28,7 @@ Namespace ApplicationModel
         End Sub
 
 
-        Private result As DeleteDBObjectDialogResult
+        Private result As DeleteDBObjectDialogResult = DeleteDBObjectDialogResult.Cancel
 
         ''' <summary>
         ''' Every display property reads DeleteDBObjectData, so it must be set before the
@@ -39,7 +39,7 @@ Namespace ApplicationModel
             Me.DataContext = Me
             MyBase.ShowDialog()
             ' Returns result after the window closes. If the window is closed without OK or
-            ' Cancel, result keeps its default value.
+            ' Cancel, result stays Cancel.
             Return result
 
         End Function
@@ -196,7 +196,7 @@ Namespace ApplicationModel
         End Property
         ''' <summary>
         ''' Starts False to match the remove-only radio button, which is checked initially. OK
-        ''' without changing the choice yields DoNotDrop. The change notification shows or hides the
+        ''' without changing the choice yields DeleteOnly. The change notification shows or hides the
         ''' warning.
         ''' </summary>
         Public Property DropDBObject As Boolean Implements IDeleteDBObjectDialog.DropDBObject
@@ -216,9 +216,9 @@ Namespace ApplicationModel
         ''' </summary>
         Private Sub OnOKClick(sender As Object, e As RoutedEventArgs)
             If Me.DropDBObject Then
-                result = DeleteDBObjectDialogResult.Drop
+                result = DeleteDBObjectDialogResult.DeleteAndDrop
             Else
-                result = DeleteDBObjectDialogResult.DoNotDrop
+                result = DeleteDBObjectDialogResult.DeleteOnly
 
             End If
             Me.Close()

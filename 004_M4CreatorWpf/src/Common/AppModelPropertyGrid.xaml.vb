@@ -35,7 +35,7 @@ Namespace Common
             def = New EditorTemplateDefinition
 
             ' The AccessKey property and every Guid-typed property share the copy editor.
-            def.TargetProperties.Add(NameOf(AppModelItem.AccessKey))
+            def.TargetProperties.Add(NameOf(AccessField.AccessKey))
             def.TargetProperties.Add(GetType(Guid))
             def.EditingTemplate = FindResource("CopyEditorTemplate")
             Me.EditorDefinitions.Add(def)
@@ -49,8 +49,8 @@ Namespace Common
             def = New EditorTemplateDefinition
 
             ' NameOf yields only the member name, so this matches a property of that name on any
-            ' selected object, not just on Parameter.
-            def.TargetProperties.Add(NameOf(M4.ApplicationModel.Parameter.ParameterDataField))
+            ' selected object, not just on ParameterField.
+            def.TargetProperties.Add(NameOf(ParameterField.ParameterDataField))
             def.EditingTemplate = FindResource("ParameterDataFieldTemplate")
             Me.EditorDefinitions.Add(def)
 
@@ -64,7 +64,7 @@ Namespace Common
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(GetType(M4.ApplicationModel.AccessModelNode))
+            def.TargetProperties.Add(GetType(AccessModelNode))
             def.EditingTemplate = FindResource("AccessModelNodeTemplate")
             Me.EditorDefinitions.Add(def)
 
@@ -76,7 +76,7 @@ Namespace Common
             def.TargetProperties.Add(GetType(Integer))
             def.TargetProperties.Add(GetType(Decimal))
             ' ParameterValue gets the text box whatever its declared type.
-            def.TargetProperties.Add(NameOf(Parameter.ParameterValue))
+            def.TargetProperties.Add(NameOf(ParameterField.ParameterValue))
             def.EditingTemplate = FindResource("TextBoxTemplate")
             Me.EditorDefinitions.Add(def)
 
@@ -106,7 +106,7 @@ Namespace Common
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(GetType(M4.ApplicationModel.DefinedClasses))
+            def.TargetProperties.Add(GetType(DefinedClasses))
             def.EditingTemplate = FindResource("DefinedClassesTemplate")
             Me.EditorDefinitions.Add(def)
 
@@ -136,37 +136,37 @@ Namespace Common
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(NameOf(AppModelItem.Library))
+            def.TargetProperties.Add(NameOf(ClassData.Library))
             def.EditingTemplate = FindResource("LibraryDataTemplate")
             Me.EditorDefinitions.Add(def)
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(NameOf(AppModelItem.IconSource))
+            def.TargetProperties.Add(NameOf(ComponentNode.IconSource))
             def.EditingTemplate = FindResource("IconSourceTemplate")
             Me.EditorDefinitions.Add(def)
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(GetType(M4.ApplicationModel.AppModelGroups))
+            def.TargetProperties.Add(GetType(AppModelGroups))
             def.EditingTemplate = FindResource("AppModelGroupsTemplate")
             Me.EditorDefinitions.Add(def)
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(GetType(M4.ApplicationModel.PermissionRoles))
+            def.TargetProperties.Add(GetType(PermissionRoles))
             def.EditingTemplate = FindResource("PermissionTemplate")
             Me.EditorDefinitions.Add(def)
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(NameOf(ClassDefinition.DBDefinitionInfo))
+            def.TargetProperties.Add(NameOf(DataModel.DBDefinitionInfo))
             def.EditingTemplate = FindResource("DBDefinitionInfoTemplate")
             Me.EditorDefinitions.Add(def)
 
             def = New EditorTemplateDefinition
 
-            def.TargetProperties.Add(NameOf(AppModelItem.SelectionList))
+            def.TargetProperties.Add(NameOf(AccessField.SelectionList))
             def.EditingTemplate = FindResource("SelectionListTemplate")
             Me.EditorDefinitions.Add(def)
 

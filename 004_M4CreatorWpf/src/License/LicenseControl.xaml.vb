@@ -35,7 +35,7 @@ Namespace License
                 ' Refresh uses View.SelectedLicense, not the registration row whose link was
                 ' clicked.
                 If (View.SelectedLicense Is Nothing) Then
-                    MessageView.Show("No license selected!", MessageButtons.Ok, MessageSeverity.Error)
+                    MessageView.Show("No license selected!", MessageButtons.Ok, MessageSeverity.Exception)
                 Else
                     View.RegisterAndRefresh(View.SelectedLicense)
                 End If

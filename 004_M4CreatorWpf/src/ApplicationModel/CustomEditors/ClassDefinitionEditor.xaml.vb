@@ -52,7 +52,7 @@ Public Class ClassDefinitionEditor
         Try
             view.Test()
             If view.NotPassed Then
-                MessageView.Show(view.Message, M4View.Messaging.MessageSeverity.Error)
+                MessageView.Show(view.Message, M4View.Messaging.MessageSeverity.Exception)
             End If
         Catch ex As Exception
             MessageView.Show("Exception in ClassDefinitionEditor.OnTest: " & vbCrLf & ex.Message, ex)

@@ -52,13 +52,12 @@ Namespace ApplicationModel.CustomEditors
         End Sub
 
         Private Sub Browse()
-            Using o As New System.Windows.Forms.OpenFileDialog()
-                o.Filter = Me.FilterExpression
-                If (o.ShowDialog() = System.Windows.Forms.DialogResult.OK) Then
-                    Me.view.FileData.FileName = Path.GetFileName(o.FileName)
-                    Me.view.FileData.Directory = Path.GetDirectoryName(o.FileName)
-                End If
-            End Using
+            Dim o As New Microsoft.Win32.OpenFileDialog()
+            o.Filter = Me.FilterExpression
+            If o.ShowDialog() = True Then
+                Me.view.FileData.FileName = Path.GetFileName(o.FileName)
+                Me.view.FileData.Directory = Path.GetDirectoryName(o.FileName)
+            End If
         End Sub
     End Class
 
