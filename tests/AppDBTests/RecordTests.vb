@@ -173,17 +173,22 @@ Public Class RecordTests
         Assert.Equal({"Before", "After"}, history.Rows.Cast(Of DataRow).Select(Function(r) r("Name")))
     End Sub
 
-    <Fact>
-    Public Sub EditLockOfAnotherSessionIsRefusedAndOwnLockIsReleasedOnClose()
-        Dim id = AddRecord(Customers, "Name", "Locked", "Pen")
-        Dim otherSession = Guid.NewGuid()
-        Dim lockCount = Function() CInt(TestApp.Query("SELECT COUNT(*) AS N FROM M4EditLock WHERE M4ID = @M4ID", "@M4ID", DataType.GUIDData, id).Rows(0)("N"))
-        ' The other session was last alive six minutes ago: within LockExpireMinutes (10).
-        Dim command As New DBInterface.DBCommand("INSERT INTO M4EditLock (M4ID, SessionID, Username, StartDate, AliveDate) VALUES (@M4ID, @SessionID, 'OTHER\user', @Alive, @Alive)")
+    ''' <summary>The lock another client took on the record, last alive six minutes ago (LockExpireMinutes is 10).</summary>
+    Private Shared Sub LockByOtherSession(lockTable As String, id As Guid, otherSession As Guid)
+        Dim command As New DBInterface.DBCommand("INSERT INTO " & lockTable & " (M4ID, SessionID, Username, StartDate, AliveDate) VALUES (@M4ID, @SessionID, 'OTHER\user', @Alive, @Alive)")
         command.Parameters.Add(New DBInterface.Parameter With {.Name = "@M4ID", .DataType = DataType.GUIDData, .Value = id})
         command.Parameters.Add(New DBInterface.Parameter With {.Name = "@SessionID", .DataType = DataType.GUIDData, .Value = otherSession})
         command.Parameters.Add(New DBInterface.Parameter With {.Name = "@Alive", .DataType = DataType.DateTimeData, .Value = M4App.AppTime.AddMinutes(-6)})
         M4App.DBAdapter.Execute(command)
+    End Sub
+
+    <Fact>
+    Public Sub LocksOfAnotherSessionAreRefusedAndOwnLockIsReleasedOnClose()
+        Dim id = AddRecord(Customers, "Name", "Locked", "Pen")
+        Dim otherSession = Guid.NewGuid()
+        Dim lockCount = Function() CInt(TestApp.Query("SELECT COUNT(*) AS N FROM M4EditLock WHERE M4ID = @M4ID", "@M4ID", DataType.GUIDData, id).Rows(0)("N"))
+        LockByOtherSession("M4EditLock", id, otherSession)
+        LockByOtherSession("M4OpenLock", id, otherSession)
         M4App.EditLockAdapter.ClearExpiredLocks()
 
         Dim refused = EmployReader.ReadEmploy(Customers, id)
@@ -191,6 +196,9 @@ Public Class RecordTests
         Assert.Equal(LockType.Foreign, refused.EditLockType)
         Assert.True(refused.ContainsNoSavingValidation())
         refused.Close()
+        Customers.UseOpenLock = True
+        Assert.Throws(Of RecordLockedException)(Sub() EmployReader.ReadEmploy(Customers, id))
+        Customers.UseOpenLock = False
         M4App.EditLockAdapter.ClearSessionLocks(otherSession)
 
         Dim row = EmployReader.ReadEmploy(Customers, id)
