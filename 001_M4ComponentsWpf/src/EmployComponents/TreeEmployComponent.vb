@@ -70,7 +70,7 @@ Namespace EmployComponents
 
         Public Overrides Sub OnLoading(view As M4View.Client.ComponentView)
             Me.ComponentView = view
-            currentSearchView = New SearchView(AccessModelNode, ComponentCommons)
+            currentSearchView = New SearchView(AccessModelNode, ComponentCommons) With {.ComponentView = view}
             _ComponentControl = New SearchControl(currentSearchView)
             AddCommands()
         End Sub
@@ -122,11 +122,11 @@ Namespace EmployComponents
 
         Private Sub OnWillSearch(ByRef cancel As Boolean) Handles currentSearchView.WillOpenEmployList
             ' Nothing happens when several searches are allowed or no view of this component type
-            ' is open yet. Deny cancels the opening. CloseExisting closes the old views and leaves
+            ' is open yet. Disallow cancels the opening. CloseExisting closes the old views and leaves
             ' cancel False, so the search list still opens.
             If AccessModelNode.MultipleSearchRule <> GALNOTIA.ApplicationModel.MultipleSearchRule.Allow AndAlso ComponentView.ContainsView(ComponentView.ComponentTypeID) Then
                 Select Case AccessModelNode.MultipleSearchRule
-                    Case GALNOTIA.ApplicationModel.MultipleSearchRule.Deny
+                    Case GALNOTIA.ApplicationModel.MultipleSearchRule.Disallow
                         cancel = True
                         MessageView.Show(Tools.Resources.GetString("ExprObjectIsAlreadyOpen", "[Object]", AccessModelNode.Header) & vbCrLf & vbCrLf & Tools.Resources.GetString("ExprCloseFirstExistingDialogs"), MessageSeverity.Info)
                     Case GALNOTIA.ApplicationModel.MultipleSearchRule.CloseExisting
@@ -383,7 +383,7 @@ Namespace EmployComponents
                     If MessageView.Show(New M4View.Messaging.MessageData With {
                                 .Title = Tools.Resources.GetString("VerbDelete"),
                                 .Buttons = M4View.Messaging.MessageButtons.YesNo,
-                                .Severity = M4View.Messaging.MessageSeverity.Question,
+                                .Severity = M4View.Messaging.MessageSeverity.Info,
                                 .Message = Tools.Resources.GetString("QustDeleteObject", "[Object]", view.Header)}) = MessageResult.No Then
                         ' Only No aborts. Any other answer goes on to delete.
                         Exit Sub
@@ -518,7 +518,7 @@ Namespace EmployComponents
                 Dim caption = Tools.Resources.GetString("NounSavingRecord")
                 Dim message As String = view.Header & ": "
                 message += vbCrLf & ex.Message
-                MessageView.Show(caption, message, MessageSeverity.Hint)
+                MessageView.Show(caption, message, MessageSeverity.Info)
                 Return False
 
             Catch ex As Exception

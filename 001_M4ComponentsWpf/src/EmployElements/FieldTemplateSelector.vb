@@ -63,15 +63,15 @@ Public Class FieldTemplateSelector
                                 End If
                             Else
                                 Select Case employFieldView.EmployField.AccessField.DataField.DataType
-                                    Case GALNOTIA.ApplicationModel.DataType.Boolean
+                                    Case GALNOTIA.ApplicationModel.DataType.BooleanData
                                         Return Me.BooleanFieldTemplate
-                                    Case GALNOTIA.ApplicationModel.DataType.Image
+                                    Case GALNOTIA.ApplicationModel.DataType.ImagePathData
                                         Return Me.ImageFieldTemplate
-                                    Case GALNOTIA.ApplicationModel.DataType.Date
+                                    Case GALNOTIA.ApplicationModel.DataType.DateData
                                         Return Me.DateFieldTemplate
-                                    Case GALNOTIA.ApplicationModel.DataType.Time
+                                    Case GALNOTIA.ApplicationModel.DataType.TimeData
                                         Return Me.TimeFieldTemplate
-                                    Case GALNOTIA.ApplicationModel.DataType.DateTime
+                                    Case GALNOTIA.ApplicationModel.DataType.DateTimeData
                                         Return Me.DateTimeFieldTemplate
                                     Case Else
                                         If employFieldView.EmployField.AccessField.IsPhoneNumber Then
@@ -86,9 +86,9 @@ Public Class FieldTemplateSelector
                             ' templates. Date, Time and DateTime fall through to
                             ' ReadOnlyFieldTemplate.
                             Select Case employFieldView.EmployField.AccessField.DataField.DataType
-                                Case GALNOTIA.ApplicationModel.DataType.Boolean
+                                Case GALNOTIA.ApplicationModel.DataType.BooleanData
                                     Return Me.BooleanFieldTemplate
-                                Case GALNOTIA.ApplicationModel.DataType.Image
+                                Case GALNOTIA.ApplicationModel.DataType.ImagePathData
                                     Return Me.ImageFieldTemplate
                                 Case Else
                                     If employFieldView.EmployField.AccessField.IsPhoneNumber Then

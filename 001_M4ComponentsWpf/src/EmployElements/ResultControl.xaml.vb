@@ -48,7 +48,7 @@ Namespace EmployElements
       Try
         ' A double-click with no selected row only shows an error.
         If View.SelectedItem Is Nothing Then
-          MessageView.Show(Tools.Resources.GetString("ExprNoRecordSelected"), M4View.Messaging.MessageSeverity.Error)
+          MessageView.Show(Tools.Resources.GetString("ExprNoRecordSelected"), M4View.Messaging.MessageSeverity.Exception)
           Exit Sub
         End If
         For Each item In View.ChildItems

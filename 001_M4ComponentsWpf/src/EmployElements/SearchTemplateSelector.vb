@@ -60,16 +60,16 @@ Namespace EmployElements
           templateDataType = searchParameterView.SearchParameterField.GetTemplateDataType
 
           ' Numeric and text types all share the free-text input template.
-          If templateDataType = DataType.Double OrElse templateDataType = DataType.Long OrElse templateDataType = DataType.Integer OrElse templateDataType = DataType.Text OrElse templateDataType = DataType.Memo OrElse templateDataType = DataType.Decimal Then
+          If templateDataType = DataType.AutoIncrementData OrElse templateDataType = DataType.IntegerData OrElse templateDataType = DataType.StringData OrElse templateDataType = DataType.DecimalData Then
             Return StringSearchTemplate
 
-          ElseIf templateDataType = DataType.Time Then
+          ElseIf templateDataType = DataType.TimeData Then
             Return TimeSearchTemplate
 
-          ElseIf templateDataType = DataType.Date Then
+          ElseIf templateDataType = DataType.DateData Then
             Return DateSearchTemplate
 
-          ElseIf templateDataType = DataType.DateTime Then
+          ElseIf templateDataType = DataType.DateTimeData Then
             ' A DateTime field shown as date only gets the plain date input.
             If searchParameterView.SearchParameterField.ShowDateOnly = True Then
               Return DateSearchTemplate
@@ -77,7 +77,7 @@ Namespace EmployElements
               Return DateTimeSearchTemplate
             End If
 
-          ElseIf templateDataType = DataType.Boolean Then
+          ElseIf templateDataType = DataType.BooleanData Then
             Return BooleanSearchTemplate
 
           Else

@@ -77,9 +77,9 @@ Namespace VoiceAdapter
     End Sub
 
     Private Sub OnHangUp(sender As Object, e As System.Windows.RoutedEventArgs)
-      ' Any call not yet Ended can be hung up, including one still ringing.
+      ' Any call not yet Cleared can be hung up, including one still ringing.
       If View.SelectedVoiceCall IsNot Nothing AndAlso
-         View.SelectedVoiceCall.CallState <> CallState.Ended Then
+         View.SelectedVoiceCall.CallState <> CallState.Cleared Then
         Dim callID As String = View.SelectedVoiceCall.CallID
         phoneSystem.Clear(CInt(callID))
       Else

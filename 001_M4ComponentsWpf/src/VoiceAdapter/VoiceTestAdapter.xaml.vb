@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports GALNOTIA.ConversationAdapter
-Imports M4.M4App
+Imports GALNOTIA.M4App
 Imports M4View.Messaging
 Namespace VoiceAdapter
 ''' <summary>
