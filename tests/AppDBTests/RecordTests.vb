@@ -41,6 +41,8 @@ Public Class RecordTests
         Dim category = AddField(customers, "Category")
         Dim orders = customers.AddNewChildNode("AdbOrders")
         AddField(orders, "Item")
+        Dim addresses = model.DataModel.AddNewRootNode("AdbAddresses")
+        AddField(addresses, "City")
 
         Dim list = model.SelectionModel.AddNewSelectionList(categories, "Categories")
         list.ValueField = title
@@ -78,6 +80,12 @@ Public Class RecordTests
             .UseWildcardMultiple = True
         End With
         model.AccessModel.AddNewModelNode(categories, "Categories").Fields(0).IsHeaderField = True
+        ' Customers again, each with the address it refers to (the address table is the data parent).
+        Dim withAddress = model.AccessModel.AddNewModelNode(customers, "CustomersWithAddress")
+        withAddress.Fields.Single(Function(f) f.DataField Is name).IsSearchResultField = True
+        Dim address = withAddress.AddNewRootNode(addresses, "Address")
+        address.ParentIsChildNode = True
+        address.Fields(0).IsSearchResultField = True
         Return model
     End Function
 
@@ -261,6 +269,22 @@ Public Class RecordTests
         Dim result = Search(tag).Result
 
         Assert.Equal({"Ann " & tag, "Anna " & tag}, result.Rows.Cast(Of DataRow).Select(Function(r) r("Name")).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
+    Public Sub SearchJoinsTheRecordThatARecordRefersTo()
+        Dim tag = Guid.NewGuid().ToString()
+        Dim withAddress = M4App.ClientAppModel.AccessModel.AccessModelNodes(2)
+        Dim customer As New EmployRow(withAddress)
+        Value(customer, "Name").SetValue("Resident " & tag, Nothing)
+        Value(New EmployRow(customer, withAddress.ChildRootNodes.First()), "City").SetValue("Town " & tag, Nothing)
+        customer.Save()
+        customer.Close()
+
+        Dim search As New Search(withAddress, withAddress.SearchParameters) With {.ResultType = SearchResultType.EmployList}
+        Call New SearchReader().ReadSearchResult(search)
+
+        Assert.Equal("Town " & tag, search.Result.Rows.Cast(Of DataRow).Single(Function(r) r("Name").Equals("Resident " & tag))("Address City"))
     End Sub
 
     <Fact>
