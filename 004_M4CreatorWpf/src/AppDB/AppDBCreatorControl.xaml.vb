@@ -17,6 +17,9 @@ Namespace AppDB
             InitializeComponent()
             M4CreatorView.ApplicationModel.DBCreationOptionsView.ImplementationType = GetType(ApplicationModel.DBCreationOptionsDialog)
             M4CreatorView.ApplicationModel.DBReportView.ImplementationType = GetType(ApplicationModel.DBReportDialog)
+            M4CreatorView.ApplicationModel.DeleteDBObjectDialogView.ImplementationType = GetType(ApplicationModel.DeleteTableDialog)
+            M4CreatorView.ApplicationModel.UpdateIDFieldView.ImplementationType = GetType(ApplicationModel.UpdateIDFieldDialog)
+            M4CreatorView.Common.SelectAppModelItemView.ImplementationType = GetType(Common.SelectAppModelItemDialog)
             view = New AppDBCreatorView(Me)
             Me.DataContext = view
         End Sub
