@@ -10,7 +10,7 @@ Namespace ApplicationModel
     Partial Public Class DBReportControl
 
         ''' <summary>
-        ''' Holds no logic beyond loading its XAML, which is an empty grid.
+        ''' Holds no logic beyond loading its XAML, which lists the DBReport in its DataContext.
         ''' </summary>
         Public Sub New()
             MyBase.New()

@@ -23,7 +23,7 @@ Namespace License
         Private Sub OnRemoveLicense(sender As Object, e As Windows.RoutedEventArgs)
             ' Errors are shown to the user instead of leaving the click handler.
             Try
-                ' The clicked row is not passed; the view decides which licence is removed.
+                ' The view removes its SelectedLicense, the licence selected in the list.
                 View.RemoveLicense()
             Catch ex As Exception
                 MessageView.Show("Exception in LicenseControl.OnRemoveLicense: " & ex.Message, ex)
@@ -32,8 +32,7 @@ Namespace License
 
         Private Sub OnRegisterAndRefresh(sender As Object, e As Windows.RoutedEventArgs)
             Try
-                ' Refresh uses View.SelectedLicense, not the registration row whose link was
-                ' clicked.
+                ' Refresh uses View.SelectedLicense, the licence selected in the list.
                 If (View.SelectedLicense Is Nothing) Then
                     MessageView.Show("No license selected!", MessageButtons.Ok, MessageSeverity.Exception)
                 Else

@@ -33,6 +33,7 @@ Public Class DataModelIDDialog
     Public Function ShowDialog(dataModelIDValue As DataModelIDObject) As Integer?
         Dim rnd As New Random
         Me.dataModelIDValue = dataModelIDValue
+        RaisePropertyChanged("dataModelIDValue")
         ' Random.Next excludes its upper bound, so the proposal ranges from 1000 to 9998.
         Me.NewDataModelID = rnd.Next(1000, 9999)
         MyBase.ShowDialog()
@@ -40,7 +41,8 @@ Public Class DataModelIDDialog
         Return Me.NewDataModelID
     End Function
 
-    Dim dataModelIDValue As DataModelIDObject
+    ''' <summary>The XAML shows its ID as the presently assigned value.</summary>
+    Public Property dataModelIDValue As DataModelIDObject
 
     Public Property NewDataModelID As Integer?
         Get

@@ -2,7 +2,7 @@ Imports GALNOTIA.ApplicationModel
 
 Namespace ApplicationModel.CustomEditors
 ''' <summary>
-''' Checkbox bound to Item.Caption and Item.Checked of its DataContext.
+''' Checkbox bound to Role.Header and IsChecked of its DataContext, a PermissionRoleView.
 ''' </summary>
 Public Class PermissionControl
     Public Sub New()

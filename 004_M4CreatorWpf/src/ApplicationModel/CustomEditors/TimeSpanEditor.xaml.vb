@@ -11,7 +11,7 @@ Namespace ApplicationModel.CustomEditors
         Inherits System.Windows.Controls.UserControl
 
         ''' <summary>
-        ''' Holds no editing logic yet; its XAML contains only an empty grid.
+        ''' Holds no editing logic; its XAML binds the parts of the TimeSpanInfo.
         ''' </summary>
         Public Sub New()
             MyBase.New()
