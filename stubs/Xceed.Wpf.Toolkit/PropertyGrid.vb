@@ -92,7 +92,10 @@ Namespace Xceed.Wpf.Toolkit.PropertyGrid
             End Get
         End Property
 
-        ''' <summary>Text from the default TextBox is converted to the property's type; a failed conversion throws to the binding.</summary>
+        ''' <summary>
+        ''' Text from a TextBox is converted to the property's type, read as WPF shows it (invariant
+        ''' numbers); a failed conversion throws to the binding.
+        ''' </summary>
         Public Overrides Property Value As Object
             Get
                 Return PropertyDescriptor.GetValue(Instance)
@@ -100,7 +103,7 @@ Namespace Xceed.Wpf.Toolkit.PropertyGrid
             Set(value As Object)
                 If IsReadOnly Then Return
                 If TypeOf value Is String AndAlso PropertyType IsNot GetType(String) AndAlso PropertyType IsNot GetType(Object) Then
-                    value = If(CStr(value) = "" AndAlso Not PropertyType.IsValueType, Nothing, PropertyDescriptor.Converter.ConvertFromString(CStr(value)))
+                    value = If(CStr(value) = "" AndAlso Not PropertyType.IsValueType, Nothing, PropertyDescriptor.Converter.ConvertFromInvariantString(CStr(value)))
                 End If
                 PropertyDescriptor.SetValue(Instance, value)
                 If Not TypeOf Instance Is INotifyPropertyChanged Then RaisePropertyChanged(NameOf(Me.Value))
