@@ -181,6 +181,19 @@ Public Class RecordTests
         Assert.Equal({"Before", "After"}, history.Rows.Cast(Of DataRow).Select(Function(r) r("Name")))
     End Sub
 
+    <Fact>
+    Public Sub AValueEditedInOneOpenCopyOfARecordReachesTheOtherCopy()
+        Dim id = AddRecord(Customers, "Name", "Twin")
+        Dim first = EmployReader.ReadEmploy(Customers, id)
+        Dim second = EmployReader.ReadEmploy(Customers, id)
+
+        Value(first, "Name").SetValue("Twins", Nothing)
+
+        Assert.Equal("Twins", Value(second, "Name").ValidatedValue)
+        first.Close()
+        second.Close()
+    End Sub
+
     ''' <summary>The lock another client took on the record, last alive six minutes ago (LockExpireMinutes is 10).</summary>
     Private Shared Sub LockByOtherSession(lockTable As String, id As Guid, otherSession As Guid)
         Dim command As New DBInterface.DBCommand("INSERT INTO " & lockTable & " (M4ID, SessionID, Username, StartDate, AliveDate) VALUES (@M4ID, @SessionID, 'OTHER\user', @Alive, @Alive)")

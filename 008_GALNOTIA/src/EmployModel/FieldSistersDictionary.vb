@@ -26,42 +26,26 @@ Namespace EmployModel
             If sisters(key).Count = 0 Then sisters.Remove(key)
         End Sub
 
-        Private Shared Function GetSisters(field As EmployField, sender As Object) As List(Of EmployField)
-            Dim result As New List(Of EmployField)
-            If updating OrElse field.Row Is Nothing Then Return result
+        ''' <summary>Hands a change to every other open copy; a change made by that handing is not handed on again.</summary>
+        Private Shared Sub UpdateSisters(field As EmployField, sender As Object, update As Action(Of EmployField))
             Dim list As List(Of EmployField) = Nothing
-            If sisters.TryGetValue(GetKey(field), list) Then
-                For Each sister In list
-                    If sister IsNot field AndAlso sister IsNot sender AndAlso sister.FieldValue IsNot sender Then result.Add(sister)
-                Next
-            End If
-            Return result
-        End Function
-
-        Public Shared Sub OnStartValueChanged(field As EmployField, sender As Object)
-            Dim others = GetSisters(field, sender)
-            If others.Count = 0 Then Return
+            If updating OrElse field.Row Is Nothing OrElse Not sisters.TryGetValue(GetKey(field), list) Then Return
             updating = True
             Try
-                For Each sister In others
-                    sister.FieldValue.SetStartValue(field.FieldValue.StartValue, sender)
+                For Each sister In list.ToList()
+                    If sister IsNot field AndAlso sister IsNot sender AndAlso sister.FieldValue IsNot sender Then update(sister)
                 Next
             Finally
                 updating = False
             End Try
         End Sub
 
+        Public Shared Sub OnStartValueChanged(field As EmployField, sender As Object)
+            UpdateSisters(field, sender, Sub(sister) sister.FieldValue.SetStartValue(field.FieldValue.StartValue, sender))
+        End Sub
+
         Public Shared Sub OnValidatedValueChanged(field As EmployField, sender As Object)
-            Dim others = GetSisters(field, sender)
-            If others.Count = 0 Then Return
-            updating = True
-            Try
-                For Each sister In others
-                    sister.FieldValue.SetValue(field.FieldValue.ValidatedValue, sender, False)
-                Next
-            Finally
-                updating = False
-            End Try
+            UpdateSisters(field, sender, Sub(sister) sister.FieldValue.SetValue(field.FieldValue.ValidatedValue, sender, False))
         End Sub
 
     End Class
