@@ -19,7 +19,9 @@ Public Class DataFieldView
 
       Me.DataField = dataField
       SetImageKey()
-      _CanMove = True
+      ' Only the node's own fields move: OnMoved reorders Fields, which holds no ID or standard
+      ' field.
+      _CanMove = Not TypeOf dataField Is IDDataField AndAlso Not TypeOf dataField Is StandardDataField
 
       _CreateDBObjectsCommand = New CommandView(AddressOf OnCreateDBObjectsCommand)
       _CreateDBObjectsCommand.Header = "Create Database Column"

@@ -28,6 +28,25 @@ Public Class DataTreeTests
     End Sub
 
     <Fact>
+    Public Sub EditorMovesANodesOwnFieldsButNotItsStandardOrIDFields()
+        Dim page As New AppModelControlView(New TestComponent)
+        page.NewCommand.Execute(Nothing)
+        page.AppModelView.DataModelView.AddRootNodeCommand.Execute(Nothing)
+        Dim rootView = page.AppModelView.DataModelView.DataRootNodeViews.Single
+        rootView.AddChildNodeCommand.Execute(Nothing)
+        rootView.DataFieldsView.AddFieldCommand.Execute(Nothing)
+        rootView.DataFieldsView.AddFieldCommand.Execute(Nothing)
+
+        page.SelectedItemView = rootView.StandardFieldsView.DataFieldViews.First
+        Assert.False(page.MoveDownCommand.IsEnabled)
+        page.SelectedItemView = rootView.ChildNodeViews.Single.IDDataFieldsView.DataFieldViews.Single
+        Assert.False(page.MoveDownCommand.IsEnabled)
+        page.SelectedItemView = rootView.DataFieldsView.DataFieldViews.First
+        page.MoveDownCommand.Execute(Nothing)
+        Assert.Same(rootView.DataFieldsView.DataFieldViews.First.DataField, rootView.DataNode.Fields(1))
+    End Sub
+
+    <Fact>
     Public Sub FieldViewCreatesAndVerifiesColumnIndexAndForeignKeyThenDropsAColumn()
         TestFronts.DropTables("CvtOrders", "CvtCustomers")
         Dim model As New AppModel
