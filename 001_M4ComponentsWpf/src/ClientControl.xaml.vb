@@ -54,7 +54,7 @@ Partial Public Class ClientControl
                 view = New ComponentView(definition.Guid)
                 ComponentViews.Add(view)
             Else
-                view = New ComponentView(parentView)
+                view = New ComponentView(parentView, definition.Guid)
             End If
             view.Header = If(definition.TitleResourceKey <> "", Tools.Resources.GetString(definition.TitleResourceKey), definition.Header)
             Dim component = TryCast(definition.ComponentObject, IViewComponent)

@@ -23,11 +23,14 @@ Namespace Client
         End Sub
 
         Public Sub New(parent As ComponentView)
+            Me.New(parent, If(parent Is Nothing, Guid.Empty, parent.ComponentTypeID))
+        End Sub
+
+        ''' <summary>A child node that belongs to a component type of its own.</summary>
+        Public Sub New(parent As ComponentView, componentTypeID As Guid)
             Me.Parent = parent
-            If parent IsNot Nothing Then
-                ComponentTypeID = parent.ComponentTypeID
-                parent.ChildItems.Add(Me)
-            End If
+            Me.ComponentTypeID = componentTypeID
+            If parent IsNot Nothing Then parent.ChildItems.Add(Me)
         End Sub
 
         Public ReadOnly Property ComponentTypeID As Guid
