@@ -27,7 +27,7 @@ Namespace Controls
             DependencyProperty.Register("M4SelectedItem", _
             GetType(Object), _
             GetType(NullableComboBox), _
-            New FrameworkPropertyMetadata(AddressOf OnM4SelectedItemChanged))
+            New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf OnM4SelectedItemChanged))
 
 #End Region
         Public Sub New()
