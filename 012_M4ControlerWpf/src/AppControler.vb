@@ -125,7 +125,9 @@ Public Class AppControler
         Catch ex As Exception
             definition.TestResult = New TestResult(TestResultType.NotPassed, GALNOTIA.Tools.Resources.GetString("ExprDatabaseAdapterCreationFailed"), ex.Message)
         End Try
+        ' A failed definition does not stay the active one, so that choosing it again tests it anew.
         If definition.TestResult.Result <> TestResultType.Passed Then
+            SharedView.BindingView.SetSelectedDBDefinition(Nothing)
             ShowPage(New DBTestExceptionControl(definition.TestResult))
             Return
         End If
@@ -137,6 +139,8 @@ Public Class AppControler
         Try
             M4App.LoadClientAppModel()
         Catch ex As Exception
+            M4App.Session.CloseSession()
+            SharedView.BindingView.SetSelectedDBDefinition(Nothing)
             ShowPage(New AppModelExceptionControl(New MessageData(ex)))
             Return
         End Try

@@ -128,6 +128,7 @@ Public Class RecordViewTests
         Dim adapter = DirectCast(Model.ComponentModel.SelectedVoiceAdapter, TestVoiceAdapter)
 
         Dim incoming = adapter.Phone.DialRemote(number, adapter.View.PhoneNumber)
+        Assert.Equal("Call Gina", adapter.View.SelectedVoiceCall.EmployCallData.EmployRow.Header)
         adapter.Phone.PickUp(incoming)
         adapter.Phone.Clear(incoming)
         Field(record, "Phone").CallCommand.Execute(Nothing)

@@ -95,6 +95,28 @@ Public Class MainViewTests
     End Sub
 
     <Fact>
+    Public Sub BindingView_ClearedDefinitionIsChosenAndTestedAgain()
+        ' The start clears a definition that failed its test or model load; choosing it again
+        ' must then reach the start once more.
+        Dim definition = CompleteDefinition()
+        Dim view As New DBDefinitionView(definition)
+        Dim chosen As New List(Of DBDefinition)
+        Dim handler As M4App.DBDefinitionChangedEventHandler = Sub() chosen.Add(M4App.DBDefinition)
+        AddHandler M4App.DBDefinitionChanged, handler
+        view.SetM4AppDBDefinitionCommand.Execute(Nothing)
+        Assert.False(view.SetM4AppDBDefinitionCommand.IsEnabled)
+
+        SharedView.BindingView.SetSelectedDBDefinition(Nothing)
+        Assert.True(view.SetM4AppDBDefinitionCommand.IsEnabled)
+        Assert.True(SharedView.BindingView.CanSelectDB)
+        view.SetM4AppDBDefinitionCommand.Execute(Nothing)
+        RemoveHandler M4App.DBDefinitionChanged, handler
+        SharedView.BindingView.SetSelectedDBDefinition(Nothing)
+
+        Assert.Equal({definition, Nothing, definition}, chosen)
+    End Sub
+
+    <Fact>
     Public Sub Options_LanguageChangeIsStored()
         Dim view As New OptionsView
         view.SelectedLanguage = New LanguageFile With {.LanguageKey = "DE"}

@@ -30,6 +30,29 @@ Public Class MessagingAndEditorTests
     End Sub
 
     <Fact>
+    Public Sub MessageDialog_SendExceptionTitleTellsTheOutcome()
+        Dim port As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        port.Start()
+        Dim address = "http://127.0.0.1:" & CType(port.LocalEndpoint, Net.IPEndPoint).Port
+        port.Stop()
+        M4App.AppSettings.ServiceAddress = address
+        Dim view As New MessageDialogView(New MessageData(New InvalidOperationException("Broken")) With {.LogExceptionData = False})
+        Dim titles As New List(Of String)
+        AddHandler view.PropertyChanged, Sub(sender, e) If e.PropertyName = "SendExceptionTitle" Then titles.Add(view.SendExceptionTitle)
+        Assert.Equal("VerbSendException", view.SendExceptionTitle)
+
+        ' Nothing listens at first; then the service stand-in takes the report.
+        view.SendException()
+        Dim service As New M4ServiceStandIn.ServiceStandIn(address & "/")
+        service.Start()
+        view.SendException()
+        service.Stop()
+
+        Assert.Equal({"VerbSendExceptionFailed", "VerbExceptionSent"}, titles)
+        Assert.Contains(service.ExceptionReports, Function(report) report.Contains("Broken"))
+    End Sub
+
+    <Fact>
     Public Sub CollectionView_AddRemoveMove()
         Dim list As New GroupDictionaryItems
         Dim view As New CollectionView(list)
