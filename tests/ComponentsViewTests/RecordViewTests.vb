@@ -124,13 +124,19 @@ Public Class RecordViewTests
     Public Sub IncomingAndOutgoingCallsAreWrittenLinkedToTheOpenRecord()
         Dim number = "6543210"
         Dim client As New TestComponent
-        Dim record = client.Open(AddRecord(Customers, "Call Gina", Nothing, number).Header)
+        Dim caller = AddRecord(Customers, "Call Gina", Nothing, number)
         Dim adapter = DirectCast(Model.ComponentModel.SelectedVoiceAdapter, TestVoiceAdapter)
 
-        Dim incoming = adapter.Phone.DialRemote(number, adapter.View.PhoneNumber)
-        Assert.Equal("Call Gina", adapter.View.SelectedVoiceCall.EmployCallData.EmployRow.Header)
-        adapter.Phone.PickUp(incoming)
-        adapter.Phone.Clear(incoming)
+        Customers.UseOpenLock = True
+        Try
+            Dim incoming = adapter.Phone.DialRemote(number, adapter.View.PhoneNumber)
+            adapter.Phone.PickUp(incoming)
+            adapter.Phone.Clear(incoming)
+        Finally
+            Customers.UseOpenLock = False
+        End Try
+        Assert.Equal(0, Query("SELECT M4ID FROM M4OpenLock WHERE M4ID = @M4ID", caller.M4ID).Rows.Count)
+        Dim record = client.Open(caller.Header)
         Field(record, "Phone").CallCommand.Execute(Nothing)
         Assert.Null(TestWindow.LastMessage)
         Dim outgoing = CInt(adapter.View.SelectedVoiceCall.CallID)

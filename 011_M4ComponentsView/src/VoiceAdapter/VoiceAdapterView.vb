@@ -138,7 +138,7 @@ Namespace VoiceAdapter
                     EmployElements.SearchView.GetSearchReader(node).ReadSearchResult(search)
                     If search.Result.Rows.Count <> 0 Then
                         Dim M4ID = node.DataNode.DBAdapter.ConvertToGuid(search.Result.Rows(0)("M4ID"))
-                        Return New ConversationAdapter.EmployCallData With {.Number = number, .EmployRow = EmployReader.ReadEmploy(node, M4ID)}
+                        Return New ConversationAdapter.EmployCallData With {.Number = number, .EmployRow = New EmployRow(node, M4ID)}
                     End If
                 Next
             Next
