@@ -24,6 +24,7 @@ Namespace EmployComponents
             ' settings apart, and assigning through the property hooks the clone's change handler
             ' to the new instance.
             clonedObject.ComponentCommons = ComponentCommons.Clone()
+            clonedObject.OnLoaded()
             Return clonedObject
         End Function
 
