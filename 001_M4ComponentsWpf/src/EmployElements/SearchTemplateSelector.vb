@@ -50,7 +50,7 @@ Namespace EmployElements
 
         ' A custom template registered for this access key, column and data type takes precedence
         ' over every template chosen below.
-        searchFieldTemplate = searchParameterView.ComponentCommons.SearchFieldTemplates.GetSearchFieldTemplate(searchParameterView.SearchParameterField.AccessNode.AccessKey, searchParameterView.SearchParameterField.ParameterDataField.ColumnName, searchParameterView.SearchParameterField.ParameterDataField.DataType)
+        searchFieldTemplate = If(searchParameterView.SearchParameterField.ParameterDataField Is Nothing, Nothing, searchParameterView.ComponentCommons.SearchFieldTemplates.GetSearchFieldTemplate(searchParameterView.SearchParameterField.AccessNode.AccessKey, searchParameterView.SearchParameterField.ParameterDataField.ColumnName, searchParameterView.SearchParameterField.ParameterDataField.DataType))
 
         If searchFieldTemplate IsNot Nothing Then
           Return searchFieldTemplate.GetDataTemplate(searchParameterView)

@@ -108,7 +108,7 @@ Namespace DataAdapter
                 If searchParameterField.IncludeInSearch(search.ResultType) Then
                     parameterField = New Parameter()
                     parameterField.Name = "@" & searchParameterField.Key
-                    parameterField.DataType = searchParameterField.ParameterDataField.DataType
+                    parameterField.DataType = If(searchParameterField.ParameterDataField Is Nothing, searchParameterField.GetTemplateDataType().Value, searchParameterField.ParameterDataField.DataType)
                     parameterField.Value = searchParameterField.ParameterValue
                     result.Parameters.Add(parameterField)
                 End If
