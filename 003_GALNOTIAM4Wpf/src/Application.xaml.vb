@@ -73,7 +73,7 @@ Public Class Application
             LogException("Exception on Application.CloseApplication", ex)
         End Try
         ' Code 99 tells OnApplicationExit that the save already ran.
-        Application.Current.Shutdown(99)
+        Application.Current.Dispatcher.Invoke(New Action(Sub() Application.Current.Shutdown(99)))
     End Sub
     Private Sub LogException(sMessage As String, exception As Exception)
         Try

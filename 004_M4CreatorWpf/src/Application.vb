@@ -69,7 +69,7 @@ Friend Class Application
         Catch ex As Exception
             LogManager.LogException("Exception on Application.CloseApplication", ex)
         End Try
-        Shutdown(99)
+        Dispatcher.Invoke(New Action(Sub() Shutdown(99)))
     End Sub
 
 End Class
