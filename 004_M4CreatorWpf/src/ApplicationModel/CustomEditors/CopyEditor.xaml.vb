@@ -45,7 +45,9 @@ Public Class CopyEditor
     End Property
     Private _copy As CommandView
     Private Sub OnCopy(parameter As Object)
-        Clipboard.SetText(Value)
+        If Value IsNot Nothing Then
+            Clipboard.SetText(Value)
+        End If
     End Sub
 
 #Region "INotifyPropertyChanged"
