@@ -724,8 +724,8 @@ Partial Friend Class DBAdapter
             DropDefaultConstraint(columnData.TableName, defaultConstraint)
         End If
 
-        sql = "ALTER TABLE " & columnData.TableName
-        sql &= vbNewLine & "ALTER COLUMN " & columnData.DataField.ColumnName & " " & columnType
+        sql = "ALTER TABLE " & lQuote & columnData.TableName & rQuote
+        sql &= vbNewLine & "ALTER COLUMN " & lQuote & columnData.DataField.ColumnName & rQuote & " " & columnType
         If columnData.IsNullable Then
             sql &= " NULL"
         Else
