@@ -24,6 +24,7 @@ Namespace Controls
         ''' </summary>
         Public Sub SetMessageData(messageData As MessageData) Implements IMessageControl.SetMessageData
             View = New MessageDialogView(messageData)
+            Me.DataContext = Nothing
             Me.DataContext = Me
         End Sub
 
