@@ -577,6 +577,8 @@ Public Class TimeOfDayBox
         ctrl.RaisePropertyChanged("MeridiemSettingVisibility")
         ctrl.RaisePropertyChanged("MaxHours")
         ctrl.RaisePropertyChanged("MinHours")
+        ' The fields hold hours in the old clock format, so TimeOfDay is applied again.
+        ctrl.currentTimeOfDay = Nothing
         ctrl.ApplyTimeOfDay()
     End Sub
 
