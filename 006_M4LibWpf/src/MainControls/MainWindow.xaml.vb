@@ -29,6 +29,7 @@ Partial Public Class MainWindow
 #End Region
 
 	Private mergedItems As New Dictionary(Of MenuData, MergedMenuItem)
+	Private mergedSeparators As New Dictionary(Of MenuData, Separator)
 
 	Public Sub New()
 		Me.InitializeComponent()
@@ -109,12 +110,20 @@ Partial Public Class MainWindow
 	''' </summary>
 	Private Sub OnMenuItemsCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs) Handles currentMenuItems.CollectionChanged
 
+		If e.Action = NotifyCollectionChangedAction.Reset Then
+			RemoveMergedMenuItems()
+		End If
 		If e.OldItems IsNot Nothing Then
 			For Each removedItem As MenuData In e.OldItems
 				If mergedItems.ContainsKey(removedItem) Then
 					Dim mergedItem As MergedMenuItem = mergedItems(removedItem)
 					mergedItem.Parent.Items.Remove(mergedItem.Child)
 					mergedItems.Remove(removedItem)
+					Dim separator As Separator = Nothing
+					If mergedSeparators.TryGetValue(removedItem, separator) Then
+						mergedItem.Parent.Items.Remove(separator)
+						mergedSeparators.Remove(removedItem)
+					End If
 
 				End If
 			Next
@@ -132,12 +141,20 @@ Partial Public Class MainWindow
 		' the menu.
 		currentMenuItems = Nothing
 
+		RemoveMergedMenuItems()
+		ControlPanel.Content = Nothing
+
+	End Sub
+
+	Private Sub RemoveMergedMenuItems()
+		For Each pair As KeyValuePair(Of MenuData, Separator) In mergedSeparators
+			mergedItems(pair.Key).Parent.Items.Remove(pair.Value)
+		Next
+		mergedSeparators.Clear()
 		For Each mergedItem As MergedMenuItem In mergedItems.Values
 			mergedItem.Parent.Items.Remove(mergedItem.Child)
 		Next
 		mergedItems.Clear()
-		ControlPanel.Content = Nothing
-
 	End Sub
 
 	''' <summary>
@@ -177,7 +194,11 @@ Partial Public Class MainWindow
 		' Separators are never added as the first entry of an empty parent.
 		If menuItemData.AddSeparator Then
 			If parentItem.Items.Count > 0 Then
-				parentItem.Items.Add(New Separator())
+				Dim separator As New Separator()
+				parentItem.Items.Add(separator)
+				If isRoot Then
+					mergedSeparators(menuData) = separator
+				End If
 			End If
 		End If
 
@@ -334,7 +355,7 @@ Partial Public Class MainWindow
 
 		' We have the ScaleTransform, so handle the situation
 		' where Ctrl+Mousewheel is first sent to a Button.
-		If Keyboard.IsKeyDown(Key.LeftCtrl) Then
+		If Keyboard.IsKeyDown(Key.LeftCtrl) OrElse Keyboard.IsKeyDown(Key.RightCtrl) Then
 			' Assume that scale is changed by a value of
 			' 0.1 for each notch of the wheel
 			Dim scaleX As Decimal = CDec(transformer.ScaleX)
