@@ -56,7 +56,7 @@ Public Class ImageValueConverter
             ' The cache can not contain the image and we must get it
             bmp = GetImage(imagePath)
             ' Add the image to the cache
-            CachedImages.Add(imagePath, bmp)
+            If bmp IsNot Nothing Then CachedImages.Add(imagePath, bmp)
           End If
         Else
           ' The cache is not allowed and we only must take the image
