@@ -42,6 +42,7 @@ Public Class Session
             DoRepeatedDBTasks()
             ' One minute. The first write already happened above, so the timer only keeps the
             ' session alive.
+            If timer IsNot Nothing Then timer.Dispose()
             timer = New Timers.Timer(1000 * 60)
             timer.Start()
         Catch ex As Exception
@@ -63,10 +64,18 @@ Public Class Session
 
 #Region "close session"
     Public Sub CloseSession()
+        If timer IsNot Nothing Then
+            timer.Dispose()
+            timer = Nothing
+        End If
         Try
             If isRegistererd Then
-                GALNOTIA.Service.M4Adapter.SetSession(New SessionRequest With {.SessionID = SessionID})
-                isRegistererd = False
+                Try
+                    GALNOTIA.Service.M4Adapter.SetSession(New SessionRequest With {.SessionID = SessionID})
+                    isRegistererd = False
+                Catch ex As Exception
+                    LogManager.LogException(New StandardException("Exception in Session.ClearSession: " & ex.Message, ex))
+                End Try
             End If
 
             ' The DB row is cleared whether or not the service registration succeeded.
