@@ -403,6 +403,8 @@ Namespace ApplicationModel
             End Get
             Set(value As SelectionList)
                 _SelectionList = value
+                _SelectionItems = Nothing
+                _SelectionItemDictionary = Nothing
                 RaisePropertyChanged("SelectionList")
             End Set
         End Property
