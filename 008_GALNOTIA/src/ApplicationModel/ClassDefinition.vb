@@ -252,7 +252,7 @@ Public Class ClassDefinition
         End Set
     End Property
     Private Sub OnTemplatePropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _TemplateNotify.PropertyChanged
-        RaisePropertyChanged(sender, "Template" & e.PropertyName)
+        RaisePropertyChanged(sender, "Template." & e.PropertyName)
     End Sub
     ''' <summary>
     ''' Always builds a fresh instance, ignoring any existing template. It throws if the class does
