@@ -89,8 +89,8 @@ Namespace ApplicationModel
         <Browsable(False)>
         Public ReadOnly Property Info As String
             Get
-                ' Built on first read. Nothing in this class resets _info, so later edits are not
-                ' reflected in it.
+                ' Built on first read. OnPropertyChanged resets _info, so it is rebuilt after
+                ' later edits.
                 If _info = "" Then
                     _info = "Definition: " & Description
                     _info = _info & vbNewLine & "Server name: " & ServerName
@@ -152,7 +152,7 @@ Namespace ApplicationModel
         Private Function GetIsComplete() As Boolean
             If ServerName = "" Then Return False
             If SchemaName = "" Then Return False
-            If WindowsAuthentication Then Return True
+            If WindowsAuthentication AndAlso Not UseCustomConnectionString Then Return True
             If UseCustomConnectionString Then
                 If CustomConnectionString = "" Then Return False
                 Return True
@@ -456,6 +456,7 @@ Namespace ApplicationModel
         End Property
 
         Private Sub OnPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
+            _info = Nothing
             If Not isLoaded Then Return
 
             Dim doIt As Boolean
@@ -466,15 +467,14 @@ Namespace ApplicationModel
                 Case "DBType", "ServerName", "SchemaName", "WindowsAuthentication"
                     doIt = True
                 Case "UseCustomConnectionString"
-                    ' Completeness does not depend on this flag under Windows authentication.
-                    If WindowsAuthentication Then Return
+                    ' This flag selects the active connection string in every mode.
                     doIt = True
                 Case "UserName", "Password"
                     If WindowsAuthentication OrElse UseCustomConnectionString Then Return
                     doIt = True
                 Case "CustomConnectionString"
                     ' Only counts when the custom string is actually in use.
-                    If WindowsAuthentication OrElse Not UseCustomConnectionString Then Return
+                    If Not UseCustomConnectionString Then Return
                     doIt = True
             End Select
 
