@@ -158,8 +158,8 @@ Namespace ApplicationModel
         <Browsable(False), IgnoreDataMember>
         Public ReadOnly Property QuotedFullColumnName As String
             Get
-                Dim leftQuote As String = ParentNode.DBAdapter.LeftQuote
-                Dim rightQuote As String = ParentNode.DBAdapter.RightQuote
+                Dim leftQuote As String = ParentNode?.DBAdapter.LeftQuote
+                Dim rightQuote As String = ParentNode?.DBAdapter.RightQuote
                 If ParentNode Is Nothing Then
                     Return leftQuote + _ColumnName + rightQuote
                 Else
