@@ -99,7 +99,7 @@ Namespace ApplicationModel
             Case GALNOTIA.ApplicationModel.ComparisonType.BiggerThan
                 Return ">"
             Case GALNOTIA.ApplicationModel.ComparisonType.BiggerOrEqualThan
-                Return " >= "
+                Return ">="
             Case GALNOTIA.ApplicationModel.ComparisonType.SmallerThan
                 Return "<"
             Case GALNOTIA.ApplicationModel.ComparisonType.SmallerOrEqualThan
