@@ -42,7 +42,7 @@ Namespace ApplicationModel
                 ' Goes through the ID setter, which writes the same value back to DataModelID. A
                 ' Nothing value throws here.
                 ID = Me.DataModel.DataModelID
-                RaisePropertyChanged("_DataModel")
+                RaisePropertyChanged("DataModel")
             End Set
         End Property
 
