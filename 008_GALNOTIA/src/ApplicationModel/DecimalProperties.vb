@@ -151,8 +151,8 @@ Namespace ApplicationModel
             If Tools.DecimalFunctions.NumberOfDecimals(min) > decimals Then
                 Throw New ApplicationException("Minimum value exceeds number of decimals.")
             End If
-            If decimals > 0 Then
-                If Tools.DecimalFunctions.NumberOfDecimals(max) > decimals Then Throw New ApplicationException("Maximum value exceeds number of decimals.")
+            If Tools.DecimalFunctions.NumberOfDecimals(max) > decimals Then
+                Throw New ApplicationException("Maximum value exceeds number of decimals.")
             End If
         End Sub
 
