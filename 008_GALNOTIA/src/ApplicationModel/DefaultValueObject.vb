@@ -60,10 +60,10 @@ Public Class DefaultValueObject
         Else
             Select Case Me.DataField.DataType
                 ' The DirectCast calls throw InvalidCastException when the stored value does not
-                ' match the field's data type. The hh format shows only the hours component, so a
-                ' span of 1 day 2 hours shows as 02:00:00. Date forms follow the current culture's
-                ' short patterns.
-                Case DataType.TimeData : Me.DefaultValue = DirectCast(value, TimeSpan).ToString("hh\:mm\:ss")
+                ' match the field's data type. Time spans use the constant format, which keeps any
+                ' days, so a span of 1 day 2 hours shows as 1.02:00:00. Date forms follow the current
+                ' culture's short patterns; date-times allow no seconds.
+                Case DataType.TimeData : Me.DefaultValue = DirectCast(value, TimeSpan).ToString()
                 Case DataType.DateData : Me.DefaultValue = DirectCast(value, DateTime).ToShortDateString
                 Case DataType.DateTimeData : Me.DefaultValue = DirectCast(value, DateTime).ToShortDateString & " " & DirectCast(value, DateTime).ToShortTimeString
                 Case Else : Me.DefaultValue = value.ToString
