@@ -39,9 +39,10 @@ Namespace ApplicationModel
             Return Me._Title
         End Get
         Set(value As String)
-            ' Header is derived from Title, so Header is announced.
+            ' Header is derived from Title, so Header is announced as well as Title.
             If Me._Title <> value Then
                 Me._Title = value
+                RaisePropertyChanged("Title")
                 RaisePropertyChanged("Header")
             End If
 
