@@ -155,7 +155,7 @@ End Class
     ''' </summary>
     Private Sub NotifyChange()
         If AppModelGroups IsNot Nothing Then
-            AppModelGroups.OnUserGroupChanged()
+            AppModelGroups.OnGroupUsersChanged()
         End If
     End Sub
 
