@@ -157,7 +157,7 @@ Namespace ApplicationModel
 
             ' The file name is built from the guid and the import file's extension. The import
             ' directory is not used.
-            Return Path.Combine(repositoryPath, guid & "." & Path.GetExtension(importPath))
+            Return Path.Combine(repositoryPath, guid & Path.GetExtension(importPath))
 
         End Function
 
