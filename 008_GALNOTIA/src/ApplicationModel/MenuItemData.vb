@@ -116,6 +116,11 @@ Public Class MenuItemData
         End Set
     End Property
     Private _IsVisible As Boolean = True
+    <OnDeserializing()>
+    Private Sub OnDeserializingSetDefaults(context As StreamingContext)
+        _IsEnabled = True
+        _IsVisible = True
+    End Sub
 
     <DataMember(EmitDefaultValue:=False),
      Browsable(True),
