@@ -303,7 +303,7 @@ Namespace ApplicationModel
 			Dim role As Role
 
 			' Remove role from this.Roles when deleted from AppModel.Roles
-			If Not e.OldItems Is Nothing Then
+			If Not e.OldItems Is Nothing AndAlso Not _Roles Is Nothing Then
 				' Create a list with the roles to remove
 				Dim removeRoles As New List(Of Role)
 				' Roles are collected first so _Roles is not changed while it is being enumerated.
