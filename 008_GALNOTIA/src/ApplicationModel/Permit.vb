@@ -252,6 +252,8 @@ Public Class Permit
 			End If
 			If condition.ParameterDataField IsNot Nothing Then
 				employField = employRow.Employ.GetField(condition.ParameterDataField.Guid)
+			Else
+				employField = Nothing
 			End If
 
 			' A custom condition object replaces the built-in comparison for its condition.
@@ -400,18 +402,22 @@ Public Class Permit
 							Select Case condition.ComparisonType
 								Case ComparisonType.BiggerThan
 									If leftValue > rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.BiggerOrEqualThan
 									If leftValue >= rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerThan
 									If leftValue < rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerOrEqualThan
 									If leftValue <= rightValue Then
+										Return True
 									Else : Return False
 									End If
 							End Select
@@ -424,18 +430,22 @@ Public Class Permit
 							Select Case condition.ComparisonType
 								Case ComparisonType.BiggerThan
 									If leftValue > rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.BiggerOrEqualThan
 									If leftValue >= rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerThan
 									If leftValue < rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerOrEqualThan
 									If leftValue <= rightValue Then
+										Return True
 									Else : Return False
 									End If
 							End Select
@@ -447,18 +457,22 @@ Public Class Permit
 							Select Case condition.ComparisonType
 								Case ComparisonType.BiggerThan
 									If leftValue > rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.BiggerOrEqualThan
 									If leftValue >= rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerThan
 									If leftValue < rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerOrEqualThan
 									If leftValue <= rightValue Then
+										Return True
 									Else : Return False
 									End If
 							End Select
@@ -470,18 +484,22 @@ Public Class Permit
 							Select Case condition.ComparisonType
 								Case ComparisonType.BiggerThan
 									If leftValue > rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.BiggerOrEqualThan
 									If leftValue >= rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerThan
 									If leftValue < rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerOrEqualThan
 									If leftValue <= rightValue Then
+										Return True
 									Else : Return False
 									End If
 							End Select
@@ -495,18 +513,22 @@ Public Class Permit
 							Select Case condition.ComparisonType
 								Case ComparisonType.BiggerThan
 									If leftValue > rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.BiggerOrEqualThan
 									If leftValue >= rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerThan
 									If leftValue < rightValue Then
+										Return True
 									Else : Return False
 									End If
 								Case ComparisonType.SmallerOrEqualThan
 									If leftValue <= rightValue Then
+										Return True
 									Else : Return False
 									End If
 							End Select
