@@ -24,7 +24,7 @@ Namespace ApplicationModel
       Set(ByVal value As String)
         ' Keys must be unique across AppModel.Roles. The check runs before assignment, so a
         ' duplicate leaves the current key in place.
-        If Me.AppModel.Roles.RoleKeys.Contains(value) Then
+        If value <> Me._Key AndAlso Me.AppModel.Roles.RoleKeys.Contains(value) Then
           Throw New System.ApplicationException("Role key """ & value & """ already exists.")
         End If
         Me._Key = value
