@@ -268,6 +268,7 @@ Namespace ApplicationModel
       End Get
       Set(value As SelectionList)
         _SelectionList = value
+        _SelectionItems = Nothing
         RaisePropertyChanged("SelectionList")
       End Set
     End Property
@@ -278,7 +279,7 @@ Namespace ApplicationModel
       RaisePropertyChanged(sender, "SelectionList." & e.PropertyName)
     End Sub
     ''' <summary>
-    ''' Read from the data source on first access and then kept for the life of this field.
+    ''' Read from the data source on first access and then kept until another selection list is assigned.
     ''' </summary>
     Private _SelectionItems As EmployModel.SelectionItems ' Buffered values.
     <IgnoreDataMember()>
