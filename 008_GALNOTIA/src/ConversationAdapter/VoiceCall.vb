@@ -25,6 +25,7 @@ Namespace ConversationAdapter
         Private _EmployCallData As EmployCallData
 
         Private _CallState As CallState
+        Private _CallStateSet As Boolean
         Private _PreviousCallState As CallState
         Public Property CallID As String
             Set(value As String)
@@ -60,7 +61,8 @@ Namespace ConversationAdapter
             Set(value As CallState)
                 ' Setting the same state again does nothing, so PreviousCallState keeps the state
                 ' before the last real change and no timestamp is overwritten.
-                If _CallState <> value Then
+                If _CallState <> value OrElse Not _CallStateSet Then
+                    _CallStateSet = True
                     _PreviousCallState = _CallState
                     _CallState = value
                     Select Case _CallState
