@@ -613,6 +613,8 @@ Namespace DataAdapter
                         ' unchanged.
                         If value Is DBNull.Value Then
                             value = Nothing
+                        ElseIf employField.AccessField.DataField.DataType = ApplicationModel.DataType.GUIDData Then
+                            value = employRow.AccessNode.DataNode.DBAdapter.ConvertToGuid(value)
                         End If
                         employField.FieldValue.OnReload(value, sender)
                     Catch ex As Exception
