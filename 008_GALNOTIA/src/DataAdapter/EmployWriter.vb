@@ -143,9 +143,14 @@ Namespace DataAdapter
                         If Not childRow.IsNew Then
                             If parentRowIsDeleting Then
                                 ' Inserted before employRow, so after the reverse it is deleted
-                                ' after the row that references it. employRow must already be in
-                                ' the list.
-                                childRows.Insert(childRows.IndexOf(employRow), childRow)
+                                ' after the row that references it. When employRow is not in the
+                                ' list it is not deleted, so the child is appended.
+                                Dim insertIndex As Integer = childRows.IndexOf(employRow)
+                                If insertIndex < 0 Then
+                                    childRows.Add(childRow)
+                                Else
+                                    childRows.Insert(insertIndex, childRow)
+                                End If
                             Else
                                 childRows.Add(childRow)
                             End If
