@@ -144,6 +144,7 @@ Namespace DataAdapter
 
             'Determine result fields
             search.ResultFields.Clear()
+            search.OrderByFields.Clear()
             ' Root node fields are added first, so they lead the select list and keep any order
             ' position a child node also uses. The root table is the FROM table and needs no join.
             AddResultFields(search, search.AccessModelNode, search.ResultType)
@@ -183,7 +184,8 @@ Namespace DataAdapter
                     For Each listHeaderValue In resultField.SelectionList.Fields
                         If listHeaderValue.IsResultListHeaderValue Then
                             displayHeader = search.GetDefaultSelectionFieldHeader(fieldHeader, listHeaderValue)
-                            selectSqls.Add(listHeaderValue.DataField.QuotedFullColumnName & " AS " & left & displayHeader & right)
+                            ' Each field's list table has its own alias, so one list can serve several fields.
+                            selectSqls.Add(left & "M4SL" & selectionListFields.Count & right & "." & left & listHeaderValue.DataField.ColumnName & right & " AS " & left & displayHeader & right)
                             hasListHeaderValue = True
                         End If
                     Next
@@ -224,6 +226,10 @@ Namespace DataAdapter
                 ' With DISTINCT, the record id keeps identical-looking records apart and lets a
                 ' list row be opened. Exports carry no id, so identical rows collapse into one.
                 selectSqls.Add(left & search.AccessModelNode.DataNode.TableName & right & "." & left & "M4ID" & right)
+                If OneByOne AndAlso search.OrderByFields.Count = 0 Then
+                    ' The default M4Date sort column has to be in the DISTINCT select list.
+                    selectSqls.Add(search.AccessModelNode.DataNode.QuotedTableName & "." & left & "M4Date" & right)
+                End If
             End If
 
             'Create conditions for WHERE part of SQL
@@ -238,12 +244,15 @@ Namespace DataAdapter
                         Next
                     ElseIf pf.HasValue OrElse pf.ApplyNullValue Then
                         ' GetCondition can rewrite ParameterValue with database wildcards, so it
-                        ' has to run before the value is copied into the parameter.
+                        ' has to run before the value is copied into the parameter. The entered
+                        ' value is put back afterwards.
+                        Dim enteredValue As Object = pf.ParameterValue
                         whereConditions.Add(GetCondition(pf))
                         parameterField = New Parameter()
                         parameterField.Name = "@" & pf.Key
                         parameterField.DataType = pf.ParameterDataField.DataType
                         parameterField.Value = pf.ParameterValue
+                        pf.ParameterValue = enteredValue
                         result.Parameters.Add(parameterField)
                     End If
                     'If one of the fields we search is involved in search, add it to neededDataNodes
@@ -259,6 +268,17 @@ Namespace DataAdapter
                 ' that share one table.
                 If neededDataNodes.Contains(accessNode.DataNode) Then
                     accessNode.AddToJoins = True
+                End If
+            Next
+
+            ' A joined node needs every node between it and the root joined as well.
+            For Each accessNode In allAccessNodes
+                If accessNode.AddToJoins Then
+                    Dim parentNode = accessNode.ParentNode
+                    While parentNode IsNot Nothing AndAlso parentNode IsNot search.AccessModelNode
+                        parentNode.AddToJoins = True
+                        parentNode = parentNode.ParentNode
+                    End While
                 End If
             Next
 
@@ -279,6 +299,7 @@ Namespace DataAdapter
             End If
 
             'Create WHERE
+            Dim parameterConditionCount As Integer = whereConditions.Count
             If useOpenLock Then
                 whereConditions.Add(left & "M4OpenLock" & right & "." & left & "M4ID" & right & " IS NULL")
             End If
@@ -302,13 +323,13 @@ Namespace DataAdapter
             End If
 
             If whereConditions.Count > 0 Then
-                ' The open-lock and user conditions are joined with the same operator as the
-                ' search parameters.
-                If search.UseOrForSearchParameters Then
-                    sql &= vbNewLine & "WHERE " & String.Join(vbNewLine & "OR ", whereConditions)
-                Else
-                    sql &= vbNewLine & "WHERE " & String.Join(vbNewLine & "AND ", whereConditions)
+                ' Search parameters set to OR form one bracketed group; the open-lock and user
+                ' conditions are always joined with AND.
+                If search.UseOrForSearchParameters AndAlso parameterConditionCount > 1 Then
+                    whereConditions.Insert(0, "(" & String.Join(vbNewLine & "OR ", whereConditions.GetRange(0, parameterConditionCount)) & ")")
+                    whereConditions.RemoveRange(1, parameterConditionCount)
                 End If
+                sql &= vbNewLine & "WHERE " & String.Join(vbNewLine & "AND ", whereConditions)
             End If
 
             'Create ORDER BY
@@ -486,9 +507,15 @@ Namespace DataAdapter
             Next
 
             'Join selectionlisttables
+            Dim left As String = search.AccessModelNode.DataNode.DBAdapter.LeftQuote
+            Dim right As String = search.AccessModelNode.DataNode.DBAdapter.RightQuote
+            Dim listAlias As String
+            Dim listIndex As Integer = 0
             For Each selectionListField In selectionListFields
-                result &= vbNewLine & "LEFT JOIN " & selectionListField.SelectionList.DataNode.QuotedTableName & " ON " &
-                    selectionListField.SelectionList.ValueField.QuotedFullColumnName & " = " & selectionListField.DataField.QuotedFullColumnName
+                listAlias = left & "M4SL" & listIndex & right
+                result &= vbNewLine & "LEFT JOIN " & selectionListField.SelectionList.DataNode.QuotedTableName & " " & listAlias & " ON " &
+                    listAlias & "." & left & selectionListField.SelectionList.ValueField.ColumnName & right & " = " & selectionListField.DataField.QuotedFullColumnName
+                listIndex += 1
             Next
 
             Return result
