@@ -50,7 +50,7 @@ Namespace EmployModel
             End Get
             Set(ByVal value As Object)
                 _Value = value
-                RaisePropertyChanged("value")
+                RaisePropertyChanged("Value")
             End Set
         End Property
         Private _Value As Object
