@@ -29,7 +29,7 @@ Namespace EmployModel
         ''' <summary>Hands a change to every other open copy; a change made by that handing is not handed on again.</summary>
         Private Shared Sub UpdateSisters(field As EmployField, sender As Object, update As Action(Of EmployField))
             Dim list As List(Of EmployField) = Nothing
-            If updating OrElse field.Row Is Nothing OrElse Not sisters.TryGetValue(GetKey(field), list) Then Return
+            If updating OrElse field Is Nothing OrElse field.Row Is Nothing OrElse Not sisters.TryGetValue(GetKey(field), list) Then Return
             updating = True
             Try
                 For Each sister In list.ToList()

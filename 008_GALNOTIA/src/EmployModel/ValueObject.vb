@@ -332,7 +332,7 @@ Namespace EmployModel
         Dim validatedValueHasChanged As Boolean
         Dim hadValidValue As Boolean
         newValidationResult = Me.DataField.DataProperties.Validate(newValidatedValue)
-        newValidationResult.Header = Me.EmployField.AccessField.Header
+        If Me.EmployField IsNot Nothing Then newValidationResult.Header = Me.EmployField.AccessField.Header
         'Antwort gültig:
         If newValidationResult.IsValid Then
           'Validierten Wert gerändert:
@@ -453,11 +453,11 @@ Namespace EmployModel
         RaiseEvent ValueChanged(Me.EmployField, sender)
 
         'Meldungen:
-        RaisePropertyChanged("value")
+        RaisePropertyChanged("Value")
         RaisePropertyChanged("ValueString")
         RaisePropertyChanged("ValueFormattedString")
         RaisePropertyChanged("HasValue")
-        RaisePropertyChanged("validatedValue")
+        RaisePropertyChanged("ValidatedValue")
         RaisePropertyChanged("ValidatedValueString")
         RaisePropertyChanged("ValidatedValueFormattedString")
         RaisePropertyChanged("HasValidatedValue")
