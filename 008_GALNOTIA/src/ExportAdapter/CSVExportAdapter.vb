@@ -28,6 +28,7 @@ Namespace ExportAdapter
             End Get
             Set(value As String)
                 _FieldSeparator = value
+                _separator = Nothing
                 RaisePropertyChanged("FieldSeparator")
             End Set
         End Property
@@ -47,6 +48,7 @@ Namespace ExportAdapter
             End Get
             Set(value As String)
                 _FieldDelimiter = value
+                _delimiter = Nothing
                 RaisePropertyChanged("FieldDelimiter")
             End Set
         End Property
@@ -125,8 +127,7 @@ Namespace ExportAdapter
             Get
                 If _delimiter Is Nothing Then
                     ' VB treats Nothing as equal to "", so an unset or empty FieldDelimiter falls
-                    ' back to a double quote. The result is cached on first use, so later changes
-                    ' to FieldDelimiter are not seen by this instance.
+                    ' back to a double quote. The result is cached until FieldDelimiter changes.
                     If FieldDelimiter = "" Then
                         _delimiter = """"
                     Else
@@ -144,7 +145,7 @@ Namespace ExportAdapter
             Get
                 If _separator Is Nothing Then
                     ' An unset or empty FieldSeparator falls back to a tab. This value is also
-                    ' cached on first use.
+                    ' cached until FieldSeparator changes.
                     If FieldSeparator = "" Then
                         _separator = vbTab
                     Else
@@ -175,8 +176,7 @@ Namespace ExportAdapter
             If dataSet Is Nothing Then Throw New NoRecordsException
 
             ' This throws only if no table has any rows. Tables are then exported in order with
-            ' one dialog each, and an empty table among them still throws from Export(DataTable),
-            ' which stops the loop.
+            ' one dialog each, and an empty table among them is skipped.
             Dim hasRows As Boolean = False
             For Each table As DataTable In dataSet.Tables
                 ' Rows.Count is converted implicitly, so any count other than zero counts as True.
@@ -188,7 +188,7 @@ Namespace ExportAdapter
             If Not hasRows Then Throw New NoRecordsException
 
             For Each table As DataTable In dataSet.Tables
-                Export(table)
+                If table.Rows.Count > 0 Then Export(table)
             Next
         End Sub
 
@@ -202,10 +202,9 @@ Namespace ExportAdapter
             If AddHeaderLine Then
                 line = New List(Of String)
                 For Each col As DataColumn In dataTable.Columns
-                    line.Add(col.ColumnName)
+                    line.Add(FormatField(col.ColumnName))
                 Next
-                ' Header names are joined as they are, without the quoting or escaping of
-                ' FormatField.
+                ' Header names get the same quoting and escaping of FormatField as other fields.
                 exportLines.Add(String.Join(Separator, line))
             End If
 
@@ -241,7 +240,7 @@ Namespace ExportAdapter
             If AddHeaderLine Then
                 line = New List(Of String)
                 For Each col As DataColumn In search.Result.Columns
-                    line.Add(col.ColumnName)
+                    line.Add(FormatField(col.ColumnName))
                 Next
                 exportLines.Add(String.Join(Separator, line))
             End If
@@ -314,7 +313,7 @@ Namespace ExportAdapter
             If EncloseAllFields Then
                 ' EncloseAllFields takes precedence over the checks below.
                 formattedField = Delimiter & formattedField & Delimiter
-            ElseIf field.Contains(Delimiter) OrElse field.Contains(Separator) OrElse (isNumericOrDate AndAlso EncloseNumericAndDate) Then
+            ElseIf field.Contains(Delimiter) OrElse field.Contains(Separator) OrElse field.Contains(vbCr) OrElse field.Contains(vbLf) OrElse (isNumericOrDate AndAlso EncloseNumericAndDate) Then
                 formattedField = Delimiter & formattedField & Delimiter
             End If
 
