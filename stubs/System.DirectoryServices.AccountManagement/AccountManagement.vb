@@ -41,6 +41,7 @@ Namespace System.DirectoryServices.AccountManagement
     End Class
 
     Public MustInherit Class Principal
+        Implements IDisposable
 
         Friend Sub New(context As PrincipalContext, name As String)
             Me.Context = context
@@ -59,6 +60,9 @@ Namespace System.DirectoryServices.AccountManagement
         End Function
 
         Friend MustOverride Function IsMemberOf(group As String()) As Boolean
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
 
     End Class
 

@@ -89,11 +89,11 @@ This function will also removed the prefix from the groups returned.")>
                 Dim user As UserPrincipal
                 Using context As PrincipalContext = GetContext()
                     user = GetUserPrincipal(context)
-                End Using
 
-                If Not user Is Nothing Then
-                    AddGroups(user, groups)
-                End If
+                    If Not user Is Nothing Then
+                        AddGroups(user, groups)
+                    End If
+                End Using
 
                 Return groups
             Catch ex As Exception
@@ -114,10 +114,10 @@ This function will also removed the prefix from the groups returned.")>
 
             ' Failures inside a branch are ignored, and groups already collected are kept.
             Try
-                Dim principalresults As PrincipalSearchResult(Of Principal)
-                principalresults = GetPrincipalSearchResult(principal)
+                Using principalresults As PrincipalSearchResult(Of Principal) = GetPrincipalSearchResult(principal)
 
                 For Each p As Principal In principalresults
+                    Using p
                     If IsValidGroup(p.Name) Then
                         ' Strips the prefix and uppercases the rest. For example, prefix "APP_"
                         ' and group "App_Admin" give "ADMIN". There is no duplicate check, so a
@@ -127,7 +127,9 @@ This function will also removed the prefix from the groups returned.")>
                     ' Recursion continues through groups that don't match, so matching groups
                     ' nested under them are still found.
                     AddGroups(p, groups)
+                    End Using
                 Next
+                End Using
             Catch ex As Exception
                 'nop
             End Try
