@@ -10,6 +10,7 @@ Namespace GroupReader
     Public Class AppModelGroupReader : Inherits DataObject : Implements IGroupReader
 
         Private userFullName As String
+        Private assignedAddedGroups As List(Of UserGroup)
 
         ''' <summary>
         ''' DataContract deserialization does not run constructors, so after deserializing,
@@ -24,14 +25,15 @@ Namespace GroupReader
         Public Function GetRoles(userFullName As String) As List(Of String) Implements IGroupReader.GetRoles
 
             Dim assignedGroups As New List(Of String) 'these groups will be returned as roles
-            ' Each group is processed only once. The first occurrence decides, so a group first
-            ' reached under an unassigned parent does not inherit from an assigned parent reached
+            ' Each group is processed at most once unassigned and once assigned, so a group first
+            ' reached under an unassigned parent still inherits from an assigned parent reached
             ' later. This also prevents endless recursion on cyclic child lists.
             Dim addedGroups As New ObservableCollection(Of UserGroup) 'for checking, that mutual childgroups won´t be added more than once
 
             ' The comparison with "" also rejects Nothing.
             If userFullName = "" Then Throw New ArgumentNullException("userFullName")
             Me.userFullName = userFullName
+            assignedAddedGroups = New List(Of UserGroup)
 
 
             'Recursive enumeration of all UserGroups and their childgroups. We need to take the parent groups into account.
@@ -57,7 +59,7 @@ Namespace GroupReader
 
                 assigned = False
 
-                If Not addedGroups.Contains(userGroup) Then
+                If (parentAssigned AndAlso Not assignedAddedGroups.Contains(userGroup)) OrElse Not addedGroups.Contains(userGroup) Then
 
                     ' note the parentAssigned property. If the parent group was assigned, then all childgroups are also assigned.
 
@@ -72,7 +74,8 @@ Namespace GroupReader
                     ' A group without a RoleKey adds no role itself, but its assignment is still
                     ' passed on to its child groups.
                     If assigned AndAlso userGroup.RoleKey <> "" AndAlso Not assignedGroups.Contains(userGroup.RoleKey) Then assignedGroups.Add(userGroup.RoleKey)
-                    addedGroups.Add(userGroup)
+                    If Not addedGroups.Contains(userGroup) Then addedGroups.Add(userGroup)
+                    If assigned Then assignedAddedGroups.Add(userGroup)
 
                     AddGroups(userGroup.ChildGroups, addedGroups, assignedGroups, assigned)
 
