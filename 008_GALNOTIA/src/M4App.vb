@@ -309,7 +309,7 @@ Public Class M4App
     Public Shared ReadOnly Property Is12HourClockCulture As Boolean
         Get
             ' "HH:mm" gives False and "h:mm tt" gives True.
-            If Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern.Contains("HH") Then Return False
+            If Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortTimePattern.Contains("H") Then Return False
             Return True
         End Get
     End Property
