@@ -25,11 +25,11 @@ End Class
 
 ''' <summary>
 ''' Posts any object as JSON and reads the response body back as T. Each M4Adapter call builds a new
-''' adapter and therefore a new HttpClient.
+''' adapter, but adapters of the same T share one HttpClient.
 ''' </summary>
 Public Class ServiceAdapter(Of T)
 
-    Private _httpClient As HttpClient
+    Private Shared _httpClient As HttpClient
 
     Private ReadOnly Property HttpClient As HttpClient
         Get
