@@ -8,7 +8,7 @@ Public Class DecimalFunctions
     ''' </summary>
     Public Shared Function NumberOfInteger(ByVal value As Decimal?) As Integer
         If Not value.HasValue Then Return 0
-        Dim l = CLng(Math.Floor(value.Value))
+        Dim l = CLng(Math.Truncate(value.Value))
         If l < 0 Then
             l = l * -1
         End If
@@ -20,8 +20,8 @@ Public Class DecimalFunctions
         Dim d = value.Value
         ' Keeps only the fraction, including the trailing zeros of its scale. For example 12.345
         ' gives "0.345", so 5 - 2 = 3, and 1.50 gives "0.50", so 2.
-        d = Decimal.Subtract(d, Decimal.Truncate(d))
-        Return d.ToString(M4App.InvariantCulture).Length - 2 'Remove "0Decimalseparatior"
+        d = Math.Abs(Decimal.Subtract(d, Decimal.Truncate(d)))
+        Return Math.Max(0, d.ToString(M4App.InvariantCulture).Length - 2) 'Remove "0Decimalseparatior"
     End Function
 
     Public Shared Function ToNullableDecimal(ByVal value As Object) As Decimal?
