@@ -5,7 +5,7 @@ Public Class IntegerFunctions
 
     Public Shared Function NumberOfDigits(ByVal value As Integer?) As Integer
         ' Widens to Long so both overloads share one implementation.
-        Return NumberOfDigits(Convert.ToInt64(value))
+        Return NumberOfDigits(CType(value, Long?))
     End Function
 
     Public Shared Function NumberOfDigits(ByVal value As Long?) As Integer
