@@ -181,6 +181,7 @@ Namespace Tools
           ' Any failure here is swallowed so that logging never throws into the caller. Only the
           ' short message reaches the event log.
           Try
+            log.Source = "Application"
             log.WriteEntry("GALNOTIA exception: " & message)
           Catch
           End Try
