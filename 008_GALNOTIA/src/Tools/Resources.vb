@@ -113,7 +113,7 @@ Namespace Tools
 
         ' Replacement runs before the [NewLine] conversion, so a replaceValue containing
         ' "[NewLine]" also becomes a line break.
-        result = result.Replace(replaceKey, replaceValue)
+        If replaceKey <> "" Then result = result.Replace(replaceKey, replaceValue)
         If result.Contains("[NewLine]") Then
           ' The variant with a trailing space goes first so the space is consumed with the marker.
           ' Reversing the order would leave a leading space on the next line.
