@@ -115,20 +115,23 @@ Namespace Tools
       End If
 
       Dim strmReader As FileStream = New FileStream(filePathAndName, FileMode.Open, FileAccess.Read, FileShare.Read)
-      ' Default reader quotas apply, so strings longer than 8192 characters or nesting deeper than
-      ' 32 levels fail to read. This overload never takes libraryInfo.
-      Dim xmlReader As XmlDictionaryReader = XmlDictionaryReader.CreateTextReader(strmReader, New XmlDictionaryReaderQuotas())
+      Dim xmlReader As XmlDictionaryReader = Nothing
+      Try
+        ' Default reader quotas apply, so strings longer than 8192 characters or nesting deeper than
+        ' 32 levels fail to read. This overload never takes libraryInfo.
+        xmlReader = XmlDictionaryReader.CreateTextReader(strmReader, New XmlDictionaryReaderQuotas())
 
-      Dim serializer As New DataContractSerializer(GetType(T), Nothing, Integer.MaxValue, False, False, Nothing, New XMLTypeResolver)
+        Dim serializer As New DataContractSerializer(GetType(T), Nothing, Integer.MaxValue, False, False, Nothing, New XMLTypeResolver)
 
-      ' True makes ReadObject check that the root element matches the contract of T.
-      Dim returnObject As T = serializer.ReadObject(xmlReader, True)
+        ' True makes ReadObject check that the root element matches the contract of T.
+        Dim returnObject As T = serializer.ReadObject(xmlReader, True)
 
-      xmlReader.Close()
-      strmReader.Close()
-
-      'Return object
-      Return returnObject
+        'Return object
+        Return returnObject
+      Finally
+        If xmlReader IsNot Nothing Then xmlReader.Close()
+        strmReader.Close()
+      End Try
 
     End Function
 
@@ -192,11 +195,13 @@ Namespace Tools
 
       Dim writer As XmlWriter = XmlWriter.Create(filePathAndName, settings)
 
-      'Write information to XML file
-      serializer.WriteObject(writer, [object])
-
-      ' Close flushes the writer; until then the file may be empty or incomplete.
-      writer.Close()
+      Try
+        'Write information to XML file
+        serializer.WriteObject(writer, [object])
+      Finally
+        ' Close flushes the writer; until then the file may be empty or incomplete.
+        writer.Close()
+      End Try
 
     End Sub
 
