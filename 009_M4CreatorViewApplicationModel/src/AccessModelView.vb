@@ -50,8 +50,10 @@ Public Class ComponentNodeView
             PasteDefinitionCommand.IsEnabled = False
         Else
             ' A cut item that is among this node's child items cannot be pasted here. Moving a
-            ' definition under itself is refused this way.
-            If GetAllChildItems().Contains(AppModelView.ComponentModelView.DefinitionViewClipboard) Then
+            ' definition under itself or under one of its own descendants is refused too.
+            If GetAllChildItems().Contains(AppModelView.ComponentModelView.DefinitionViewClipboard) OrElse
+                AppModelView.ComponentModelView.DefinitionViewClipboard Is Me OrElse
+                AppModelView.ComponentModelView.DefinitionViewClipboard.GetAllChildItems().Contains(Me) Then
                 PasteDefinitionCommand.IsEnabled = False
             Else
                 PasteDefinitionCommand.IsEnabled = True
