@@ -317,6 +317,7 @@ Public Class AppModelItemView
     ''' </summary>
     Protected Sub DeleteItem()
         '   Layer III: delete from app model
+        If AppModelItem IsNot Nothing Then RemoveHandler DirectCast(AppModelItem, DataObject).PropertyChanged, AddressOf OnItemPropertyChanged
         AppModelItem = Nothing
         OnDeleted()
         If TypeOf Me Is AppModelNodeView Then
