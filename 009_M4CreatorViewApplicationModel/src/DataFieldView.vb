@@ -526,6 +526,7 @@ Public Class DataFieldView
             End Select
          Else
             If fkResult.Result <> TestResultType.NotFound Then
+               abnormality = True
                messages.Add("ForeignKey setting is ""None"", but key was found.")
             End If
          End If
@@ -630,10 +631,10 @@ Public Class DataFieldView
       If Me.attachedAccessFieldViews.Count = 1 Then
          accessFieldMessage = "The following AccessField is attached to this DataField:"
          Dim accessView As AccessFieldView = Me.attachedAccessFieldViews(0)
-         If accessView.AccessField.ParentNode Is accessView.AccessField.ParentNode.AccessRootNode Then
+         If accessView.AccessField.ParentNode Is accessView.AccessField.ParentNode.AccessModelNode Then
             accessFieldMessage &= vbNewLine & accessView.AccessField.ParentNode.Header & ": " & accessView.Header
          Else
-            accessFieldMessage &= vbNewLine & CType(accessView.AccessField.ParentNode.AccessRootNode, AccessNode).Header & " - " &
+            accessFieldMessage &= vbNewLine & CType(accessView.AccessField.ParentNode.AccessModelNode, AccessNode).Header & " - " &
                                                     accessView.AccessField.ParentNode.Header & ": " &
                                                     accessView.Header
          End If
