@@ -32,11 +32,12 @@ Namespace Common
     Private _SelectedDBDefinition As DBDefinition
 
     ''' <summary>
-    ''' Only CanSelectDB is raised here. Every other dependent property is refreshed through
-    ''' RaiseChanges.
+    ''' Only CanSelectDB and CanSelectOtherDB are raised here. Every other dependent property is
+    ''' refreshed through RaiseChanges.
     ''' </summary>
     Private Sub OnDBDefinitionChanged()
       RaisePropertyChanged("CanSelectDB")
+      RaisePropertyChanged("CanSelectOtherDB")
     End Sub
 
     ''' <summary>
