@@ -177,6 +177,8 @@ Namespace Editors
                 Me.Collection.Remove(selItem)
                 Me.Collection.Insert(idx - 1, selItem)
                 Me.SelectedItem = selItem
+                RaisePropertyChanged(NameOf(Me.CanMoveUp))
+                RaisePropertyChanged(NameOf(Me.CanMoveDown))
             End If
         End Sub
 #End Region
@@ -198,6 +200,8 @@ Namespace Editors
                 Me.Collection.Remove(selItem)
                 Me.Collection.Insert(idx + 1, selItem)
                 Me.SelectedItem = selItem
+                RaisePropertyChanged(NameOf(Me.CanMoveUp))
+                RaisePropertyChanged(NameOf(Me.CanMoveDown))
             End If
         End Sub
 #End Region
