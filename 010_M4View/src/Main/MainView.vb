@@ -100,6 +100,7 @@ Namespace Main
                Next
             Next
             For Each id In RemoveList
+               id.Release()
                DBDefinitionViews.Remove(id)
             Next
          End If
@@ -167,6 +168,13 @@ Namespace Main
 
       Private Sub OnM4ADBDefinitionChanged()
          OnCanSetM4AppDBDefinitionChanged()
+      End Sub
+
+      ''' <summary>
+      ''' Called when a list drops this view, so the application-wide event no longer holds it.
+      ''' </summary>
+      Public Sub Release()
+         RemoveHandler M4App.DBDefinitionChanged, AddressOf OnM4ADBDefinitionChanged
       End Sub
 
       Private WithEvents _DBDefinition As DBDefinition

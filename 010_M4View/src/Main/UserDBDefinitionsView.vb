@@ -108,6 +108,7 @@ Public Class UserDBDefinitionsView
             ' The selection is read by both removals, so it must be cleared only after them.
             ' Clearing it also disables the remove command.
             M4App.UserDBDefinitions.Items.Remove(SelectedDBDefinitionView.DBDefinition)
+            SelectedDBDefinitionView.Release()
             DBDefinitionViews.Remove(SelectedDBDefinitionView)
             SelectedDBDefinitionView = Nothing
         End If
