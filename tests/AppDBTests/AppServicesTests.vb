@@ -23,6 +23,17 @@ Public Class AppServicesTests
         Assert.Equal(others, SessionAdapter.GetNumberOfOtherSessions(first.SessionID))
         Assert.Equal(others + 1, SessionAdapter.GetNumberOfOtherSessions(second.SessionID))
         Assert.False(TestApp.Service.Sessions.ContainsKey(second.SessionID.ToString()))
+        ' A session whose service cannot be reached on close still leaves the connected users.
+        Dim third As New Session
+        third.OpenSession()
+        Dim address = M4App.AppSettings.ServiceAddress
+        M4App.AppSettings.ServiceAddress = "http://127.0.0.1:1"
+        Try
+            third.CloseSession()
+        Finally
+            M4App.AppSettings.ServiceAddress = address
+        End Try
+        Assert.Equal(others, SessionAdapter.GetNumberOfOtherSessions(first.SessionID))
         first.CloseSession()
     End Sub
 

@@ -282,6 +282,31 @@ Public Class RecordTests
         Dim result = Search(tag).Result
 
         Assert.Equal({"Ann " & tag, "Anna " & tag}, result.Rows.Cast(Of DataRow).Select(Function(r) r("Name")).OrderBy(Function(n) n))
+        ' The same parameters again, one by one with open locks and joined with OR: the wildcard still
+        ' applies and the open-lock condition does not widen the search to the oldest record, Bob.
+        TestApp.Query("UPDATE AdbCustomers SET M4Date = @Date WHERE Name = @Name", "@Date", DataType.DateTimeData, #2000-01-01#, "@Name", DataType.StringData, "Bob " & tag)
+        Dim again As New Search(Customers, Customers.SearchParameters) With {.ResultType = SearchResultType.EmployList, .UseOrForSearchParameters = True}
+        Customers.UseOpenLock = True
+        Try
+            Call New SearchReader With {.OneByOne = True}.ReadSearchResult(again)
+        Finally
+            Customers.UseOpenLock = False
+        End Try
+        Assert.StartsWith("Ann ", CStr(again.Result.Rows(0)("Name")))
+    End Sub
+
+    <Fact>
+    Public Sub PermitAppliesWhenItsConditionHolds()
+        Dim row = EmployReader.ReadEmploy(Customers, AddRecord(Customers, "Name", "Bea"))
+        Dim permit As New Permit(Customers)
+        With permit.AddCondition()
+            .ParameterDataField = row.Fields.Single(Function(f) f.AccessField.DataField.ColumnName = "Name").AccessField.DataField
+            .ComparisonType = ComparisonType.BiggerThan
+            .ParameterValue = "A"
+        End With
+
+        Assert.True(permit.Applies(row))
+        row.Close()
     End Sub
 
     <Fact>

@@ -143,8 +143,8 @@ Public Class RecordViewTests
         adapter.Phone.PickUpRemote(outgoing)
         adapter.Phone.Clear(outgoing)
 
-        Dim calls = Query("SELECT Bound, CallingNumber, CalledNumber FROM M4VoiceCalls WHERE DataM4ID = @M4ID ORDER BY Bound", record.EmployRow.M4ID)
-        Assert.Equal({"1 " & number & " 0123456", "2 0123456 " & number},
+        Dim calls = Query("SELECT Bound, CallingNumber, CalledNumber, DeliveryDate IS NOT NULL FROM M4VoiceCalls WHERE DataM4ID = @M4ID ORDER BY Bound", record.EmployRow.M4ID)
+        Assert.Equal({"1 " & number & " 0123456 1", "2 0123456 " & number & " 1"},
                      calls.Rows.Cast(Of DataRow).Select(Function(row) String.Join(" ", row.ItemArray)))
         Assert.Throws(Of CallNotFoundException)(Sub() adapter.View.OnEstablished("0"))
         client.Commons.CloseEmploy.Invoke(record)

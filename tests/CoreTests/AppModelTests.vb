@@ -61,6 +61,10 @@ Public Class AppModelTests
             Assert.True(properties.Validate(item.Value(0)).IsValid, item.Key.ToString() & " valid")
             Assert.False(properties.Validate(item.Value(1)).IsValid, item.Key.ToString() & " refused")
         Next
+        ' A negative value with all its allowed decimals.
+        Dim decimalField = customers.Fields.First(Function(f) f.DataType = DataType.DecimalData)
+        CType(decimalField.DataProperties, DecimalProperties).MinValue = -10D
+        Assert.True(decimalField.DataProperties.Validate(-1.25D).IsValid)
     End Sub
 
     <Fact>
@@ -73,6 +77,20 @@ Public Class AppModelTests
         M4App.UserRoles.Add(model.Roles(0))
 
         Assert.True(accessNode.ReadPermission())
+    End Sub
+
+    <Fact>
+    Public Sub GroupReaderGivesTheRolesOfAnAssignedGroupAndOfItsChildGroups()
+        Dim reader As New GroupReader.AppModelGroupReader
+        Dim readers As New UserGroup With {.Title = "Readers", .RoleKey = "Readers"}
+        Dim sales As New UserGroup With {.Title = "Sales", .RoleKey = "Sales"}
+        sales.ChildGroups.Add(readers)
+        sales.AssignedUsers.Add(New GroupUser With {.LoginName = "user"})
+        ' The child group comes first in the list, where the user is not assigned to it.
+        reader.AppModelGroups.UserGroups.Add(readers)
+        reader.AppModelGroups.UserGroups.Add(sales)
+
+        Assert.Equal({"Sales", "Readers"}, reader.GetRoles("user"))
     End Sub
 
     <Fact>

@@ -54,6 +54,7 @@ Public Class DataTreeTests
         Dim customers = model.DataModel.AddNewRootNode("CvtCustomers")
         Dim orders = customers.AddNewChildNode("CvtOrders")
         orders.AddNewField("Amount").IndexType = IndexType.NotUnique
+        Dim modelNode = model.AccessModel.AddNewModelNode(customers)
         Dim view As New AppModelView(model)
         Dim customersView = view.DataModelView.DataRootNodeViews.Single
         customersView.StandardFieldsView.CreateDBObjects(New DBCreationOptions)
@@ -77,7 +78,24 @@ Public Class DataTreeTests
 
         Assert.Equal({"CvtOrders.Amount"}, TestFronts.LastDeleteData.ObjectsToDelete)
         Assert.Empty(orders.Fields)
+        Assert.Empty(modelNode.ChildNodes.Single.Fields)
         Assert.False(M4App.DBAdapter.ColumnExists("CvtOrders", "Amount"))
+    End Sub
+
+    <Fact>
+    Public Sub ComponentIsPastedIntoAnotherComponentButNotIntoItself()
+        Dim model As New AppModel
+        model.ComponentModel.AddNewDefinition("First")
+        model.ComponentModel.AddNewDefinition("Second")
+        Dim view As New AppModelView(model)
+        Dim first = view.ComponentModelView.DefinitionViews(0), second = view.ComponentModelView.DefinitionViews(1)
+
+        first.CutDefinitionCommand.Execute(Nothing)
+        Assert.False(first.PasteDefinitionCommand.IsEnabled)
+        Assert.True(second.PasteDefinitionCommand.IsEnabled)
+        second.PasteDefinitionCommand.Execute(Nothing)
+
+        Assert.Same(first.Definition, second.Definition.Definitions.Single)
     End Sub
 
     <Fact>
