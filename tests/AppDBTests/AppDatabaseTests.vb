@@ -1,6 +1,6 @@
 Imports GALNOTIA.Tools
 
-''' <summary>Issue: the application database — system tables, the model store and the client model.</summary>
+''' <summary>The application database — system tables, the model store and the client model.</summary>
 Public Class AppDatabaseTests
 
     Public Sub New()

@@ -2,7 +2,7 @@ Imports GALNOTIA.App
 Imports GALNOTIA.Service
 Imports GALNOTIA.Tools
 
-''' <summary>Issue: sessions, licences, news, the log, voice call records, exception reports and user roles.</summary>
+''' <summary>Sessions, licences, news, the log, voice call records, exception reports and user roles.</summary>
 Public Class AppServicesTests
 
     Public Sub New()

@@ -3,7 +3,7 @@ Imports GALNOTIA.EmployModel
 Imports GALNOTIA.ExportAdapter
 
 ''' <summary>
-''' Issue: records — read, edit, validate, save, lock, history, delete, search, selection lists and
+''' Records — read, edit, validate, save, lock, history, delete, search, selection lists and
 ''' export, on the live client model of a small application model built here.
 ''' </summary>
 Public Class RecordTests

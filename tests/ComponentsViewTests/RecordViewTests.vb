@@ -1,6 +1,6 @@
 Imports M4ComponentsView.VoiceAdapter
 
-''' <summary>Issue: client view models — the record jobs on MariaDB, driven as 001's screens drive them.</summary>
+''' <summary>Client view models — the record jobs on MariaDB, driven as 001's screens drive them.</summary>
 Public Class RecordViewTests
 
     Public Sub New()
