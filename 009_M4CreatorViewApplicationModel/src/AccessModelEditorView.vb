@@ -85,7 +85,7 @@ Public Class ValueFieldEditorView
         _SelectionList = selectionList
     End Sub
 
-    Private Sub OnEmployComponentPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles _SelectionList.PropertyChanged
+    Private Sub OnSelectionListPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles _SelectionList.PropertyChanged
         Select Case e.PropertyName
             ' Both a replaced value field and a change to its header refresh Header.
             Case "ValueField", "ValueField.Header"

@@ -411,7 +411,7 @@ Public Class ConditionView
     End Property
 
     ' Event Handlers
-    Private Sub OnSearchParameterPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _ConditionParameterField.PropertyChanged
+    Private Sub OnConditionParameterFieldPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Handles _ConditionParameterField.PropertyChanged
         Select Case e.PropertyName
             Case "CreatorHeader"
                 ' In case the node is renamed
@@ -711,11 +711,11 @@ Public Class NodePermissionsView
         End Get
     End Property
 
-    Private Sub AddNodePermissions(node As Permit)
-        ' A permit with no permissions is given Create, Read, Update, Delete, Print and
-        ' Summary here. Remove is added as well when AccessNode.IsAccessModelNode is true,
-        ' giving seven entries instead of six.
-        If node.Permissions.Count = 0 Then
+    Private Sub AddNodePermissions(permit As Permit)
+        ' A permit with no permissions is given Add, Read, Write, Delete, Export and History
+        ' here. Search is added as well when AccessNode.IsAccessModelNode is true, giving seven
+        ' entries instead of six.
+        If permit.Permissions.Count = 0 Then
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Add))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Read))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Write))
@@ -723,12 +723,12 @@ Public Class NodePermissionsView
             AddPermission(Me.Permit.AddNewPermission(ProcessType.Export))
             AddPermission(Me.Permit.AddNewPermission(ProcessType.History))
             If Me.Permit.AccessNode.IsAccessModelNode Then
-                'Permission to remove a node does not exist for RootNode.
+                'Permission to search does not exist for RootNode.
                 AddPermission(Me.Permit.AddNewPermission(ProcessType.Search))
             End If
         Else
             ' Add existing permissions
-            For Each permission In node.Permissions
+            For Each permission In permit.Permissions
                 AddPermission(permission)
             Next
         End If

@@ -96,7 +96,7 @@ Namespace ApplicationModel
 
 
         End Sub
-        Private Sub AppModelEditorControl_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        Private Sub AppModelOpenControl_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
             view = CType(DataContext, AppModelControlView)
         End Sub
 

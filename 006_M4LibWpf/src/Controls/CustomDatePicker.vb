@@ -20,7 +20,7 @@ Namespace Controls
         ''' </summary>
         Public Shared ReadOnly WatermarkOpacityProperty As DependencyProperty = DependencyProperty.Register("WatermarkOpacity", GetType(System.Double), GetType(CustomDatePicker), New FrameworkPropertyMetadata(0.5, AddressOf OnWatermarkOpacityChanged))
 
-        Private Sub TextBoxTest_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Private Sub CustomDatePicker_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
             If waterMarkNotFound Then
                 Exit Sub

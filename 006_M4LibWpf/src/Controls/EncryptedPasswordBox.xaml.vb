@@ -25,14 +25,14 @@ Namespace Controls
         End Property
 
         Private Shared Sub OnEncryptedTextChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
-            Dim CheckBox As EncryptedPasswordBox = CType(d, EncryptedPasswordBox)
+            Dim box As EncryptedPasswordBox = CType(d, EncryptedPasswordBox)
             ' Each box is written only when it differs. Assigning a box raises its change event,
             ' which writes EncryptedText back, so unguarded writes would keep feeding each other.
-            If Not CheckBox.PasswordBox.Password = CheckBox.EncryptedText Then
-                CheckBox.PasswordBox.Password = CheckBox.EncryptedText
+            If Not box.PasswordBox.Password = box.EncryptedText Then
+                box.PasswordBox.Password = box.EncryptedText
             End If
-            If Not CheckBox.TextBox.Text = CheckBox.EncryptedText Then
-                CheckBox.TextBox.Text = CheckBox.EncryptedText
+            If Not box.TextBox.Text = box.EncryptedText Then
+                box.TextBox.Text = box.EncryptedText
             End If
         End Sub
 
@@ -78,7 +78,7 @@ Namespace Controls
             End Set
         End Property
 
-        Private Sub _TextBox_PasswordChanged(sender As Object, e As RoutedEventArgs) Handles _TextBox.TextChanged
+        Private Sub _TextBox_TextChanged(sender As Object, e As RoutedEventArgs) Handles _TextBox.TextChanged
             If Not EncryptedText = TextBox.Text Then
                 EncryptedText = TextBox.Text
             End If
@@ -88,7 +88,7 @@ Namespace Controls
         ''' The ShowPassword callback runs only on a change. With the default False it never fires,
         ''' so the first box is added here.
         ''' </summary>
-        Private Sub EncryptedTextBox_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        Private Sub EncryptedPasswordBox_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
             SetBoxVisibility()
         End Sub
 
@@ -105,8 +105,8 @@ Namespace Controls
         End Property
 
         Private Shared Sub OnShowPasswordChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-            Dim CheckBox As EncryptedPasswordBox = CType(d, EncryptedPasswordBox)
-            CheckBox.SetBoxVisibility()
+            Dim box As EncryptedPasswordBox = CType(d, EncryptedPasswordBox)
+            box.SetBoxVisibility()
         End Sub
 
         ''' <summary>
