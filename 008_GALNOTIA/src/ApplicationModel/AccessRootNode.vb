@@ -182,22 +182,22 @@ Namespace ApplicationModel
             Dim dataNode As DataRootNode = Me.DataNode
             ' Remove from old parent node.
             If Not (oldParentNode Is Nothing) Then
-              Dim oldParentNode2 As DataRootNode = oldParentNode.DataNode
+              Dim oldParentDataNode As DataRootNode = oldParentNode.DataNode
               ' With ParentIsChildNode the data relation is reversed: the access parent's data
               ' node is the data-level child of this node's data node.
               If oldParentIsChildNode Then
-                oldParentNode2.TryRemoveParentNode(dataNode, Me)
+                oldParentDataNode.TryRemoveParentNode(dataNode, Me)
               Else
-                dataNode.TryRemoveParentNode(oldParentNode2, Me)
+                dataNode.TryRemoveParentNode(oldParentDataNode, Me)
               End If
             End If
             ' Add to new parent node.
             If Not (newParentNode Is Nothing) Then
-              Dim newParentNode2 As DataRootNode = newParentNode.DataNode
+              Dim newParentDataNode As DataRootNode = newParentNode.DataNode
               If newParentIsChildNode Then
-                newParentNode2.TryAddParentNode(dataNode, Me)
+                newParentDataNode.TryAddParentNode(dataNode, Me)
               Else
-                dataNode.TryAddParentNode(newParentNode2, Me)
+                dataNode.TryAddParentNode(newParentDataNode, Me)
               End If
 
             End If

@@ -192,7 +192,7 @@ Namespace ApplicationModel
             Return _DBDefinitionInfo
         End Get
     End Property
-    Private Sub OnCustomDBDefinitionPropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles _DBDefinitionInfo.PropertyChanged
+    Private Sub OnDBDefinitionInfoPropertyChanged(sender As Object, e As PropertyChangedEventArgs) Handles _DBDefinitionInfo.PropertyChanged
         If e.PropertyName = "DBDefinition" Then RaisePropertyChanged("DBDefinition")
         ' Inner changes are re-raised with a prefix; "DBDefinition" also raises
         ' "DBDefinitionInfoDBDefinition".
@@ -337,11 +337,11 @@ Namespace ApplicationModel
     ''' Includes nested table names, not only those of the root nodes.
     ''' </summary>
     Public Function GetTableNames() As List(Of String)
-        Dim titles As New List(Of String)
-        For Each definition In DataRootNodes
-            definition.AddTableNames(titles)
+        Dim tableNames As New List(Of String)
+        For Each rootNode In DataRootNodes
+            rootNode.AddTableNames(tableNames)
         Next
-        Return titles
+        Return tableNames
     End Function
 
 

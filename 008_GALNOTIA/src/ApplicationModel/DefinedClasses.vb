@@ -41,14 +41,14 @@ Namespace ApplicationModel
     ''' </summary>
     Private Sub Intro()
         If Me._DefinedClassKey <> "" Then
-            Dim issc As New DefinedClassesData
+            Dim matchingClasses As New DefinedClassesData
             For Each itm In M4App.AppSettings.DefinedClassesData.Items
                 If itm.Key = Me._DefinedClassKey Then
-                    issc.Items.Add(itm)
+                    matchingClasses.Items.Add(itm)
                 End If
             Next
-            If issc.Items.Count > 0 Then
-                Me._DefinedClassesSource = issc
+            If matchingClasses.Items.Count > 0 Then
+                Me._DefinedClassesSource = matchingClasses
             End If
         End If
     End Sub

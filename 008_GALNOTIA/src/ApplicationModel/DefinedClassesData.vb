@@ -24,9 +24,9 @@ Namespace ApplicationModel
             ' The first entry with IsDefault wins. The result is cached even when no default
             ' exists, so items added after the first read are never considered.
             If Not Me._IsDefaultClassDataSet Then
-                For Each effectorData In Me.Items
-                    If effectorData.IsDefault Then
-                        Me._DefaultClassData = effectorData
+                For Each classData In Me.Items
+                    If classData.IsDefault Then
+                        Me._DefaultClassData = classData
                         Exit For
                     End If
                 Next

@@ -344,37 +344,37 @@ Namespace DataAdapter
         ''' </summary>
         Public Shared Function GetMultipleResultsForUpdateIDFieldSQL(idDataField As IDDataField) As String
             Dim sql As String
-            Dim leftQuotes As String = idDataField.ParentNode.DBAdapter.LeftQuote
-            Dim rightQuotes As String = idDataField.ParentNode.DBAdapter.RightQuote
+            Dim leftQuote As String = idDataField.ParentNode.DBAdapter.LeftQuote
+            Dim rightQuote As String = idDataField.ParentNode.DBAdapter.RightQuote
             Dim masterColumnList As List(Of String) = New List(Of String)
             Dim otherColumnList As List(Of String) = New List(Of String)
             Dim joinList As List(Of String) = New List(Of String)
             Dim fullColumnName As String
 
             'Create lists for the master table columns, other table columns and join columns
-            For Each idClass As IDColumns In idDataField.IDColumns
+            For Each idColumnPair As IDColumns In idDataField.IDColumns
                 'The master table for the other classes is the child table of for this node
-                fullColumnName = idDataField.ForeignNode.QuotedTableName & "." & leftQuotes & idClass.ParentIDColumn & rightQuotes
+                fullColumnName = idDataField.ForeignNode.QuotedTableName & "." & leftQuote & idColumnPair.ParentIDColumn & rightQuote
                 ' Select and group columns are kept distinct, while every pair still adds its own
                 ' join condition.
                 If Not masterColumnList.Contains(fullColumnName) Then masterColumnList.Add(fullColumnName)
 
-                fullColumnName = idDataField.ParentNode.QuotedTableName & "." & leftQuotes & idClass.ChildIDColumn & rightQuotes
+                fullColumnName = idDataField.ParentNode.QuotedTableName & "." & leftQuote & idColumnPair.ChildIDColumn & rightQuote
                 If Not otherColumnList.Contains(fullColumnName) Then otherColumnList.Add(fullColumnName)
 
-                joinList.Add(idDataField.ForeignNode.QuotedTableName & "." & leftQuotes & idClass.ParentIDColumn & rightQuotes &
-                            " = " & leftQuotes & "child" & rightQuotes & "." & leftQuotes & idClass.ChildIDColumn & rightQuotes)
+                joinList.Add(idDataField.ForeignNode.QuotedTableName & "." & leftQuote & idColumnPair.ParentIDColumn & rightQuote &
+                            " = " & leftQuote & "child" & rightQuote & "." & leftQuote & idColumnPair.ChildIDColumn & rightQuote)
             Next
 
             'Create the SQL string
             sql = "SELECT " & String.Join("," & vbCrLf, masterColumnList) & ","
-            sql &= vbCrLf & "COUNT(*) AS " & leftQuotes & "Count" & rightQuotes
+            sql &= vbCrLf & "COUNT(*) AS " & leftQuote & "Count" & rightQuote
             sql &= vbCrLf & "FROM " & idDataField.ForeignNode.QuotedTableName
             ' The DISTINCT subquery keeps several parent rows with the same key from multiplying
             ' the count, so the count reflects only foreign rows.
             sql &= vbCrLf & "INNER JOIN (SELECT DISTINCT " & String.Join("," & vbCrLf, otherColumnList)
             sql &= vbCrLf & "FROM " & idDataField.ParentNode.QuotedTableName
-            sql &= vbCrLf & "WHERE " & idDataField.QuotedFullColumnName & " IS NULL) " & leftQuotes & "child" & rightQuotes
+            sql &= vbCrLf & "WHERE " & idDataField.QuotedFullColumnName & " IS NULL) " & leftQuote & "child" & rightQuote
             sql &= vbCrLf & "ON " & String.Join(vbCrLf & "AND ", joinList)
 
             sql &= vbCrLf & "GROUP BY " & String.Join("," & vbCrLf, masterColumnList)

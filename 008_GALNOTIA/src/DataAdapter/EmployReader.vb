@@ -263,14 +263,14 @@ Namespace DataAdapter
             Return selectionReferences
         End Function
 
-        Private Shared Sub AddSelectionReferences(references As List(Of EmployModel.SelectionReference), accessModelNode As AccessNode, selectionList As SelectionList, valueEmployField As EmployModel.EmployField)
-            For Each accessField In accessModelNode.Fields
+        Private Shared Sub AddSelectionReferences(references As List(Of EmployModel.SelectionReference), accessNode As AccessNode, selectionList As SelectionList, valueEmployField As EmployModel.EmployField)
+            For Each accessField In accessNode.Fields
                 ' Only fields that use the same selection list can hold this value.
                 If accessField.SelectionList IsNot Nothing AndAlso accessField.SelectionList.Guid = selectionList.Guid Then
                     AddSelectionReferences(references, accessField, valueEmployField)
                 End If
             Next
-            For Each childNode In accessModelNode.ChildNodes
+            For Each childNode In accessNode.ChildNodes
                 AddSelectionReferences(references, childNode, selectionList, valueEmployField)
             Next
         End Sub

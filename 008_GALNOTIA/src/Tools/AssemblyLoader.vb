@@ -20,9 +20,9 @@ Public Class AssemblyLoader
                 Dim assembly As System.Reflection.Assembly
                 If (assemblyLocater.Length > 7 AndAlso assemblyLocater.Substring(0, 7).ToLower = "http://") OrElse
                    (assemblyLocater.Length > 8 AndAlso assemblyLocater.Substring(0, 8).ToLower = "https://") Then
-                    Using sr As Net.WebClient = New Net.WebClient()
+                    Using client As Net.WebClient = New Net.WebClient()
                         ' The downloaded bytes are loaded from memory, with no file on disk.
-                        assembly = System.Reflection.Assembly.Load(sr.DownloadData(assemblyLocater))
+                        assembly = System.Reflection.Assembly.Load(client.DownloadData(assemblyLocater))
                     End Using
                 Else
                     assembly = System.Reflection.Assembly.LoadFrom(assemblyLocater)

@@ -6,9 +6,9 @@ Namespace Tools
     ''' </summary>
     Public Shared Function GetImplementingTypes(baseType As Type) As List(Of Type)
 
-      Dim td As New List(Of Type)
-      td.Add(baseType)
-      Return Reflection.GetAssignableTypes(baseType, td)
+      Dim excludedTypes As New List(Of Type)
+      excludedTypes.Add(baseType)
+      Return Reflection.GetAssignableTypes(baseType, excludedTypes)
 
     End Function
 
