@@ -183,13 +183,13 @@ Public Class AppModelControlView
   End Sub
 #End Region
 #Region "Items, SelectedItemView"
-  Private _Collection As ObservableCollection(Of AppModelItemView)
+  Private _Items As ObservableCollection(Of AppModelItemView)
   Public ReadOnly Property Items As ObservableCollection(Of AppModelItemView)
     Get
-      If _Collection Is Nothing Then
-        _Collection = New ObservableCollection(Of AppModelItemView)
+      If _Items Is Nothing Then
+        _Items = New ObservableCollection(Of AppModelItemView)
       End If
-      Return _Collection
+      Return _Items
     End Get
   End Property
 

@@ -11,7 +11,7 @@ Namespace Common
 #Region "Creation"
     Private Shared _MessageView As M4View.Messaging.MessageView
     Private Shared _BindingView As BindingView
-    Private Shared _MainWindowView As M4View.Main.MainControlsView
+    Private Shared _MainControlsView As M4View.Main.MainControlsView
 
 #End Region
 
@@ -38,10 +38,10 @@ Namespace Common
     End Property
     Public Shared ReadOnly Property MainControlsView() As M4View.Main.MainControlsView
       Get
-        If _MainWindowView Is Nothing Then
-          _MainWindowView = New M4View.Main.MainControlsView
+        If _MainControlsView Is Nothing Then
+          _MainControlsView = New M4View.Main.MainControlsView
         End If
-        Return (_MainWindowView)
+        Return (_MainControlsView)
       End Get
     End Property
 

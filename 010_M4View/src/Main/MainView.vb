@@ -93,15 +93,15 @@ Namespace Main
          Dim RemoveList As New List(Of DBDefinitionView)
          If e.OldItems IsNot Nothing Then
             For Each oldItem As DBDefinition In e.OldItems
-               For Each id In Me.DBDefinitionViews
-                  If id.DBDefinition Is oldItem Then
-                     RemoveList.Add(id)
+               For Each definitionView In Me.DBDefinitionViews
+                  If definitionView.DBDefinition Is oldItem Then
+                     RemoveList.Add(definitionView)
                   End If
                Next
             Next
-            For Each id In RemoveList
-               id.Release()
-               DBDefinitionViews.Remove(id)
+            For Each definitionView In RemoveList
+               definitionView.Release()
+               DBDefinitionViews.Remove(definitionView)
             Next
          End If
          If e.NewItems IsNot Nothing Then

@@ -140,13 +140,13 @@ Namespace Messaging
         End Function
 
         ''' <summary>
-        ''' reason becomes MessageData.Severity.
+        ''' severity becomes MessageData.Severity.
         ''' </summary>
-        Public Shared Function GetControl(ByVal message As String, ByVal reason As MessageSeverity) As IMessageControl
+        Public Shared Function GetControl(ByVal message As String, ByVal severity As MessageSeverity) As IMessageControl
             Dim iMessageControl As IMessageControl = GetControl()
             Dim messageData As New MessageData With {
                 .Message = message,
-                .Severity = reason
+                .Severity = severity
             }
             iMessageControl.SetMessageData(messageData)
             Return iMessageControl
