@@ -781,8 +781,8 @@ Partial Friend Class DBAdapter
       Dim columnDefinition As String
       Dim guidIsDefault As Boolean
 
-      Dim whQUOTE As String = LeftQuote
-      Dim whQUOTEc As String = RightQuote
+      Dim lQuote As String = LeftQuote
+      Dim rQuote As String = RightQuote
 
       If columnData.DataField.DataType = DataType.GUIDData Then
          guidIsDefault = CType(columnData.DataField.DataProperties, GuidProperties).NewGuidIsDefaultValue
@@ -790,10 +790,10 @@ Partial Friend Class DBAdapter
       columnDefinition = GetColumnType(columnData, guidIsDefault)
       ' If the table does not exist, it is created with this column as its only column.
       If Not TableExists(columnData.TableName) Then
-         sql = $"CREATE TABLE {whQUOTE}{columnData.TableName}{whQUOTEc} ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc} {columnDefinition});"
+         sql = $"CREATE TABLE {lQuote}{columnData.TableName}{rQuote} ({lQuote}{columnData.DataField.ColumnName}{rQuote} {columnDefinition});"
       Else
-         sql = "ALTER TABLE " & whQUOTE & columnData.TableName & whQUOTEc _
-         & " ADD COLUMN " & whQUOTE & columnData.DataField.ColumnName & whQUOTEc _
+         sql = "ALTER TABLE " & lQuote & columnData.TableName & rQuote _
+         & " ADD COLUMN " & lQuote & columnData.DataField.ColumnName & rQuote _
          & " " & columnDefinition & ";"
       End If
       Execute(sql)
@@ -971,20 +971,20 @@ Partial Friend Class DBAdapter
    ''' </summary>
    Private Function IDBAdapter_GetNonM4IDFieldTrigger(idDataField As IDDataField, triggerName As String, triggerType As TriggerType) As String Implements IDBAdapter.GetNonM4IDFieldTrigger
       Dim sql As String
-      Dim whQUOTE As String
-      Dim whQUOTEC As String
+      Dim lQuote As String
+      Dim rQuote As String
       Dim joinCriterias As List(Of String)
       Dim triggerTypeText As String
 
-      whQUOTE = LeftQuote
-      whQUOTEC = RightQuote
+      lQuote = LeftQuote
+      rQuote = RightQuote
 
       joinCriterias = New List(Of String)
       ' Each parent/child column pair becomes one condition, and the conditions are joined with
       ' AND. Two pairs give "WHERE f.`A` = NEW.`X` AND f.`B` = NEW.`Y`".
       For Each idColumn As IDColumns In idDataField.IDColumns
-         joinCriterias.Add(idDataField.ForeignNode.QuotedTableName & "." & whQUOTE & idColumn.ParentIDColumn & whQUOTEC _
-                           & " = NEW." & whQUOTE & idColumn.ChildIDColumn & whQUOTEC)
+         joinCriterias.Add(idDataField.ForeignNode.QuotedTableName & "." & lQuote & idColumn.ParentIDColumn & rQuote _
+                           & " = NEW." & lQuote & idColumn.ChildIDColumn & rQuote)
       Next
 
       Select Case triggerType
@@ -1004,7 +1004,7 @@ Partial Friend Class DBAdapter
       sql &= vbCrLf & "ON " & idDataField.ParentNode.QuotedTableName
       sql &= vbCrLf & "FOR EACH ROW"
       sql &= vbCrLf & "SET NEW." & idDataField.QuotedColumnName & " ="
-      sql &= vbCrLf & "(SELECT " & idDataField.ForeignNode.QuotedTableName & "." & whQUOTE & "M4ID" & whQUOTEC
+      sql &= vbCrLf & "(SELECT " & idDataField.ForeignNode.QuotedTableName & "." & lQuote & "M4ID" & rQuote
       sql &= vbCrLf & "FROM " & idDataField.ForeignNode.QuotedTableName
       sql &= vbCrLf & "WHERE " & String.Join(vbCrLf & "AND ", joinCriterias) & ");"
       Return sql
@@ -1012,17 +1012,17 @@ Partial Friend Class DBAdapter
 
    Private Function IDBAdapter_GetNonM4IDFieldUpdate(idDataField As IDDataField) As String Implements IDBAdapter.GetNonM4IDFieldUpdate
       Dim sql As String
-      Dim whQUOTE As String
-      Dim whQUOTEC As String
+      Dim lQuote As String
+      Dim rQuote As String
       Dim joinCriterias As List(Of String)
 
-      whQUOTE = LeftQuote
-      whQUOTEC = RightQuote
+      lQuote = LeftQuote
+      rQuote = RightQuote
 
       joinCriterias = New List(Of String)
       For Each idcolumn As IDColumns In idDataField.IDColumns
-         joinCriterias.Add(idDataField.ForeignNode.QuotedTableName & "." & whQUOTE & idcolumn.ParentIDColumn & whQUOTEC _
-                           & " = " & idDataField.ParentNode.QuotedTableName & "." & whQUOTE & idcolumn.ChildIDColumn & whQUOTEC)
+         joinCriterias.Add(idDataField.ForeignNode.QuotedTableName & "." & lQuote & idcolumn.ParentIDColumn & rQuote _
+                           & " = " & idDataField.ParentNode.QuotedTableName & "." & lQuote & idcolumn.ChildIDColumn & rQuote)
       Next
 
       ' Only rows whose column is still NULL are filled. Rows without a match in the foreign table
@@ -1030,7 +1030,7 @@ Partial Friend Class DBAdapter
       sql = "UPDATE " & idDataField.ParentNode.QuotedTableName
       sql &= vbCrLf & "INNER JOIN " & idDataField.ForeignNode.QuotedTableName
       sql &= vbCrLf & "ON " & String.Join(vbCrLf & "AND ", joinCriterias)
-      sql &= vbCrLf & "SET " & idDataField.QuotedFullColumnName & " = " & idDataField.ForeignNode.QuotedTableName & "." & whQUOTE & "M4ID" & whQUOTEC
+      sql &= vbCrLf & "SET " & idDataField.QuotedFullColumnName & " = " & idDataField.ForeignNode.QuotedTableName & "." & lQuote & "M4ID" & rQuote
       ' The statement is returned for the caller to run, so nothing is executed here.
       sql &= vbCrLf & "WHERE " & idDataField.QuotedFullColumnName & " IS NULL"
 
@@ -1165,17 +1165,17 @@ Partial Friend Class DBAdapter
    Private Sub IDBAdapter_AddColumnIndex(columnData As ColumnData) Implements IDBAdapter.AddColumnIndex
       Dim sql As String
 
-      Dim whQUOTE As String = LeftQuote
-      Dim whQUOTEc As String = RightQuote
-      sql = $"ALTER TABLE {whQUOTE}{columnData.TableName}{whQUOTEc}"
+      Dim lQuote As String = LeftQuote
+      Dim rQuote As String = RightQuote
+      sql = $"ALTER TABLE {lQuote}{columnData.TableName}{rQuote}"
       Select Case columnData.IndexType
          Case IndexType.PrimaryKey
             ' No index name is given for a primary key, because MySQL names it PRIMARY.
-            sql &= $"{vbCrLf}ADD PRIMARY KEY ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc});"
+            sql &= $"{vbCrLf}ADD PRIMARY KEY ({lQuote}{columnData.DataField.ColumnName}{rQuote});"
          Case IndexType.Unique
-            sql &= $"{vbCrLf}ADD UNIQUE INDEX {whQUOTE}{columnData.IndexName}{whQUOTEc} ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc});"
+            sql &= $"{vbCrLf}ADD UNIQUE INDEX {lQuote}{columnData.IndexName}{rQuote} ({lQuote}{columnData.DataField.ColumnName}{rQuote});"
          Case IndexType.NotUnique
-            sql &= $"{vbCrLf}ADD INDEX {whQUOTE}{columnData.IndexName}{whQUOTEc} USING BTREE ({whQUOTE}{columnData.DataField.ColumnName}{whQUOTEc});"
+            sql &= $"{vbCrLf}ADD INDEX {lQuote}{columnData.IndexName}{rQuote} USING BTREE ({lQuote}{columnData.DataField.ColumnName}{rQuote});"
       End Select
       Execute(sql)
    End Sub
@@ -1300,12 +1300,12 @@ Partial Friend Class DBAdapter
 
    Private Sub IDBAdapter_AddForeignKey(idColumnData As IDColumnData) Implements IDBAdapter.AddForeignKey
       Dim sql As String
-      Dim whQUOTE As String
-      Dim whQUOTEC As String
+      Dim lQuote As String
+      Dim rQuote As String
       Dim command As DBCommand
 
-      whQUOTE = LeftQuote
-      whQUOTEC = RightQuote
+      lQuote = LeftQuote
+      rQuote = RightQuote
 
       ' With neither rule set, no constraint is created. If only one rule is set, the other clause
       ' is omitted and the server default applies.
@@ -1314,11 +1314,11 @@ Partial Friend Class DBAdapter
          Exit Sub
       End If
 
-      sql = "ALTER TABLE " & whQUOTE & idColumnData.TableName & whQUOTEC
-      sql &= vbCrLf & "ADD CONSTRAINT " & whQUOTE & idColumnData.Identifier(IdentifierType.ForeignKey) & whQUOTEC
-      sql &= vbCrLf & "FOREIGN KEY (" & whQUOTE & idColumnData.DataField.ColumnName & whQUOTEC & ")"
-      sql &= vbCrLf & "REFERENCES " & whQUOTE & idColumnData.ForeignTableName & whQUOTEC _
-         & " (" & whQUOTE & idColumnData.ForeignColumnName & whQUOTEC & ")"
+      sql = "ALTER TABLE " & lQuote & idColumnData.TableName & rQuote
+      sql &= vbCrLf & "ADD CONSTRAINT " & lQuote & idColumnData.Identifier(IdentifierType.ForeignKey) & rQuote
+      sql &= vbCrLf & "FOREIGN KEY (" & lQuote & idColumnData.DataField.ColumnName & rQuote & ")"
+      sql &= vbCrLf & "REFERENCES " & lQuote & idColumnData.ForeignTableName & rQuote _
+         & " (" & lQuote & idColumnData.ForeignColumnName & rQuote & ")"
       Select Case idColumnData.IDDataField.ForeignKeyDeleteRule
          Case ForeignKey.Restricted
             sql &= vbCrLf & "ON DELETE RESTRICT"
@@ -1339,15 +1339,15 @@ Partial Friend Class DBAdapter
 
    Private Sub DropForeignKey(idColumnData As IDColumnData) Implements IDBAdapter.DropForeignKey
       Dim sql As String
-      Dim whQUOTE As String
-      Dim whQUOTEC As String
+      Dim lQuote As String
+      Dim rQuote As String
       Dim command As DBCommand
 
-      whQUOTE = LeftQuote
-      whQUOTEC = RightQuote
+      lQuote = LeftQuote
+      rQuote = RightQuote
 
-      sql = "ALTER TABLE " & whQUOTE & idColumnData.TableName & whQUOTEC
-      sql &= vbCrLf & "DROP FOREIGN KEY " & whQUOTE & idColumnData.Identifier(IdentifierType.ForeignKey) & whQUOTEC & ";"
+      sql = "ALTER TABLE " & lQuote & idColumnData.TableName & rQuote
+      sql &= vbCrLf & "DROP FOREIGN KEY " & lQuote & idColumnData.Identifier(IdentifierType.ForeignKey) & rQuote & ";"
 
       command = New DBCommand(sql)
       Execute(command)
