@@ -234,11 +234,11 @@ Partial Friend Class DBAdapter
             ' The parameter type grows with the declared size. For example, 200 gives VarString,
             ' 300 gives Text, 100000 gives MediumText, and 6000000 gives LongText.
             Select Case size
-               Case Is <= 255
+               Case Is <= MaxLengthVarChar
                   GetMyDBType = MySqlDbType.VarString
-               Case Is <= 21844
+               Case Is <= MaxLengthText
                   GetMyDBType = MySqlDbType.Text
-               Case Is <= 5592404
+               Case Is <= MaxLengthMediumText
                   GetMyDBType = MySqlDbType.MediumText
                Case Else
                   GetMyDBType = MySqlDbType.LongText

@@ -52,7 +52,7 @@ Public Class ComponentDefinition
     <DataMember(EmitDefaultValue:=False)>
     <Browsable(False)> Private Property PermissionData() As RootPermission
         Get
-            If _Permission Is Nothing OrElse _Permission.PermissionType = 0 Then
+            If _Permission Is Nothing OrElse _Permission.PermissionType = RootPermissionType.Yes Then
                 Return Nothing
             Else
                 Return _Permission
