@@ -1174,7 +1174,7 @@ Partial Friend Class DBAdapter
             Return 1
         Else
             ' Convert.ToInt64 is used because Oracle NUMBER values arrive as Decimal.
-            Return CType(Convert.ToInt64(table.Rows(0)("NUM")) + 1, Int64)
+            Return Convert.ToInt64(table.Rows(0)("NUM")) + 1
         End If
 
     End Function

@@ -90,8 +90,7 @@ Public Class M4App
         End If
 
         If dbAdapters.ContainsKey(dbDefinition.Guid) Then
-            Dim adapter = dbAdapters(dbDefinition.Guid)
-            Return adapter
+            Return dbAdapters(dbDefinition.Guid)
         Else
             Dim loader As ClassLoader(Of IDBAdapter) = New ClassLoader(Of IDBAdapter)()
             Dim adapter As IDBAdapter = loader.GetObject(dbDefinition.AdapterClass)
@@ -117,7 +116,7 @@ Public Class M4App
         Set(ByVal value As ApplicationModel.DBDefinition)
             ' Compares references. Reassigning the same instance raises no event, but an equal,
             ' different instance does.
-            If CObj(value) Is CObj(_DBDefinition) Then Exit Property
+            If value Is _DBDefinition Then Exit Property
             _DBDefinition = value
             RaiseEvent DBDefinitionChanged()
         End Set

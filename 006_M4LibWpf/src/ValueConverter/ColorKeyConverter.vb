@@ -17,9 +17,7 @@ Public Class ColorKeyConverter : Implements IValueConverter
 			Throw New GALNOTIA.Exceptions.StandardException("Value is not a String.")
 		End If
 
-		Dim col = CType(Application.Current.FindResource(colorName), Media.SolidColorBrush)
-
-		Return col
+		Return CType(Application.Current.FindResource(colorName), Media.SolidColorBrush)
 	End Function
 
 	Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack

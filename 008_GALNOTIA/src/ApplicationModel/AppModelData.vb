@@ -351,9 +351,7 @@ Namespace ApplicationModel
 
             Dim xs As New XMLSerializer(Of DataObject)
             ' Passing the runtime type lets derived members be included.
-            Dim xml = xs.GetXML(Me, Me.GetType)
-
-            Return xml
+            Return xs.GetXML(Me, Me.GetType)
 
         End Function
 

@@ -22,7 +22,7 @@ Namespace ApplicationModel
 
         Public Sub New(datafield As DataField)
             ' The data field is passed to the base constructor as the item this filter belongs to.
-            MyBase.New(CType(datafield, AppModelItem))
+            MyBase.New(datafield)
             Me.DataField = datafield
         End Sub
 

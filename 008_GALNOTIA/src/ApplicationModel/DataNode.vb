@@ -573,8 +573,7 @@ Namespace ApplicationModel
             ' The index is computed against every table name in the application data model, not
             ' only this node's children, so the default name is unique across the model.
             Dim newTableName As String = StringFunctions.GetIndexedName(M4App.AppSettings.DefaultTableName, GetDataModel.GetTableNames)
-            Dim retNode As DataNode = AddNewChildNode(newTableName)
-            Return retNode
+            Return AddNewChildNode(newTableName)
         End Function
 
         ''' <summary> Creates new child node with defined tableName. Returns node instance.</summary>

@@ -173,8 +173,7 @@ Namespace ApplicationModel
             End If
             ' IsMatch succeeds on a match anywhere unless the pattern is anchored. For example,
             ' "\d" accepts "a1b".
-            Dim isMatch As Boolean = validationRegex.IsMatch(value)
-            Return isMatch
+            Return validationRegex.IsMatch(value)
         End Function
 
     End Class
