@@ -27,10 +27,10 @@ Public Class AppDBAndLicenceTests
 
     <Fact>
     Public Sub LicencePageListsRefusesRegistrationAndRemovesExpired()
-        Dim port = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        port.Start()
-        Dim address = "http://127.0.0.1:" & CType(port.LocalEndpoint, Net.IPEndPoint).Port
-        port.Stop()
+        Dim listener = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim address = "http://127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
         Dim service As New M4ServiceStandIn.ServiceStandIn(address & "/")
         service.Start()
         M4App.AppSettings.ServiceAddress = address

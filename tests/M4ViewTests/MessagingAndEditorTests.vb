@@ -31,10 +31,10 @@ Public Class MessagingAndEditorTests
 
     <Fact>
     Public Sub MessageDialog_SendExceptionTitleTellsTheOutcome()
-        Dim port As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        port.Start()
-        Dim address = "http://127.0.0.1:" & CType(port.LocalEndpoint, Net.IPEndPoint).Port
-        port.Stop()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim address = "http://127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
         M4App.AppSettings.ServiceAddress = address
         Dim view As New MessageDialogView(New MessageData(New InvalidOperationException("Broken")) With {.LogExceptionData = False})
         Dim titles As New List(Of String)
