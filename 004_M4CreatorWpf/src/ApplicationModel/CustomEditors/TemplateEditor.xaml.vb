@@ -7,7 +7,7 @@ Imports M4View.Messaging
 Namespace ApplicationModel.CustomEditors
     
     ''' <summary>
-    ''' Interaction logic for CustomTemplateEditor.xaml
+    ''' Interaction logic for TemplateEditor.xaml
     ''' </summary>
     Partial Public Class TemplateEditor
         Inherits System.Windows.Controls.UserControl
