@@ -37,9 +37,9 @@ Public Class ValueFieldEditor
         Dim classesList As New ObjectModel.ObservableCollection(Of AppModelItemView)
         Dim typesList As New List(Of Type)
         Dim df As DataField
-        Dim ami As AppModelItem
+        Dim selectedItem As AppModelItem
         Dim nodeView As New DataNodeView(selectionList.DataNode)
-        Dim dataFieldView As New DataFieldsView(nodeView)
+        Dim fieldsView As New DataFieldsView(nodeView)
         ' Only the first standard field whose column name is "M4ID" is offered, and it is listed
         ' ahead of the node's own fields.
         For Each m4idView As DataFieldView In nodeView.StandardFieldsView.DataFieldViews
@@ -49,19 +49,19 @@ Public Class ValueFieldEditor
             End If
         Next
 
-        For Each item As AppModelItemView In dataFieldView.Items
+        For Each item As AppModelItemView In fieldsView.Items
             classesList.Add(item)
         Next
 
         typesList.Add(GetType(DataField))
         typesList.Add(GetType(StandardDataField))
 
-        ami = SelectAppModelItemView.ShowDialog(typesList, classesList)
+        selectedItem = SelectAppModelItemView.ShowDialog(typesList, classesList)
 
         ' A result that is not a DataField, including Nothing from the dialog, leaves ValueField
         ' unchanged.
-        If TypeOf ami Is DataField Then
-            df = ami
+        If TypeOf selectedItem Is DataField Then
+            df = selectedItem
             selectionList.ValueField = df
         End If
     End Sub
