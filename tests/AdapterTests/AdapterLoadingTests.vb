@@ -31,6 +31,22 @@ Public Class AdapterLoadingTests
     Public Sub ClassLoaderReportsAClassItCannotMake()
         Dim ex = Assert.Throws(Of StandardException)(Function() New ClassLoader(Of IDBAdapter)().GetObject("M4MySqlAdapter.NoSuchAdapter"))
         Assert.Contains("M4MySqlAdapter.NoSuchAdapter", ex.Message)
+
+        ' An assembly offered over plain http is refused, not downloaded and run.
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim address = "http://127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        listener.Stop()
+        Using server As New Net.HttpListener
+            server.Prefixes.Add(address)
+            server.Start()
+            server.GetContextAsync().ContinueWith(Sub(request)
+                                                      Dim bytes = IO.File.ReadAllBytes(GetType(AdapterLoadingTests).Assembly.Location)
+                                                      request.Result.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                                      request.Result.Response.Close()
+                                                  End Sub)
+            Assert.Throws(Of StandardException)(Function() AssemblyLoader.LoadAssembly(address & "AdapterTests.dll"))
+        End Using
     End Sub
 
     <Fact>

@@ -18,8 +18,10 @@ Public Class AssemblyLoader
                 Return loadedAssemblies(assemblyLocater)
             Else
                 Dim assembly As System.Reflection.Assembly
-                If (assemblyLocater.Length > 7 AndAlso assemblyLocater.Substring(0, 7).ToLower = "http://") OrElse
-                   (assemblyLocater.Length > 8 AndAlso assemblyLocater.Substring(0, 8).ToLower = "https://") Then
+                ' Code is downloaded over https only, so it can't be changed on its way.
+                If assemblyLocater.Length > 7 AndAlso assemblyLocater.Substring(0, 7).ToLower = "http://" Then
+                    Throw New ArgumentException("A remote assembly must be given as an https address.", "assemblyLocater")
+                ElseIf assemblyLocater.Length > 8 AndAlso assemblyLocater.Substring(0, 8).ToLower = "https://" Then
                     Using client As Net.WebClient = New Net.WebClient()
                         ' The downloaded bytes are loaded from memory, with no file on disk.
                         assembly = System.Reflection.Assembly.Load(client.DownloadData(assemblyLocater))
