@@ -195,12 +195,12 @@ Public Class RecordTests
     End Sub
 
     ''' <summary>The lock another client took on the record, last alive six minutes ago (LockExpireMinutes is 10).</summary>
-    Private Shared Sub LockByOtherSession(lockTable As String, id As Guid, otherSession As Guid)
+    Private Shared Sub LockByOtherSession(lockTable As String, id As Guid, otherSession As Guid, Optional adapter As DBInterface.IDBAdapter = Nothing)
         Dim command As New DBInterface.DBCommand("INSERT INTO " & lockTable & " (M4ID, SessionID, Username, StartDate, AliveDate) VALUES (@M4ID, @SessionID, 'OTHER\user', @Alive, @Alive)")
         command.Parameters.Add(New DBInterface.Parameter With {.Name = "@M4ID", .DataType = DataType.GUIDData, .Value = id})
         command.Parameters.Add(New DBInterface.Parameter With {.Name = "@SessionID", .DataType = DataType.GUIDData, .Value = otherSession})
         command.Parameters.Add(New DBInterface.Parameter With {.Name = "@Alive", .DataType = DataType.DateTimeData, .Value = M4App.AppTime.AddMinutes(-6)})
-        M4App.DBAdapter.Execute(command)
+        Call If(adapter, M4App.DBAdapter).Execute(command)
     End Sub
 
     <Fact>
@@ -220,6 +220,18 @@ Public Class RecordTests
         Customers.UseOpenLock = True
         Assert.Throws(Of RecordLockedException)(Sub() EmployReader.ReadEmploy(Customers, id))
         Customers.UseOpenLock = False
+        M4App.EditLockAdapter.ClearSessionLocks(otherSession)
+
+        ' The other session's insert is not yet committed when this session finds no lock, so
+        ' this session's insert waits for it and fails: the other session holds the lock.
+        Dim definition = TestDB.NewDefinition()
+        definition.SchemaName = M4App.DBDefinition.SchemaName
+        Dim other = M4App.GetDBAdapter(definition)
+        other.BeginnTransaction()
+        LockByOtherSession("M4EditLock", id, otherSession, other)
+        Dim commit = Threading.Tasks.Task.Delay(1000).ContinueWith(Sub(t) other.CommitTransaction())
+        Assert.False(M4App.EditLockAdapter.GetOrSetLock(id).IsSelfLock)
+        commit.Wait()
         M4App.EditLockAdapter.ClearSessionLocks(otherSession)
 
         Dim row = EmployReader.ReadEmploy(Customers, id)

@@ -64,7 +64,8 @@ Public Class LockAdapter
         lockData.StartDate = M4App.AppTime
         lockData.UserName = M4App.UserFullName
         lockData.IsSelfLock = True
-        Me.WriteLock(lockData)
+        ' When another session's insert came first, its lock is read and returned instead.
+        If Not Me.WriteLock(lockData) AndAlso ReadLock(m4ID) IsNot Nothing Then Return GetOrSetLock(m4ID)
         Return lockData
     End Function
 
