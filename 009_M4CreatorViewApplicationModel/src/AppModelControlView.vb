@@ -511,9 +511,9 @@ Public Class AppModelControlView
     Return CloseAppModel(False)
   End Function
   ''' <summary>
-  ''' Returns False only when the user cancels the save prompt. With no model open, an error is
-  ''' shown and True is still returned, so closing is never blocked. If the model is unchanged and
-  ''' showNoChangesDialog is False, the model stays set and True is returned.
+  ''' Returns False when the user cancels the save prompt or the save fails. With no model open, an
+  ''' error is shown and True is still returned, so closing is never blocked. If the model is
+  ''' unchanged and showNoChangesDialog is False, the model stays set and True is returned.
   ''' </summary>
   Private Function CloseAppModel(showNoChangesDialog As Boolean) As Boolean
     Dim result As MessageResult
@@ -535,9 +535,10 @@ Public Class AppModelControlView
       result = MessageView.Show(data)
       Select Case result
         Case MessageResult.Yes
-          ' The model is closed even if the save failed, because SaveAppModel handles its own
-          ' errors.
+          ' SaveAppModel shows its own errors. A model that is still unsaved after it stays open,
+          ' so its changes are not lost.
           SaveAppModel()
+          If _AppModelIsChanged OrElse Not _AppModelFromDB Then Return False
           SetAppModel(Nothing)
         Case MessageResult.No
           SetAppModel(Nothing)

@@ -42,6 +42,13 @@ Public Class ModelStoreTests
         Assert.Equal(model.Guid, page.AppModelView.AppModel.Guid)
         Assert.Equal(model.Title, page.AppModelView.AppModel.Title)
         Assert.Same(page.AppModelView, Assert.Single(page.Items))
+
+        ' A close whose save fails keeps the model open with its change.
+        page.AppModelView.AppModel.Title = "Cvt " & New String("x"c, 300)
+        TestFronts.ExpectErrors = True
+        Assert.False(page.CloseAppModelOnAppClosing())
+        Assert.True(page.AppModelIsChanged)
+        Assert.Same(page.AppModelView, Assert.Single(page.Items))
     End Sub
 
     <Fact>

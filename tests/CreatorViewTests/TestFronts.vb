@@ -4,12 +4,13 @@ Imports GALNOTIA.Dialogs
 ''' <summary>
 ''' The dialog fronts the Creator registers at its start, for the tests: they answer as Confirm,
 ''' FileName and DeleteAnswer say and keep what they were shown. A message carrying an exception is
-''' thrown again, so a job that fails inside a command fails its test.
+''' thrown again, so a job that fails inside a command fails its test, unless ExpectErrors is set.
 ''' </summary>
 Public Class TestFronts
     Implements IMessageWindow, IFileDialog, IDBCreationOptionsDialog, IDBReportDialog, IDeleteDBObjectDialog
 
     Public Shared Confirm As Boolean
+    Public Shared ExpectErrors As Boolean
     Public Shared FileName As String
     Public Shared LastReport As DBReport
     Public Shared DeleteAnswer As DeleteDBObjectDialogResult
@@ -19,6 +20,7 @@ Public Class TestFronts
     ''' <summary>Registers the fronts on the test DB; the system tables are created once.</summary>
     Public Shared Sub Register()
         Confirm = True
+        ExpectErrors = False
         LastReport = Nothing
         MessageView.ImplementationTypeWindow = GetType(TestFronts)
         FileDialogView.ImplementationType = GetType(TestFronts)
@@ -39,7 +41,7 @@ Public Class TestFronts
     End Sub
 
     Public Function Show(messageData As MessageData) As MessageResult Implements IMessageWindow.Show
-        If messageData.Exception IsNot Nothing Then Throw New Exception(messageData.Message, messageData.Exception)
+        If messageData.Exception IsNot Nothing AndAlso Not ExpectErrors Then Throw New Exception(messageData.Message, messageData.Exception)
         Select Case messageData.DisplayButtons
             Case MessageButtons.YesNo, MessageButtons.YesNoCancel
                 Return If(Confirm, MessageResult.Yes, MessageResult.No)
