@@ -77,6 +77,12 @@ Public Class AppModelTests
         M4App.UserRoles.Add(model.Roles(0))
 
         Assert.True(accessNode.ReadPermission())
+
+        ' A renamed role's new key is taken, and its old key is free again.
+        Dim buyers = model.Roles.AddNewRole(model, "Buyers")
+        model.Roles(0).Key = "Sellers"
+        Assert.Throws(Of ApplicationException)(Sub() buyers.Key = "Sellers")
+        buyers.Key = "Sales"
     End Sub
 
     <Fact>

@@ -34,10 +34,18 @@ Public Class Roles
     End Function
 
     ''' <summary>
-    ''' Any add, remove or reset clears the key cache. Renaming a role's Key does not.
+    ''' Any add, remove or reset clears the key cache, and so does renaming the Key of an added role.
     ''' </summary>
     Private Sub OnRolesCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs) Handles MyBase.CollectionChanged
         _RoleKeys = Nothing
+        If e.NewItems Is Nothing Then Return
+        For Each item As Role In e.NewItems
+            AddHandler item.PropertyChanged, AddressOf OnRolePropertyChanged
+        Next
+    End Sub
+
+    Private Sub OnRolePropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        If e.PropertyName = "Key" Then _RoleKeys = Nothing
     End Sub
 
     Private _RoleKeys As List(Of String)
