@@ -38,6 +38,9 @@ Public Class RecordViewTests
         Assert.True(record.IsSelected)
         Assert.Equal("Tea", Assert.IsType(Of EmployRowView)(record.ChildItems.Single()).Header)
         client.Commons.CloseEmploy.Invoke(record)
+        ' A parameter with no title and no field yet still names itself in the search summary.
+        Dim undefined As New SearchParameterField(client.SearchView.AccessModelNode) With {.ParameterValue = "x"}
+        Assert.Equal("Undefined Parameter = x", undefined.GetEmployInfo())
     End Sub
 
     <Fact>

@@ -45,10 +45,10 @@ Public Class ParameterField
     Get
       If Title <> "" Then
         Return Title
-      Else
-        ' This needs ParameterDataField when Title is empty. Unlike CreatorHeader, there is no
-        ' fallback text here.
+      ElseIf ParameterDataField IsNot Nothing Then
         Return ParameterDataField.Header
+      Else
+        Return "Undefined Parameter"
       End If
     End Get
   End Property
